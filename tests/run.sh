@@ -1,0 +1,16 @@
+#!/usr/bin/env bash
+# Builds everything in the solution, then runs every test assembly under Mono (windows on a
+# virtual X display). Ends with one line "N passed, N failed"; exits non-zero on any failure.
+set -uo pipefail
+cd "$(dirname "$0")/.."
+dotnet build DivingOperations.slnx -c Release -nologo -v q || exit 1
+packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
+runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+log=$(mktemp)
+xvfb-run -a mono "$runner" tests/*/bin/Release/net48/*Tests.dll -nologo -noappdomain 2>&1 | tee "$log"
+sum() { grep -o "$1: [0-9]*" "$log" | awk '{ n += $2 } END { print n + 0 }'; }
+total=$(sum Total); failing=$(sum Failed); errors=$(sum Errors); skipped=$(sum Skipped)
+rm -f "$log"
+failed=$(( failing + errors ))
+echo "$(( total - failing - skipped )) passed, $failed failed"
+[ "$failed" -eq 0 ] && [ "$total" -gt 0 ]
