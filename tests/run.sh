@@ -4,6 +4,14 @@
 set -uo pipefail
 cd "$(dirname "$0")/.."
 dotnet build DivingOperations.slnx -c Release -nologo -v q || exit 1
+# The SQL Server stand-in (stubs/SqlServer) for 001's SqlDbUtilities tests: it takes a free port,
+# which the tests read from SQLSERVER_STANDIN_PORT; it is stopped when this script ends.
+sqlout=$(mktemp)
+dotnet stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll >"$sqlout" 2>&1 &
+sqlpid=$!
+trap 'kill $sqlpid 2>/dev/null; rm -f "$sqlout"' EXIT
+for _ in $(seq 100); do grep -q '^listening on' "$sqlout" && break; sleep 0.1; done
+export SQLSERVER_STANDIN_PORT=$(sed -n 's/^listening on 127.0.0.1://p' "$sqlout")
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 log=$(mktemp)
