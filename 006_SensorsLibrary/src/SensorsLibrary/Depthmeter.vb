@@ -115,7 +115,7 @@ Namespace SensorsLibrary
             readsurface = True
         End Sub
 
-        Friend Function CreateXmlNode(xmlDoc As XmlDocument, nodename As String) As XmlElement Implements IDepthmeter.CreateXmlNode, ISensor.CreateXmlNode
+        Friend Function CreateXmlNode(xmlDoc As XmlDocument, nodename As String) As XmlElement Implements IDepthmeter.CreateXmlNode
             Dim node As XmlElement = xmlDoc.CreateElement(nodename)
             XmlUtilities.AppendChild(xmlDoc, node, ID, "ID")
             XmlUtilities.AppendChild(xmlDoc, node, DeviceName, "DeviceName")
@@ -126,7 +126,7 @@ Namespace SensorsLibrary
             Return node
         End Function
 
-        Friend Sub LoadFromXmlNode(node As XmlNode) Implements IDepthmeter.LoadFromXmlNode, ISensor.LoadFromXmlNode
+        Friend Sub LoadFromXmlNode(node As XmlNode) Implements IDepthmeter.LoadFromXmlNode
             ' The flag is reset on every load, so it reflects only the latest node.
             _XmlLoadingFailed = False
             If node Is Nothing Then
@@ -164,7 +164,7 @@ Namespace SensorsLibrary
             End Get
         End Property
 
-        Friend Async Function ReadDataAsync() As Task Implements IDepthmeter.ReadDataAsync, ISensor.ReadDataAsync
+        Friend Async Function ReadDataAsync() As Task Implements IDepthmeter.ReadDataAsync
             ' IsReading stays True for the whole cycle and is cleared on every exit path.
             _IsReading = True
 

@@ -57,14 +57,14 @@ Friend Class DepthmeterSimulation
 
         _Address = deviceaddress
         If String.IsNullOrWhiteSpace(devicename) Then
-            DeviceName = "Device " & Address.ToString
-        Else : DeviceName = devicename
+            Me.DeviceName = "Device " & Address.ToString
+        Else : Me.DeviceName = devicename
         End If
 
         If UIdispatcher IsNot Nothing Then
             ' Controls must be touched on the UI thread; without a dispatcher the caller is
             ' assumed to be on it already.
-            UIdispatcher.Invoke(Sub()
+            UIdispatcher.InvokeOnUI(Sub()
                                     Show()
                                     SetValues(1, deviceaddress)
                                     _surfacereference = NUD_Pressure.Value
@@ -89,7 +89,7 @@ Friend Class DepthmeterSimulation
         UIdispatcher = ui_dispatcher
 
         If UIdispatcher IsNot Nothing Then
-            UIdispatcher.Invoke(Sub()
+            UIdispatcher.InvokeOnUI(Sub()
                                     Show()
                                 End Sub)
             _surfacereference = NUD_Pressure.Value
@@ -123,7 +123,7 @@ Friend Class DepthmeterSimulation
         Return elt
     End Function
 
-    Friend ReadOnly Property XmlLoadingFailed As Boolean Implements ISensor.XmlLoadingFailed
+    Friend ReadOnly Property XmlLoadingFailed As Boolean
     Friend Sub LoadFromXmlNode(node As XmlNode) Implements ISensor.LoadFromXmlNode
         _XmlLoadingFailed = False
         If node Is Nothing Then
@@ -142,7 +142,7 @@ Friend Class DepthmeterSimulation
         ' SetValues throw.
         Dim lpressure As Double = LoadElement_Double(node, NameOf(Pressure), 1)
         If UIdispatcher IsNot Nothing Then
-            UIdispatcher.Invoke(Sub() SetValues(lpressure, Address))
+            UIdispatcher.InvokeOnUI(Sub() SetValues(lpressure, Address))
         Else : SetValues(lpressure, Address)
         End If
 
@@ -211,7 +211,7 @@ Friend Class DepthmeterSimulation
 
         Dim lpressure, ltemperature As Double
         If UIdispatcher IsNot Nothing Then
-            UIdispatcher.Invoke(Sub()
+            UIdispatcher.InvokeOnUI(Sub()
                                     lpressure = NUD_Pressure.Value
                                     ltemperature = NUD_Temperature.Value
                                 End Sub)

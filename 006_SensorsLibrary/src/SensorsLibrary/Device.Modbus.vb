@@ -2,7 +2,6 @@ Imports System.ComponentModel
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Xml
-Imports App.SensorConfig
 Imports StringPool
 
 Namespace SensorsLibrary
@@ -281,29 +280,29 @@ Public Class Modbus : Implements IModbus
     ''' </summary>
     Public Function CreateXmlNode(xmlDoc As XmlDocument, nodename As String) As XmlElement Implements IModbus.CreateXmlNode
         Dim element As XmlElement = xmlDoc.CreateElement(nodename)
-        XmlValueHelper.AppendValueElement(xmlDoc, element, ID, StringTable.Text74())
-        XmlValueHelper.AppendValueElement(xmlDoc, element, DeviceName, StringTable.Text113())
-        XmlValueHelper.AppendValueElement(xmlDoc, element, Address, StringTable.Text34())
-        XmlValueHelper.AppendValueElement(xmlDoc, element, Type, StringTable.Text82())
+        XmlUtilities.AppendChild(xmlDoc, element, ID, StringTable.Text74())
+        XmlUtilities.AppendChild(xmlDoc, element, DeviceName, StringTable.Text113())
+        XmlUtilities.AppendChild(xmlDoc, element, Address, StringTable.Text34())
+        XmlUtilities.AppendChild(xmlDoc, element, Type, StringTable.Text82())
         Dim node As XmlElement = xmlDoc.CreateElement(StringTable.Text161())
         ' This iterates a copy of the list. The element names must match the ones LoadFromXmlNode
         ' and LoadParametersFromXmlFile read back.
         For Each par In Parameters.ToList()
             Dim element2 As XmlElement = xmlDoc.CreateElement(StringTable.Text162())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Name, StringTable.Text117())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Type, StringTable.Text82())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Address, StringTable.Text34())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Count, StringTable.Text32())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Endian, StringTable.Text163())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Repres, StringTable.Text164())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Attrib, StringTable.Text165())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.InitVal, StringTable.Text166())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.MeanFilter, StringTable.Text167())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.UnitPrepend, StringTable.Text168())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.UnitAppend, StringTable.Text169())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Scale, StringTable.Text170())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Offset, StringTable.Text171())
-            XmlValueHelper.AppendValueElement(xmlDoc, element2, par.Precis, StringTable.Text172())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Name, StringTable.Text117())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Type, StringTable.Text82())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Address, StringTable.Text34())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Count, StringTable.Text32())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Endian, StringTable.Text163())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Repres, StringTable.Text164())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Attrib, StringTable.Text165())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.InitVal, StringTable.Text166())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.MeanFilter, StringTable.Text167())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.UnitPrepend, StringTable.Text168())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.UnitAppend, StringTable.Text169())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Scale, StringTable.Text170())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Offset, StringTable.Text171())
+            XmlUtilities.AppendChild(xmlDoc, element2, par.Precis, StringTable.Text172())
             node.AppendChild(element2)
         Next
         element.AppendChild(node)
@@ -316,9 +315,9 @@ Public Class Modbus : Implements IModbus
             _IsLoadFailed = True
             Exit Sub
         End If
-        ID = XmlValueHelper.GetString(node, StringTable.Text74(), String.Empty)
-        DeviceName = XmlValueHelper.GetStringFromAny(node, {StringTable.Text113(), String.Empty}, CStr(Nothing))
-        _Address = XmlValueHelper.GetInt(node, StringTable.Text34(), -1)
+        ID = XmlUtilities.LoadElement_String(node, StringTable.Text74(), String.Empty)
+        DeviceName = XmlUtilities.LoadElement_String(node, {StringTable.Text113(), String.Empty}, CStr(Nothing))
+        _Address = XmlUtilities.LoadElement_Integer(node, StringTable.Text34(), -1)
         ' Parameters are appended, not cleared, so loading the same object twice duplicates them.
         Dim node2 As XmlNode = node.SelectSingleNode(StringTable.Text161())
         If node2 IsNot Nothing Then
@@ -326,22 +325,22 @@ Public Class Modbus : Implements IModbus
             If nodelist IsNot Nothing Then
                 Dim i As Integer
                 For i = 0 To nodelist.Count - 1
-                    Dim addr As String = XmlValueHelper.GetString(nodelist(i), StringTable.Text34(), StringTable.Text29())
+                    Dim addr As String = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text34(), StringTable.Text29())
                     Parameters.Add(New Parameter() With {
-                        .Name = XmlValueHelper.GetString(nodelist(i), StringTable.Text117(), String.Empty),
-                        .Type = XmlValueHelper.GetString(nodelist(i), StringTable.Text82(), String.Empty),
+                        .Name = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text117(), String.Empty),
+                        .Type = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text82(), String.Empty),
                         .Address = addr,
-                        .Count = XmlValueHelper.GetByte(nodelist(i), StringTable.Text32(), 1),
-                        .Endian = XmlValueHelper.GetEnum(Of Endianness)(nodelist(i), StringTable.Text163()),
-                        .Repres = XmlValueHelper.GetEnum(Of Representation)(nodelist(i), StringTable.Text164()),
-                        .Attrib = XmlValueHelper.GetEnum(Of Attribute)(nodelist(i), StringTable.Text165()),
-                        .InitVal = XmlValueHelper.GetUInt(nodelist(i), StringTable.Text166(), CULng(Nothing)),
-                        .MeanFilter = XmlValueHelper.GetBool(nodelist(i), StringTable.Text167(), CBool(Nothing)),
-                        .UnitPrepend = XmlValueHelper.GetString(nodelist(i), StringTable.Text168(), String.Empty),
-                        .UnitAppend = XmlValueHelper.GetString(nodelist(i), StringTable.Text169(), String.Empty),
-                        .Scale = XmlValueHelper.GetDouble(nodelist(i), StringTable.Text170(), 1.0),
-                        .Offset = XmlValueHelper.GetDouble(nodelist(i), StringTable.Text171(), CDbl(Nothing)),
-                        .Precis = XmlValueHelper.GetInt(nodelist(i), StringTable.Text172(), 4)})
+                        .Count = XmlUtilities.LoadElement_Byte(nodelist(i), StringTable.Text32(), 1),
+                        .Endian = XmlUtilities.LoadElement_Enum(Of Endianness)(nodelist(i), StringTable.Text163()),
+                        .Repres = XmlUtilities.LoadElement_Enum(Of Representation)(nodelist(i), StringTable.Text164()),
+                        .Attrib = XmlUtilities.LoadElement_Enum(Of Attribute)(nodelist(i), StringTable.Text165()),
+                        .InitVal = XmlUtilities.LoadElement_ULong(nodelist(i), StringTable.Text166(), CULng(Nothing)),
+                        .MeanFilter = XmlUtilities.LoadElement_Boolean(nodelist(i), StringTable.Text167(), CBool(Nothing)),
+                        .UnitPrepend = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text168(), String.Empty),
+                        .UnitAppend = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text169(), String.Empty),
+                        .Scale = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text170(), 1.0),
+                        .Offset = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text171(), CDbl(Nothing)),
+                        .Precis = XmlUtilities.LoadElement_Integer(nodelist(i), StringTable.Text172(), 4)})
                     Readings.Add(New Reading() With {._address = addr})
                 Next
             End If
@@ -379,22 +378,22 @@ Public Class Modbus : Implements IModbus
         End If
 
         For i = 0 To nodelist.Count - 1
-            Dim addr As String = XmlValueHelper.GetString(nodelist(i), StringTable.Text34(), StringTable.Text29())
+            Dim addr As String = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text34(), StringTable.Text29())
             Parameters.Add(New Parameter() With {
-                .Name = XmlValueHelper.GetString(nodelist(i), StringTable.Text117(), String.Empty),
-                .Type = XmlValueHelper.GetString(nodelist(i), StringTable.Text82(), String.Empty),
-                .Address = XmlValueHelper.GetString(nodelist(i), StringTable.Text34(), StringTable.Text29()),
-                .Count = XmlValueHelper.GetByte(nodelist(i), StringTable.Text32(), 1),
-                .Endian = XmlValueHelper.GetEnum(Of Endianness)(nodelist(i), StringTable.Text163()),
-                .Repres = XmlValueHelper.GetEnum(Of Representation)(nodelist(i), StringTable.Text164()),
-                .Attrib = XmlValueHelper.GetEnum(Of Attribute)(nodelist(i), StringTable.Text165()),
-                .InitVal = XmlValueHelper.GetUInt(nodelist(i), StringTable.Text166(), CULng(Nothing)),
-                .MeanFilter = XmlValueHelper.GetBool(nodelist(i), StringTable.Text167(), CBool(Nothing)),
-                .UnitPrepend = XmlValueHelper.GetString(nodelist(i), StringTable.Text168(), String.Empty),
-                .UnitAppend = XmlValueHelper.GetString(nodelist(i), StringTable.Text169(), String.Empty),
-                .Scale = XmlValueHelper.GetDouble(nodelist(i), StringTable.Text170(), 1.0),
-                .Offset = XmlValueHelper.GetDouble(nodelist(i), StringTable.Text171(), CDbl(Nothing)),
-                .Precis = XmlValueHelper.GetInt(nodelist(i), StringTable.Text172(), 4)})
+                .Name = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text117(), String.Empty),
+                .Type = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text82(), String.Empty),
+                .Address = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text34(), StringTable.Text29()),
+                .Count = XmlUtilities.LoadElement_Byte(nodelist(i), StringTable.Text32(), 1),
+                .Endian = XmlUtilities.LoadElement_Enum(Of Endianness)(nodelist(i), StringTable.Text163()),
+                .Repres = XmlUtilities.LoadElement_Enum(Of Representation)(nodelist(i), StringTable.Text164()),
+                .Attrib = XmlUtilities.LoadElement_Enum(Of Attribute)(nodelist(i), StringTable.Text165()),
+                .InitVal = XmlUtilities.LoadElement_ULong(nodelist(i), StringTable.Text166(), CULng(Nothing)),
+                .MeanFilter = XmlUtilities.LoadElement_Boolean(nodelist(i), StringTable.Text167(), CBool(Nothing)),
+                .UnitPrepend = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text168(), String.Empty),
+                .UnitAppend = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text169(), String.Empty),
+                .Scale = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text170(), 1.0),
+                .Offset = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text171(), CDbl(Nothing)),
+                .Precis = XmlUtilities.LoadElement_Integer(nodelist(i), StringTable.Text172(), 4)})
             ' Each reading copies its parameter's address so a result can be matched back to its
             ' parameter.
             Readings.Add(New Reading() With {._address = addr})

@@ -107,11 +107,11 @@ Friend Class GasAnalyzer
                                                      ElseIf _Type = SensorTypes.SatSystems Then
                                                          Return Master.SatSystems_GetReadings(CUShort(Address))
                                                      Else
-                                                         Return Nothing
+                                                         Return New GasAnalyzer_Data With {.Address = Address, .IsEmpty = True}
                                                      End If
 
                                                  Catch ex As Exception
-                                                     Return Nothing
+                                                     Return New GasAnalyzer_Data With {.Address = Address, .IsEmpty = True}
                                                  End Try
                                              End Function)
     End Function

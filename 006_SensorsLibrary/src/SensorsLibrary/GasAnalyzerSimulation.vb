@@ -12,7 +12,7 @@ Namespace SensorsLibrary
         Public Property ID As String Implements ISensor.ID
         Public Property DeviceName As String Implements ISensor.DeviceName
         Public Property Master As SensorHub Implements ISensor.Master
-        Public ReadOnly Property IsReading As Boolean
+        Public ReadOnly Property IsReading As Boolean Implements IGasAnalyzer.IsReading
         Public ReadOnly Property Address As Integer Implements ISensor.Address
         Public ReadOnly Property Serial As String Implements ISensor.Serial
         Public ReadOnly Property Type As SensorTypes = SensorTypes.SatSystems Implements ISensor.Type
@@ -58,7 +58,7 @@ Namespace SensorsLibrary
                 ' Invoke is synchronous, so the window handle is created on the dispatcher thread
                 ' and exists before the constructor returns. From then on control access must go
                 ' through this dispatcher, as ReadDataAsync does.
-                Me.UIdispatcher.Invoke(Sub()
+                Me.UIdispatcher.InvokeOnUI(Sub()
 
                                            Me.Show()
 
@@ -92,7 +92,7 @@ Namespace SensorsLibrary
 
             'il form è aperto su un thread diverso
             If Me.UIdispatcher IsNot Nothing Then
-                Me.UIdispatcher.Invoke(Sub()
+                Me.UIdispatcher.InvokeOnUI(Sub()
 
                                            Me.Show()
 
@@ -124,7 +124,7 @@ Namespace SensorsLibrary
             If UIdispatcher IsNot Nothing Then
                 ' Controls are read into locals inside Invoke and copied to the fields afterwards,
                 ' on the caller's thread.
-                UIdispatcher.Invoke(Sub()
+                UIdispatcher.InvokeOnUI(Sub()
                                         ' The boxes hold 0 to 10000 with one decimal place, and
                                         ' the Decimal is widened to Double, so 12.5 stays 12.5.
                                         val1_ = NUD_Value1.Value
@@ -206,8 +206,7 @@ Namespace SensorsLibrary
 
 
         ''' <summary>
-        ''' Only ID, name and address are read back. Values and units written by CreateXmlNode are
-        ''' not restored.
+        ''' ID, name, address, and the values and units written by CreateXmlNode are read back.
         ''' </summary>
         Friend Sub LoadFromXmlNode(ByVal node As System.Xml.XmlNode) Implements ISensor.LoadFromXmlNode
             Me._XmlLoadingFailed = False
@@ -218,7 +217,15 @@ Namespace SensorsLibrary
             Me.ID = XmlUtilities.LoadElement_String(node, "ID", Nothing)
             Me.DeviceName = XmlUtilities.LoadElement_String(node, {"Name", "DeviceName"}, Nothing)
             Me._Address = XmlUtilities.LoadElement_Integer(node, "Address", 0)
-
+            Me._Value1 = XmlUtilities.LoadElement_Double(node, "Value1", 0) : Me._Unit1 = XmlUtilities.LoadElement_String(node, "Unit1", "")
+            Me._Value2 = XmlUtilities.LoadElement_Double(node, "Value2", 0) : Me._Unit2 = XmlUtilities.LoadElement_String(node, "Unit2", "")
+            Me._Value3 = XmlUtilities.LoadElement_Double(node, "Value3", 0) : Me._Unit3 = XmlUtilities.LoadElement_String(node, "Unit3", "")
+            Me._Value4 = XmlUtilities.LoadElement_Double(node, "Value4", 0) : Me._Unit4 = XmlUtilities.LoadElement_String(node, "Unit4", "")
+            If Me.UIdispatcher IsNot Nothing Then
+                Me.UIdispatcher.InvokeOnUI(Sub() Me.SetValues(1.0, Me.Address))
+            Else
+                Me.SetValues(1.0, Me.Address)
+            End If
 
             ' In VB an empty string equals Nothing and Address = Nothing means 0. A missing or
             ' empty ID or name, or address 0 (the default when the element is absent), marks the

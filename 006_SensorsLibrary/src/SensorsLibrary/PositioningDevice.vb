@@ -1,4 +1,4 @@
-Imports NmeaParser
+Imports SensorsLibrary.NmeaParser
 Imports System.Threading.Tasks
 Imports System.Xml
 
@@ -21,7 +21,7 @@ Friend Class PositioningDevice : Implements IPositioningDevice
     Public Property ID As String Implements ISensor.ID
     Public Property DeviceName As String Implements ISensor.DeviceName
     Public Property Master As SensorHub Implements IPositioningDevice.Master
-    Public ReadOnly Property IsReading As Boolean Implements ISensor.IsReading
+    Public ReadOnly Property IsReading As Boolean Implements IPositioningDevice.IsReading
     Public ReadOnly Property Serial As String Implements IPositioningDevice.Serial
     Public ReadOnly Property Address As Integer Implements IPositioningDevice.Address
     Public ReadOnly Property Type As SensorTypes = SensorTypes.NmeaPos Implements ISensor.Type
@@ -48,6 +48,7 @@ Friend Class PositioningDevice : Implements IPositioningDevice
     Friend Sub New(serial As String, Optional devicename As String = "")
         Me._Address = -1
         Me._Serial = serial
+        Me.DeviceName = devicename
     End Sub
 
 #End Region

@@ -31,7 +31,8 @@ Friend Class TCPHub : Implements ICommunicationHub
         stream.WriteTimeout = 300
         ' The synchronized wrapper serializes writes and reader access on the shared stream.
         syncstream = Stream.Synchronized(stream)
-        reader = New StreamReader(syncstream)
+        ' Latin-1 maps every byte to the character of the same code, so binary replies pass whole.
+        reader = New StreamReader(syncstream, Encoding.GetEncoding(28591))
     End Sub
 
     Public Sub Close() Implements ICommunicationHub.Close
@@ -58,8 +59,8 @@ Friend Class TCPHub : Implements ICommunicationHub
         While reader.Read(buffer, 0, 1) = 0
             If Date.Now.Subtract(tmout).TotalMilliseconds >= Me.ReadTimeout Then Throw New TimeoutException
         End While
-        ' NMEA text is ASCII, so the character code equals the byte value.
-        Return Asc(buffer(0))
+        ' The reader decodes Latin-1, so the character code equals the byte value.
+        Return AscW(buffer(0))
     End Function
 
     Public Function ReadLine() As String Implements ICommunicationHub.ReadLine

@@ -24,21 +24,21 @@ Implements IThicknessGauge
     Public Property DeviceName As String Implements ISensor.DeviceName
     Public Property Master As SensorHub Implements ISensor.Master
     'Sensor status
-    Public ReadOnly Property IsReading As Boolean Implements ISensor.IsReading
+    Public ReadOnly Property IsReading As Boolean Implements IThicknessGauge.IsReading
     Public ReadOnly Property Address As Integer Implements ISensor.Address
     Public ReadOnly Property Serial As String Implements ISensor.Serial
     Public ReadOnly Property Type As SensorTypes = SensorTypes.Cygnus Implements ISensor.Type
     Public ReadOnly Property Status As DeviceStatus = DeviceStatus.Inactive Implements ISensor.Status
     Public ReadOnly Property ReadingTimeStamp As Date Implements ISensor.ReadingTimeStamp
     'Data measures
-    Public ReadOnly Property Strength As Integer Implements ISensor.Strength
-    Public ReadOnly Property Value As Double Implements ISensor.Value
+    Public ReadOnly Property Strength As Integer Implements IThicknessGauge.Strength
+    Public ReadOnly Property Value As Double Implements IThicknessGauge.Value
     '- actual sensor value, possibly subject to a surface reference setting
     Private _surfacereference As Double = Double.NaN
 
     'Direct interface properties settings
     '====================================
-    Public Property Imperial As Boolean = True Implements ISensor.Imperial
+    Public Property Imperial As Boolean = True Implements IThicknessGauge.Imperial
     '- imperial settings allowing for inch to millimeter conversions
     Public Property Velocity As Short = 2331 Implements IThicknessGauge.Velocity
     Public Property Range As SensorHub.CygnusRange = SensorHub.CygnusRange.Auto Implements IThicknessGauge.Range
@@ -46,7 +46,7 @@ Implements IThicknessGauge
     Public Property DeepCoat As Boolean = False Implements IThicknessGauge.DeepCoat
     Public Property Probe As SensorHub.CygnusProbe = SensorHub.CygnusProbe.S2C Implements IThicknessGauge.Probe
 
-    Friend ReadOnly Property XmlLoadingFailed As Boolean Implements ISensor.XmlLoadingFailed
+    Friend ReadOnly Property XmlLoadingFailed As Boolean
 
 #End Region
 
@@ -112,13 +112,13 @@ Implements IThicknessGauge
         Return Task.Run(Function()
 
                             Try
-                                ' Only Cygnus gauges query the hub. Any other type returns
-                                ' Nothing, which ReadDataAsync counts as a read error.
-                                If Me._Type = SensorTypes.Cygnus Then Return Me.Master.Cygnus_GetReadings() Else Return Nothing 'ie Type.Decimeter / Type.Meter (inhbitor only)
+                                ' Only Cygnus gauges query the hub. Any other type returns an
+                                ' empty reading, which ReadDataAsync counts as a read error.
+                                If Me._Type = SensorTypes.Cygnus Then Return Me.Master.Cygnus_GetReadings() Else Return New ThicknessGauge_Data With {.IsEmpty = True} 'ie Type.Decimeter / Type.Meter (inhbitor only)
                             Catch ex As Exception
-                                ' Exceptions become Nothing so the caller handles every failure
-                                ' through one null check.
-                                Return Nothing
+                                ' Exceptions become an empty reading, which the caller counts as a
+                                ' read error.
+                                Return New ThicknessGauge_Data With {.IsEmpty = True}
                             End Try
 
                         End Function)
@@ -163,7 +163,7 @@ Implements IThicknessGauge
         ' Enum.TryParse writes the enum's default value when the text does not parse. The property
         ' is then set to that value, not left at Auto.
         [Enum].TryParse(XmlUtilities.LoadElement_String(node, "Range", String.Empty), Me.Range)
-        Me.Echo = XmlUtilities.LoadElement_Integer(node, "Echo", 0)
+        [Enum].TryParse(XmlUtilities.LoadElement_String(node, "Echo", String.Empty), Me.Echo)
         Me.DeepCoat = XmlUtilities.LoadElement_Boolean(node, "DeepCoat", False)
         ' As with Range, an unparseable Probe becomes the enum's default value, not S2C.
         [Enum].TryParse(XmlUtilities.LoadElement_String(node, "Probe", String.Empty), Me.Probe)

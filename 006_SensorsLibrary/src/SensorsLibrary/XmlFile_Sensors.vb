@@ -415,7 +415,7 @@ Friend Class XmlFile_Sensors
             Case SensorTypes.Modbus
 
                 Dim item As New Modbus(node)
-                If Not item.XmlLoadingFailed Then Return item
+                If Not item.IsLoadFailed Then Return item
 
 
             ' Simulations need the UI dispatcher. Without it, or for any address outside the
@@ -429,11 +429,13 @@ Friend Class XmlFile_Sensors
                         Dim item As New GasAnalyzerSimulation(UIdispatcher)
                         item.LoadFromXmlNode(node)
                         If Not item.XmlLoadingFailed Then Return item
+                        item.Close()
                     ElseIf simulationaddress = "-887" Or simulationaddress = "-888" Or simulationaddress = "-889" Or
                             simulationaddress = "-890" Or simulationaddress = "-891" Or simulationaddress = "-892" Then
                         Dim item As New DepthmeterSimulation(UIdispatcher)
                         item.LoadFromXmlNode(node)
                         If Not item.XmlLoadingFailed Then Return item
+                        item.Close()
                     End If
 
                 End If

@@ -1,0 +1,53 @@
+Imports System.IO
+Imports System.Windows.Threading
+Imports SensorsLibrary
+
+Namespace App
+''' <summary>
+''' The program's start: App.exe takes the data folder (absolute, ending with a separator) that
+''' holds axsensors.xml, sets the sensors going and runs the WinForms loop.
+''' </summary>
+Module Start
+
+    <STAThread>
+    Sub Main(args As String())
+        If args.Length = 0 Then
+            Console.Error.WriteLine("Usage: App.exe <data folder, absolute, ending with a separator>")
+            Return
+        End If
+        Dim folder As String = args(0)
+
+        ' The sensors and their simulation windows belong to this (the UI) thread.
+        Dim ui As Dispatcher = Dispatcher.CurrentDispatcher
+        Dim sensorsfile As New XmlFile_Sensors(ui, folder)
+        sensorsfile.LoadXmlDocument()
+        SM_SensorsFile = sensorsfile
+        SM_RawData = folder & "RawData" & Path.DirectorySeparatorChar
+
+        Dim sensors As List(Of ISensor) = sensorsfile.GetAllSensors()
+        Dim hubs As List(Of SensorHub) = sensorsfile.GetAllSensorHubs().Select(Function(p) New SensorHub(p)).ToList()
+        OpenHubs(hubs)
+        AssignMasters(sensors, hubs)
+        StartAnaloxListener(sensors)
+
+        ' Every sensor is read once a second on the UI thread; a slow round skips the next tick.
+        Dim busy As Boolean = False
+        Dim poll As New Timer With {.Interval = 1000}
+        AddHandler poll.Tick, Async Sub()
+                                  If busy Then Return
+                                  busy = True
+                                  Try
+                                      For Each s In sensors
+                                          Await s.ReadDataAsync()
+                                      Next
+                                  Finally
+                                      busy = False
+                                  End Try
+                              End Sub
+        poll.Start()
+
+        Application.Run()
+    End Sub
+
+End Module
+End Namespace

@@ -1,0 +1,140 @@
+Imports System.Runtime.CompilerServices
+Imports System.Windows.Threading
+
+Namespace SensorsLibrary
+''' <summary>
+''' State the sensors share, and the jobs the program's start runs on them: give each sensor the
+''' hub its device answers on, and listen to the Analox broadcasts.
+''' </summary>
+Friend Module SensorModule
+
+    ''' <summary>
+    ''' Folder of the raw CSV logs, ending with a separator; "" writes none.
+    ''' </summary>
+    Friend SM_RawData As String = ""
+
+    ''' <summary>
+    ''' The latest Analox broadcast of each Analox address, kept by StartAnaloxListener.
+    ''' </summary>
+    Friend SM_AnaloxBroadcast As New AnaloxBroadcast
+
+    ''' <summary>
+    ''' Runs the Modbus read loop for the UI timer; Nothing runs it in place.
+    ''' </summary>
+    Friend onUITimer As Action(Of Action)
+
+    ''' <summary>
+    ''' The sensor file the program loaded; SM_UpdateDepthmeter stores into it.
+    ''' </summary>
+    Friend SM_SensorsFile As XmlFile_Sensors
+
+    Friend Class AnaloxBroadcast
+        Friend ReadOnly ReadingsLock As New Object
+        Friend ReadOnly Readings As New Dictionary(Of Integer, GasAnalyzer_Data)
+    End Class
+
+    ''' <summary>
+    ''' Stores a depth meter whose surface reference changed (called from a worker thread).
+    ''' </summary>
+    Friend Sub SM_UpdateDepthmeter(dm As IDepthmeter)
+        SM_SensorsFile?.UpdateSensor(dm)
+    End Sub
+
+    ''' <summary>
+    ''' Runs action on the dispatcher's thread: in place when the caller is on it, else through
+    ''' Invoke with a priority (the form of Invoke that Mono also has).
+    ''' </summary>
+    <Extension>
+    Friend Sub InvokeOnUI(ui As Dispatcher, action As Action)
+        If ui.CheckAccess() Then action() Else ui.Invoke(DispatcherPriority.Send, action)
+    End Sub
+
+    ''' <summary>
+    ''' Opens each hub; a hub that fails to open stays closed, and its sensors are not read.
+    ''' </summary>
+    Friend Sub OpenHubs(hubs As IEnumerable(Of SensorHub))
+        For Each h In hubs
+            Try
+                h.Open()
+            Catch ex As Exception
+                Trace.WriteLine(h.PortName & ": " & ex.Message)
+            End Try
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The sensors carry no port, so each one's Master is the first open hub its device answers
+    ''' on (the simulations need none). Keller, SatSystems and Modbus devices can share a bus;
+    ''' a hub carrying a device that talks by itself (Analox, NMEA, Cygnus) is left to its kind.
+    ''' A thickness gauge then gets its configuration.
+    ''' </summary>
+    Friend Sub AssignMasters(sensors As IEnumerable(Of ISensor), hubs As IEnumerable(Of SensorHub))
+        Dim bus() As SensorTypes = {SensorTypes.Keller, SensorTypes.SatSystems, SensorTypes.Modbus}
+        Dim found As New Dictionary(Of SensorHub, List(Of SensorTypes))
+        For Each s In sensors
+            If TypeOf s Is Form Then Continue For
+            Dim kind As SensorTypes = s.Type
+            Dim candidates = hubs.Where(Function(h) h.IsOpen AndAlso (Not found.ContainsKey(h) OrElse found(h).Contains(kind) OrElse (bus.Contains(kind) AndAlso found(h).All(Function(k) bus.Contains(k))))).
+                OrderBy(Function(h) If(found.ContainsKey(h) AndAlso found(h).Contains(kind), 0, 1))
+            s.Master = candidates.FirstOrDefault(Function(h) Answers(h, s))
+            If s.Master Is Nothing Then Continue For
+            If Not found.ContainsKey(s.Master) Then found(s.Master) = New List(Of SensorTypes)
+            found(s.Master).Add(kind)
+            If TypeOf s Is IThicknessGauge Then DirectCast(s, IThicknessGauge).SetConfigurationAsync()
+        Next
+    End Sub
+
+    Private Function Answers(h As SensorHub, s As ISensor) As Boolean
+        Try
+            Select Case s.Type
+                Case SensorTypes.Keller
+                    Return h.Keller_InitializeSlave(CByte(s.Address))
+                Case SensorTypes.SatSystems
+                    Return h.SatSystems_GetModel(CUShort(s.Address)) IsNot Nothing
+                Case SensorTypes.Analox
+                    Return Not h.Analox_GetReadings(s.Address).IsEmpty
+                Case SensorTypes.NmeaPos
+                    Dim parsed As IEnumerable(Of Object) = h.Nmea_GetReadings(True)
+                    Return parsed IsNot Nothing AndAlso parsed.Any(Function(o) Not TypeOf o Is Boolean)
+                Case SensorTypes.Cygnus
+                    Return Not h.Cygnus_GetReadings().IsEmpty
+                Case SensorTypes.Modbus
+                    Return h.SetSlave(s.Address)
+            End Select
+        Catch ex As Exception
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' For each Analox analyser with a hub, a background thread keeps the latest line of its
+    ''' broadcast in SM_AnaloxBroadcast, and drops it when the analyser has been silent for 5 s.
+    ''' </summary>
+    Friend Sub StartAnaloxListener(sensors As IEnumerable(Of ISensor))
+        For Each s In sensors.Where(Function(x) x.Type = SensorTypes.Analox AndAlso x.Master IsNot Nothing AndAlso Not TypeOf x Is Form)
+            Dim hub As SensorHub = s.Master, addr As Integer = s.Address
+            Dim listener As New Threading.Thread(Sub()
+                                                     Dim heard As Date = Now
+                                                     While hub.IsOpen
+                                                         Dim reading As New GasAnalyzer_Data With {.IsEmpty = True}
+                                                         Try
+                                                             reading = hub.Analox_GetReadings(addr)
+                                                         Catch ex As Exception
+                                                             Threading.Thread.Sleep(300)
+                                                         End Try
+                                                         SyncLock SM_AnaloxBroadcast.ReadingsLock
+                                                             If Not reading.IsEmpty Then
+                                                                 SM_AnaloxBroadcast.Readings(addr) = reading
+                                                                 heard = Now
+                                                             ElseIf Now.Subtract(heard).TotalSeconds > 5 Then
+                                                                 SM_AnaloxBroadcast.Readings.Remove(addr)
+                                                             End If
+                                                         End SyncLock
+                                                     End While
+                                                 End Sub) With {.IsBackground = True}
+            listener.Start()
+        Next
+    End Sub
+
+End Module
+End Namespace
