@@ -335,7 +335,7 @@ namespace RenvoLor {
                         }
                     }
                 } finally {
-                    Marshal.ReleaseComObject(hEnum);
+                    ComObjects.Release(hEnum);
                 }
 
                 IPin hAudioSampleInput = DsFindPin.ByDirection(m_aSample, PinDirection.Input, 0);
@@ -606,28 +606,28 @@ namespace RenvoLor {
             m_media?.Stop();
 
             m_vGraph?.RemoveFilter(m_vCapture);
-            if (m_vCapture != null) Marshal.ReleaseComObject(m_vCapture);
+            if (m_vCapture != null) ComObjects.Release(m_vCapture);
 
             m_vCapture = null;
             m_source = null;
 
             m_vGraph?.RemoveFilter(m_vSample);
-            if (m_vSample != null) Marshal.ReleaseComObject(m_vSample); 
+            if (m_vSample != null) ComObjects.Release(m_vSample); 
             
             m_vSample = null;
             m_vISample = null;
 
             m_vGraph?.RemoveFilter(m_vDecoder);
-            if (m_vDecoder != null) Marshal.ReleaseComObject(m_vDecoder);
+            if (m_vDecoder != null) ComObjects.Release(m_vDecoder);
 
             m_vDecoder = null;
 
-            if (m_vMfCtrl != null) Marshal.ReleaseComObject(m_vMfCtrl);
+            if (m_vMfCtrl != null) ComObjects.Release(m_vMfCtrl);
             m_vMfCtrl = null;
 
 
             m_vGraph?.RemoveFilter(m_vRenderer);
-            if (m_vRenderer != null) Marshal.ReleaseComObject(m_vRenderer); 
+            if (m_vRenderer != null) ComObjects.Release(m_vRenderer); 
             
             m_vRenderer = null;
 
@@ -637,7 +637,7 @@ namespace RenvoLor {
             m_vV9Ctrl = null;
             m_vV9Filt = null;
 
-            if (m_vOMfCtrl != null) Marshal.ReleaseComObject(m_vOMfCtrl);
+            if (m_vOMfCtrl != null) ComObjects.Release(m_vOMfCtrl);
             m_vOMfCtrl = null;
 
             m_vMfSvc = null;
@@ -645,17 +645,17 @@ namespace RenvoLor {
             m_vQualProp = null;
 
             m_vGraph?.RemoveFilter(m_aSample);
-            if (m_aSample != null) Marshal.ReleaseComObject(m_aSample);
+            if (m_aSample != null) ComObjects.Release(m_aSample);
 
             m_aSample = null;
             m_aISample = null;
 
             m_vGraph?.RemoveFilter(m_aDecoder);
-            if (m_aDecoder != null) Marshal.ReleaseComObject(m_aDecoder);
+            if (m_aDecoder != null) ComObjects.Release(m_aDecoder);
 
             m_aDecoder = null;
 
-            if (m_vGraph != null) Marshal.ReleaseComObject(m_vGraph);
+            if (m_vGraph != null) ComObjects.Release(m_vGraph);
             m_vGraph = null;
 
             m_filt = null;

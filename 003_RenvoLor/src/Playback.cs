@@ -282,7 +282,7 @@ namespace RenvoLor
                 }
                 finally
                 {
-                    Marshal.ReleaseComObject(enumMT);
+                    ComObjects.Release(enumMT);
                 }
                 if (m_aDecoder != null)
                 {
@@ -488,20 +488,20 @@ namespace RenvoLor
             m_media?.Stop();
             m_source?.Load("", null);
             m_graph?.RemoveFilter(m_capture);
-            if (m_capture != null) Marshal.ReleaseComObject(m_capture);
+            if (m_capture != null) ComObjects.Release(m_capture);
             m_capture = null;
             m_source = null;
 
             m_graph?.RemoveFilter(m_demux);
-            if (m_demux != null) Marshal.ReleaseComObject(m_demux);
+            if (m_demux != null) ComObjects.Release(m_demux);
             m_demux = null;
 
             m_graph?.RemoveFilter(m_vDecoder);
-            if (m_vDecoder != null) Marshal.ReleaseComObject(m_vDecoder);
+            if (m_vDecoder != null) ComObjects.Release(m_vDecoder);
             m_vDecoder = null;
 
             m_graph?.RemoveFilter(m_aDecoder);
-            if (m_aDecoder != null) Marshal.ReleaseComObject(m_aDecoder);
+            if (m_aDecoder != null) ComObjects.Release(m_aDecoder);
             m_aDecoder = null;
 
             m_vV7Ctrl = null;
@@ -509,16 +509,16 @@ namespace RenvoLor
             m_vV9Ctrl = null;
             m_vV9Filt = null;
 
-            if (m_vOMfCtrl != null) Marshal.ReleaseComObject(m_vOMfCtrl);
+            if (m_vOMfCtrl != null) ComObjects.Release(m_vOMfCtrl);
             m_vOMfCtrl = null;
             m_vMfSvc = null;
             m_vQualProp = null;
 
             m_graph?.RemoveFilter(m_vRenderer);
-            if (m_vRenderer != null) Marshal.ReleaseComObject(m_vRenderer);
+            if (m_vRenderer != null) ComObjects.Release(m_vRenderer);
             m_vRenderer = null;
 
-            if (m_graph != null) Marshal.ReleaseComObject(m_graph);
+            if (m_graph != null) ComObjects.Release(m_graph);
             m_graph = null;
             m_media = null;
             m_seek = null;

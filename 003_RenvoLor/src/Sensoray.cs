@@ -696,7 +696,7 @@ namespace RenvoLor
             {
                 filter = null;
                 if (o != null)
-                    Marshal.ReleaseComObject(o);
+                    ComObjects.Release(o);
                 devicepath = null;
             }
             finally
@@ -725,7 +725,7 @@ namespace RenvoLor
             {
                 filter = null;
                 if (o != null)
-                    Marshal.ReleaseComObject(o);
+                    ComObjects.Release(o);
             }
             finally
             {                
@@ -755,7 +755,7 @@ namespace RenvoLor
             {
                 filter = null;
                 if (o != null)
-                    Marshal.ReleaseComObject(o);
+                    ComObjects.Release(o);
             }
             finally
             {
@@ -785,7 +785,7 @@ namespace RenvoLor
             {
                 filter = null;
                 if (o != null)
-                    Marshal.ReleaseComObject(o);
+                    ComObjects.Release(o);
                 devicepath = null;
             }
             finally
@@ -1087,7 +1087,7 @@ namespace RenvoLor
 
             dest = DsFindPin.ByDirection(m_vDecoder, PinDirection.Input, 0);
             m_vGraph.ConnectDirect(demuxOut, dest, ocapType);
-            Marshal.ReleaseComObject(demuxOut);
+            ComObjects.Release(demuxOut);
 
             src = DsFindPin.ByDirection(m_vDecoder, PinDirection.Output, 0);
             dest = DsFindPin.ByExactName(m_vRenderer, m_preview == Renderer.Evr ? "EVR Input0" : "VMR Input0");
@@ -1225,7 +1225,7 @@ namespace RenvoLor
 
             dest = DsFindPin.ByDirection(m_vDecoder, PinDirection.Input, 0);
             m_vGraph.ConnectDirect(demuxOut, dest, ocapType);
-            Marshal.ReleaseComObject(demuxOut);
+            ComObjects.Release(demuxOut);
 
             src = DsFindPin.ByDirection(m_vDecoder, PinDirection.Output, 0);
             dest = DsFindPin.ByExactName(m_vRenderer, m_preview == Renderer.Evr ? "EVR Input0" : "VMR Input0");
@@ -1376,13 +1376,13 @@ namespace RenvoLor
         {
             m_sGraph?.RemoveFilter(m_sCapture);
             if (m_sCapture != null)
-                Marshal.ReleaseComObject(m_sCapture);
+                ComObjects.Release(m_sCapture);
             m_sCapture = null;
             m_sProcess = null;
             m_s2253Cfg = null;
 
             if (m_sGraph != null)
-                Marshal.ReleaseComObject(m_sGraph);
+                ComObjects.Release(m_sGraph);
             m_sGraph = null;
             m_sEvent = null;
         }
@@ -1806,8 +1806,8 @@ namespace RenvoLor
                         }
                         finally
                         {
-                            Marshal.ReleaseComObject(sel);
-                            Marshal.ReleaseComObject(obj);
+                            ComObjects.Release(sel);
+                            ComObjects.Release(obj);
                         }
                     }
                 }
@@ -2657,31 +2657,31 @@ namespace RenvoLor
 
             m_rGraph?.RemoveFilter(m_rCrossbar);
             if (m_rCrossbar != null)
-                Marshal.ReleaseComObject(m_rCrossbar);
+                ComObjects.Release(m_rCrossbar);
             m_rCrossbar = null;
 
             m_rGraph?.RemoveFilter(m_rCapture);
             if (m_rCapture != null)
-                Marshal.ReleaseComObject(m_rCapture);
+                ComObjects.Release(m_rCapture);
             m_rCapture = null;
             m_rAnDec = null;
 
             m_rGraph?.RemoveFilter(m_rSample);
             if (m_rSample != null)
-                Marshal.ReleaseComObject(m_rSample);
+                ComObjects.Release(m_rSample);
             m_rSample = null;
             m_rISample = null;
             m_rGraph?.RemoveFilter(m_dump);
             if (m_dump != null)
-                Marshal.ReleaseComObject(m_dump);
+                ComObjects.Release(m_dump);
             m_dump = null;
             m_rGraph?.RemoveFilter(m_rNull);
             if (m_rNull != null)
-                Marshal.ReleaseComObject(m_rNull);
+                ComObjects.Release(m_rNull);
             m_rNull = null;
             
             if (m_rGraph != null)
-                Marshal.ReleaseComObject(m_rGraph);
+                ComObjects.Release(m_rGraph);
             m_rGraph = null;
             m_rFilt = null;
             m_rMedia = null;
@@ -2703,45 +2703,45 @@ namespace RenvoLor
 
             m_vGraph?.RemoveFilter(m_vCrossbar);
             if (m_vCrossbar != null)
-                Marshal.ReleaseComObject(m_vCrossbar);
+                ComObjects.Release(m_vCrossbar);
             m_vCrossbar = null;
 
             m_vGraph?.RemoveFilter(m_vCapture);
             if (m_vCapture != null)
-                Marshal.ReleaseComObject(m_vCapture);
+                ComObjects.Release(m_vCapture);
             m_vCapture = null;
             m_vAnDec = null;
 
             m_vGraph?.RemoveFilter(m_vSample);
             if (m_vSample != null)
-                Marshal.ReleaseComObject(m_vSample);
+                ComObjects.Release(m_vSample);
             m_vSample = null;
             m_vISample = null;
             m_vGraph?.RemoveFilter(m_vTee);
             if(m_vTee != null)
-                Marshal.ReleaseComObject(m_vTee);
+                ComObjects.Release(m_vTee);
             m_vTee = null;
             m_vGraph?.RemoveFilter(m_dump);
             if (m_dump != null)
-                Marshal.ReleaseComObject(m_dump);
+                ComObjects.Release(m_dump);
             m_dump = null;
             
             m_vGraph?.RemoveFilter(m_vTsoutput);
             if (m_vTsoutput != null)
-                Marshal.ReleaseComObject(m_vTsoutput);
+                ComObjects.Release(m_vTsoutput);
             m_vTsoutput = null;
             m_vGraph?.RemoveFilter(m_vDemux);
             if (m_vDemux != null)
-                Marshal.ReleaseComObject(m_vDemux);
+                ComObjects.Release(m_vDemux);
             m_vDemux = null;
             
             m_vGraph?.RemoveFilter(m_vDecoder);
             if (m_vDecoder != null)
-                Marshal.ReleaseComObject(m_vDecoder);
+                ComObjects.Release(m_vDecoder);
             m_vDecoder = null;
             m_vGraph?.RemoveFilter(m_vColorconv);
             if (m_vColorconv != null)
-                Marshal.ReleaseComObject(m_vColorconv);
+                ComObjects.Release(m_vColorconv);
             m_vColorconv = null;
             
             m_vV7Deint = null;
@@ -2752,21 +2752,21 @@ namespace RenvoLor
             m_vV9Filt = null;
             m_vMfDeint = null;
             if (m_vOMfDeint != null)
-                Marshal.ReleaseComObject(m_vOMfDeint);
+                ComObjects.Release(m_vOMfDeint);
             m_vOMfDeint = null;
             m_vMfCtrl = null;
             if (m_vOMfCtrl != null)
-                Marshal.ReleaseComObject(m_vOMfCtrl);
+                ComObjects.Release(m_vOMfCtrl);
             m_vOMfCtrl = null;
             m_vMfSvc = null;
             m_vQualProp = null;
             m_vGraph?.RemoveFilter(m_vRenderer);
             if (m_vRenderer != null)
-                Marshal.ReleaseComObject(m_vRenderer);
+                ComObjects.Release(m_vRenderer);
             m_vRenderer = null;
             
             if (m_vGraph != null)
-                Marshal.ReleaseComObject(m_vGraph);
+                ComObjects.Release(m_vGraph);
             m_vGraph = null;
             m_vFilt = null;
             m_vMedia = null;
@@ -3488,17 +3488,17 @@ namespace RenvoLor
 
             m_aGraph?.RemoveFilter(m_aCapture);
             if (m_aCapture != null)
-                Marshal.ReleaseComObject(m_aCapture);
+                ComObjects.Release(m_aCapture);
             m_aCapture = null;
 
             m_aGraph?.RemoveFilter(m_aSample);
             if (m_aSample != null)
-                Marshal.ReleaseComObject(m_aSample);
+                ComObjects.Release(m_aSample);
             m_aSample = null;
             m_aISample = null;
 
             if (m_aGraph != null)
-                Marshal.ReleaseComObject(m_aGraph);
+                ComObjects.Release(m_aGraph);
             m_aGraph = null;
             m_aBasic = null;
 
