@@ -49,6 +49,11 @@ public sealed class Session
         }
         catch (IOException) { }
         catch (SocketException) { }
+        catch (Exception e)
+        {
+            // A request that this stand-in cannot read ends only its own connection.
+            Console.Error.WriteLine("SqlServerStandIn: " + e.Message);
+        }
     }
 
     private void Reply(Action<TdsWriter> body)
