@@ -88,7 +88,7 @@ Public Class CustomScheduleEditor
     'Metodi "principali" dell'editor: calcolo tabelle
     Public Sub InitOutputSchedule(tabledepth As String, tablebt As String)
         'All'avvio del programma, tenta un primo calcolo della tabella in base ai parametri di default, onde eviare crash per deferenziazione di oggetti Nothing o mancanza di dati
-        If decotablemanager.Family < TableFamily.RecTrimix AndAlso divingtabledata.Depthlist.Count > 0 AndAlso divingtabledata.Depthlist.Contains(tabledepth) Then
+        If decotablemanager.Family < TableFamily.None AndAlso divingtabledata.Depthlist.Count > 0 AndAlso divingtabledata.Depthlist.Contains(tabledepth) Then
             _customdepthindex = divingtabledata.Depthlist.IndexOf(tabledepth)
             NotifyPropertyChanged("CustomDepthIndex")
 
@@ -143,7 +143,7 @@ Public Class CustomScheduleEditor
     Public Sub UpdateOutputSchedule_FromDepth() 'Core algorithm of this program. Updates output from input.
         ' Families ordered at or after RecTrimix skip the table lookup, and the schedule is reset
         ' instead.
-        If decotablemanager.Family < TableFamily.RecTrimix Then
+        If decotablemanager.Family < TableFamily.None Then
             ' An out-of-range index is set to 0 through the field, so the property setter and its
             ' recompute do not run again.
             If CustomDepthIndex < 0 Or CustomDepthIndex > (TableValue_Depths.Count - 1) Then
@@ -176,7 +176,7 @@ Public Class CustomScheduleEditor
     ''' on this and does not raise the event itself.
     ''' </summary>
     Friend Sub UpdateOutputSchedule_FromBottomTime() 'Tentativo per fix caricamenti duplicati (roba strana). 1652 - 1685
-        If (decotablemanager.Family < TableFamily.RecTrimix) Then
+        If (decotablemanager.Family < TableFamily.None) Then
             If (CustomBottomTimeIndex < 0) Or (CustomBottomTimeIndex > (TableValue_BottomTimes.Count - 1)) Then
                 _custombottomtimeindex = 0
                 NotifyPropertyChanged("CustomBottomTimeIndex")

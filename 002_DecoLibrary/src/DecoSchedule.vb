@@ -340,7 +340,7 @@ Public Class DecoSchedule
     ''' This is set only by LoadFromXmlNode, so it is False for a schedule built with the empty
     ''' constructor.
     ''' </summary>
-    Friend ReadOnly Property XmlLoadingFailed As Boolean
+    Friend ReadOnly Property XmlLoadingFailed As Boolean Implements DataStorageLibrary.IXmlObject.XmlLoadingFailed
 
     Public Function CreateXmlNode(xmlDoc As XmlDocument, nodename As String) As XmlElement Implements DataStorageLibrary.IXmlObject.CreateXmlNode
         Dim pnode As XmlElement = xmlDoc.CreateElement(nodename)

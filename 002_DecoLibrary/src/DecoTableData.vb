@@ -78,9 +78,17 @@ Friend Class DecoTableData
         Catch ex As Exception
             ' On failure the tables stay Nothing. Depthlist then returns an empty list and the
             ' lookups return empty or NaN results.
-            MessageBox.Show("Unable to load DecoTable from DecoLibrary.DecoTable")
+            ShowLoadError("Unable to load DecoTable from DecoLibrary.DecoTable")
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' The WPF message of a failed table load, in a method of its own so that the constructors
+    ''' that catch the failure also compile where WPF is absent (Mono): there the call throws.
+    ''' </summary>
+    Friend Shared Sub ShowLoadError(message As String)
+        MessageBox.Show(message)
     End Sub
 
 #End Region
@@ -677,7 +685,7 @@ Friend Class DecoTableData_DCIEMRepetitive
                 Me.groups.Add(CType(row.Item("Group"), String))
             Next
         Catch ex As Exception
-            MessageBox.Show("Unable to load RepetitiveTable from DecoLibrary.RepetitiveTable_Factor")
+            DecoTableData.ShowLoadError("Unable to load RepetitiveTable from DecoLibrary.RepetitiveTable_Factor")
         End Try
 
     End Sub

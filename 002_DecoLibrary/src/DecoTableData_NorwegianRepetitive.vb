@@ -21,7 +21,7 @@ Friend Class DecoTableData_NorwegianRepetitive
                 groups.Add(row("Group"))
             Next
         Catch ex As Exception
-            System.Windows.MessageBox.Show("Unable to load RepetitiveTable from DecoLibrary.RepetitiveTable_Penality")
+            DecoTableData.ShowLoadError("Unable to load RepetitiveTable from DecoLibrary.RepetitiveTable_Penality")
         End Try
     End Sub
 

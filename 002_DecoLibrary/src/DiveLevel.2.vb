@@ -5,10 +5,10 @@ Public Class DiveLevel
     Public ReadOnly Property EquivalentAirDepth As Double = 0
     Public ReadOnly Property PartialPressureOxygen As Double = 0
     Public ReadOnly Property DescentTime As Double = 0
-    Dim _worktime As Double = 0
-    Dim _movetonexttime As Double = 0
-    Dim _warning As Boolean = False
-    Dim _warningmessage As String = String.Empty
+    Friend _worktime As Double = 0
+    Friend _movetonexttime As Double = 0
+    Friend _warning As Boolean = False
+    Friend _warningmessage As String = String.Empty
 
     Public ReadOnly Property WorkTime As Double
         Get

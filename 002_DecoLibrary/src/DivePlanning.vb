@@ -67,9 +67,9 @@ Public Class DivePlanning
             End If
         End If
 
-        ScheduleEditor.ApplySettings(template.ScheduleEditor, lastdive, startime, riskfactors)
+        ScheduleEditor.ApplyNewInputs(template.ScheduleEditor, lastdive, startime, riskfactors)
 
-        Me.CustomEditor.CopyIndicesFrom(template.CustomEditor)
+        Me.CustomEditor.ApplyNewInputs(template.CustomEditor)
         _customisselected = template.CustomIsSelected
         AddHandler Me.CustomEditor.ScheduleComputed, AddressOf Me.UpdateOutputsFromCustom
 
@@ -125,12 +125,12 @@ Public Class DivePlanning
         NotifyPropertyChanged(StringResources.GetString288())
         NotifyPropertyChanged(StringResources.GetString287())
 
-        ScheduleEditor.ApplySettings(template.ScheduleEditor, lastdive, starttime, riskfactors)
-        Me.CustomEditor.CopyIndicesFrom(template.CustomEditor)
+        ScheduleEditor.ApplyNewInputs(template.ScheduleEditor, lastdive, starttime, riskfactors)
+        Me.CustomEditor.ApplyNewInputs(template.CustomEditor)
         _customisselected = template.CustomIsSelected
     End Sub
 
-    Public ReadOnly Property XmlLoadingFailed As Boolean
+    Public ReadOnly Property XmlLoadingFailed As Boolean Implements IXmlObject.XmlLoadingFailed
         Get
             Return _xmlloadingfailed
         End Get

@@ -67,7 +67,7 @@ Public MustInherit Class DiveStep
     ''' Set by LoadFromXmlNode. It is true for a missing node, a missing or empty name, or a NaN
     ''' depth or time.
     ''' </summary>
-    Friend ReadOnly Property XmlLoadingFailed As Boolean
+    Friend ReadOnly Property XmlLoadingFailed As Boolean Implements IXmlObject.XmlLoadingFailed
 
     ''' <summary>
     ''' Writes Name, Depth, Time, Reached and Left as child elements. Loading reads them back by

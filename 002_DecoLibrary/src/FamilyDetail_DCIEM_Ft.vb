@@ -106,7 +106,7 @@ Public Class FamilyDetail_DCIEM_Ft
 		End Get
 	End Property
 
-	Friend ReadOnly Property AlternateFamilyTables() As List(Of String)
+	Friend ReadOnly Property AlternateFamilyTables() As List(Of String) Implements IFamilyDetail.FamilyTableFiles
 		' Return list of Table Category Labels in order
 		Get
 			' One label per key at the same index. These are the even resources 0 to 8, where the

@@ -119,7 +119,7 @@ Public Class FamilyDetail_DCIEM_M
     ''' Friend and not part of IFamilyDetail, so it is reachable only through this concrete type
     ''' inside the assembly.
     ''' </summary>
-    Friend ReadOnly Property AlternateFamilyTables() As List(Of String)
+    Friend ReadOnly Property AlternateFamilyTables() As List(Of String) Implements IFamilyDetail.FamilyTableFiles
         ' Return list of Table Category Labels in order
         Get
             ' Five labels, one per key above at the same index, so both lists must keep the same

@@ -101,7 +101,7 @@ Public Class FamilyDetail_Norwegian
 		End Get
 	End Property
 
-	Friend ReadOnly Property AlternateFamilyTables() As List(Of String)
+	Friend ReadOnly Property AlternateFamilyTables() As List(Of String) Implements IFamilyDetail.FamilyTableFiles
 		' Return list of Table Category Labels in order
 		Get
 			' Has only two distinct labels, each used twice: the first and third keys share one

@@ -2,6 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Windows.Controls
 Imports System.Xml
 Imports DataStorageLibrary
+Imports App.Resources
 Imports DecoLibrary.DecoTableData_DCIEM
 
 Partial Public Class MultiLevel
@@ -28,6 +29,25 @@ Partial Public Class MultiLevel
     Private inferiortabledepthvalue As Double
 
     Private inferiortablebtvalue As Double
+
+    Private _targettime As Double
+    Private _PreviousError As Boolean
+    Private _PreviousDeco As Boolean
+    Private _TableDepth As String
+    Private _TableDepthVal As Double
+    Private _Penality As Double
+    Private _NoDLimit As Double = Double.NaN
+    Private _NGroupLimit As Double = Double.NaN
+    Private _TableBottomTime As String
+    Private _TableBottomTimeVal As Double
+    Private _RequiresDecompression As Boolean
+    Private _DepthError As Boolean = False
+
+    Private Shared ReadOnly ruleerror1 As String = StringResources.GetString335()
+    Private Shared ReadOnly ruleerror2 As String = StringResources.GetString336()
+    Private Shared ReadOnly ruleerror3 As String = StringResources.GetString337()
+    Private Shared ReadOnly ruleerror4 As String = StringResources.GetString338()
+    Private Shared ReadOnly ruleerror5 As String = StringResources.GetString340()
 
     ''' <summary>
     ''' MultiLevel Target Time

@@ -108,9 +108,9 @@ Public Class PlanningTemplate
         End If
 
         ' A template gets Date.MinValue as its start time, not the source's time.
-        ScheduleEditor.ApplySettings(source.ScheduleEditor, lastdive, Date.MinValue, diverriskfactors)
+        ScheduleEditor.ApplyNewInputs(source.ScheduleEditor, lastdive, Date.MinValue, diverriskfactors)
 
-        Me.CustomEditor.CopyIndicesFrom(source.CustomEditor)
+        Me.CustomEditor.ApplyNewInputs(source.CustomEditor)
         _customisselected = source.CustomIsSelected
         AddHandler Me.CustomEditor.ScheduleComputed, AddressOf Me.UpdateOutputsFromCustom
 
@@ -160,9 +160,9 @@ Public Class PlanningTemplate
             End If
         End If
 
-        ScheduleEditor.ApplySettings(_parentdive.ScheduleEditor, _parentdive._lastdive, _parentdive.DiveStartedTime, _parentdive._riskfactors)
+        ScheduleEditor.ApplyNewInputs(_parentdive.ScheduleEditor, _parentdive._lastdive, _parentdive.DiveStartedTime, _parentdive._riskfactors)
         If _parentdive.Planning IsNot Nothing Then
-            Me.CustomEditor.CopyIndicesFrom(_parentdive.Planning.CustomEditor)
+            Me.CustomEditor.ApplyNewInputs(_parentdive.Planning.CustomEditor)
             _customisselected = _parentdive.Planning.CustomIsSelected
         Else
             _customisselected = False
@@ -191,7 +191,7 @@ Public Class PlanningTemplate
         Me.DecoTableManager.AddHandler_OnSelectionChanged(AddressOf ApplyTableChanges)
     End Sub
 
-    Public ReadOnly Property XmlLoadingFailed As Boolean
+    Public ReadOnly Property XmlLoadingFailed As Boolean Implements IXmlObject.XmlLoadingFailed
         Get
             Return _xmlloadingfailed
         End Get

@@ -1378,11 +1378,11 @@ Public Class ScheduleEditor
         node = element
 
         element = node
-        _includesafetystop = XmlUtilities.LoadElement_Integer(element, "IncludeSafetyStop", 0)
+        _includesafetystop = XmlUtilities.LoadElement_Boolean(element, "IncludeSafetyStop", False)
         node = element
 
         element = node
-        _addsurfacestop = XmlUtilities.LoadElement_Integer(element, "AddSurfaceStop", 0)
+        _addsurfacestop = XmlUtilities.LoadElement_Boolean(element, "AddSurfaceStop", False)
         node = element
 
 

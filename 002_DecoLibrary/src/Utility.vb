@@ -34,7 +34,7 @@ Public Class DecoConversionUtilities
 
     Public Shared Function GetPartialPressureOxygen(ByVal depth As Double, ByVal oxygenlevel As Double, ByVal unit As DepthUnit) As Double
 
-        Dim bartodepthconverter = BarToDepthConverter(unit)
+        Dim bartodepthconverter = DecoConversionUtilities.BarToDepthConverter(unit)
 
         ' Depth is turned into gauge bar, and 1 is added for the surface atmosphere.
         ' oxygenlevel is a percent, not a fraction. At a depth of one converter unit with 21
@@ -45,7 +45,7 @@ Public Class DecoConversionUtilities
 
     Public Shared Function GetEquivalentAirDepth(ByVal depth As Double, ByVal oxygenlevel As Double, ByVal unit As DepthUnit) As Double
 
-        Dim bartodepthconverter = BarToDepthConverter(unit)
+        Dim bartodepthconverter = DecoConversionUtilities.BarToDepthConverter(unit)
 
         ' Oxygen percent is weighed against 79, the nitrogen percent of air. At 21 percent the
         ' factor is 79/79, so air's equivalent depth equals its real depth. At 32 percent it
@@ -97,7 +97,7 @@ End Class
 
 Public Class DecoStringUtilities
 
-    Friend Shared Function ParseInvariantDouble(ByVal value As String) As Double
+    Friend Shared Function StringToDouble(ByVal value As String) As Double
 
         Dim result As Double
 
