@@ -10,7 +10,7 @@ sqlout=$(mktemp)
 dotnet stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll >"$sqlout" 2>&1 &
 sqlpid=$!
 trap 'kill $sqlpid 2>/dev/null; rm -f "$sqlout"' EXIT
-for _ in $(seq 100); do grep -q '^listening on' "$sqlout" && break; sleep 0.1; done
+for _ in $(seq 300); do grep -q '^listening on' "$sqlout" && break; sleep 0.1; done
 export SQLSERVER_STANDIN_PORT=$(sed -n 's/^listening on 127.0.0.1://p' "$sqlout")
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
