@@ -223,7 +223,7 @@ namespace RenvoLor {
                 retry++;
             } while ((errc == SourceLoadFailed) && (retry < 3));
 
-            if (retry >= 3) {
+            if (errc < 0) {
                 return false;
             }
 
@@ -494,7 +494,7 @@ namespace RenvoLor {
                     m_vMfCtrl.GetVideoPosition(nr, dr);
 
                     DsRect sr;
-                    sr = dr;
+                    sr = new DsRect();
                     sr.left = 0; sr.top = 0; sr.right = 0; sr.bottom = 0;
                     m_vMfCtrl.SetVideoPosition(nr, sr);
 
@@ -669,6 +669,8 @@ namespace RenvoLor {
         {
             var errc = (int)ErrorType.Unspecified;
 
+            if (m_vISample == null)
+                return (int)ErrorType.NotRunning;
             if (cb != null) {
                 m_vCallback = new SampleGrabberCB();
                 m_vCallback.sampleEvent += cb;

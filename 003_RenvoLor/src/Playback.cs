@@ -395,7 +395,7 @@ namespace RenvoLor
                     MFVideoNormalizedRect normRect = new MFVideoNormalizedRect();
                     DsRect originalRect = new DsRect();
                     m_vMfCtrl.GetVideoPosition(normRect, originalRect);
-                    DsRect rectTmp = originalRect;
+                    DsRect rectTmp = new DsRect();
                     rectTmp.left = 0;
                     rectTmp.top = 0;
                     rectTmp.right = 0;
@@ -456,8 +456,8 @@ namespace RenvoLor
                 return -3;
             m_file = file;
             int hr = -1;
-            if (m_file.EndsWith(".mp4") || m_file.EndsWith(".mov") || m_file.EndsWith(".m4v")) hr = BuildDecodeGraph(Container.MP4);
-            else if (m_file.EndsWith(".ts") || m_file.EndsWith(".mts") || m_file.EndsWith(".m2ts")) hr = BuildDecodeGraph(Container.MPEGTS);
+            if (m_file.EndsWith(".mp4", StringComparison.OrdinalIgnoreCase) || m_file.EndsWith(".mov", StringComparison.OrdinalIgnoreCase) || m_file.EndsWith(".m4v", StringComparison.OrdinalIgnoreCase)) hr = BuildDecodeGraph(Container.MP4);
+            else if (m_file.EndsWith(".ts", StringComparison.OrdinalIgnoreCase) || m_file.EndsWith(".mts", StringComparison.OrdinalIgnoreCase) || m_file.EndsWith(".m2ts", StringComparison.OrdinalIgnoreCase)) hr = BuildDecodeGraph(Container.MPEGTS);
             return hr;
         }
 

@@ -527,7 +527,7 @@ namespace RenvoLor
         private Decoder m_accel = Decoder.Microsoft;
         private InterlaceMode m_interl = InterlaceMode.Interpolate;
         private object m_lockI2C = new object();
-        private string m_file = null;
+        private string m_file = "";
         private bool m_videoRunning = false;
         private bool m_audioRunning = false;
         private bool m_recordRunning = false;
@@ -2071,7 +2071,7 @@ namespace RenvoLor
                     MFVideoNormalizedRect rects = new MFVideoNormalizedRect();
                     DsRect rect = new DsRect();
                     m_vMfCtrl.GetVideoPosition(rects, rect);
-                    DsRect nrect = rect;
+                    DsRect nrect = new DsRect();
                     nrect.left = 0;
                     nrect.top = 0;
                     nrect.right = m_previewRunning ? m_vWidth : m_rWidth;

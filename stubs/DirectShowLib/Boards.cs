@@ -74,6 +74,14 @@ namespace DirectShowLib
             return new ConfigProxy(filter).GetTransparentProxy();
         }
 
+        /// <summary>The filter behind a configurable 2253 filter's proxy.</summary>
+        internal static StandInFilter Unwrap(object o)
+        {
+            if (o != null && RemotingServices.IsTransparentProxy(o) && RemotingServices.GetRealProxy(o) is ConfigProxy proxy)
+                return proxy.Filter;
+            return o as StandInFilter;
+        }
+
         /// <summary>
         /// Hands calls of the filter's own interfaces to the filter, and answers the 2253's private
         /// configuration interface (SetParam, GetParam, SetBitrate, ...) by method name.
@@ -82,7 +90,9 @@ namespace DirectShowLib
         {
             private readonly StandInCaptureFilter m_filter;
 
-            internal ConfigProxy(StandInCaptureFilter filter) : base(typeof(StandInCaptureFilter)) { m_filter = filter; }
+            internal ConfigProxy(StandInCaptureFilter filter) : base(typeof(IBaseFilter)) { m_filter = filter; }
+
+            internal StandInCaptureFilter Filter => m_filter;
 
             public string TypeName { get; set; } = typeof(StandInCaptureFilter).FullName;
 
@@ -94,7 +104,7 @@ namespace DirectShowLib
             public override IMessage Invoke(IMessage msg)
             {
                 var call = (IMethodCallMessage)msg;
-                if (call.MethodBase.DeclaringType.IsInstanceOfType(m_filter) || call.MethodBase.DeclaringType.IsAssignableFrom(typeof(StandInCaptureFilter)))
+                if (call.MethodBase.DeclaringType.IsAssignableFrom(typeof(StandInCaptureFilter)))
                     return RemotingServices.ExecuteMessage(m_filter, call);
                 object[] args = call.Args;
                 int hr = Configure(call.MethodName, args);

@@ -159,18 +159,18 @@ namespace DirectShowLib
     {
         public static IPin ByDirection(IBaseFilter vSource, PinDirection vDir, int iIndex)
         {
-            return (vSource as StandInFilter)?.GetPins().Where(p => p.Direction == vDir).ElementAtOrDefault(iIndex);
+            return Sensoray2253Board.Unwrap(vSource)?.GetPins().Where(p => p.Direction == vDir).ElementAtOrDefault(iIndex);
         }
 
         /// <summary>The first pin whose name starts with the given name.</summary>
         public static IPin ByName(IBaseFilter vSource, string vPinName)
         {
-            return (vSource as StandInFilter)?.GetPins().FirstOrDefault(p => p.Name.StartsWith(vPinName, StringComparison.Ordinal));
+            return Sensoray2253Board.Unwrap(vSource)?.GetPins().FirstOrDefault(p => p.Name.StartsWith(vPinName, StringComparison.Ordinal));
         }
 
         public static IPin ByExactName(IBaseFilter vSource, string vPinName)
         {
-            return (vSource as StandInFilter)?.GetPins().FirstOrDefault(p => p.Name == vPinName);
+            return Sensoray2253Board.Unwrap(vSource)?.GetPins().FirstOrDefault(p => p.Name == vPinName);
         }
     }
 
@@ -268,7 +268,11 @@ namespace DirectShowLib
 
         internal override int LossCount() { return m_board.LossCount; }
 
-        internal override void Start(long streamTime) { m_due = streamTime; }
+        internal override int Start(long streamTime)
+        {
+            m_due = streamTime;
+            return Hr.Ok;
+        }
 
         internal override void Produce(long streamTime)
         {
@@ -366,11 +370,12 @@ namespace DirectShowLib
             return ppvObject != null ? Hr.Ok : unchecked((int)0x80004002);
         }
 
-        internal override void Start(long streamTime)
+        internal override int Start(long streamTime)
         {
             m_due.Clear();
             foreach (var pin in GetPins().Where(p => p.Direction == PinDirection.Output))
                 m_due[pin] = streamTime;
+            return Hr.Ok;
         }
 
         internal override void Produce(long streamTime)

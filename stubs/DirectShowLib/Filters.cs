@@ -262,7 +262,7 @@ namespace DirectShowLib
         /// <summary>Sources produce the samples that are due by the graph's stream time.</summary>
         internal virtual void Produce(long streamTime) { }
 
-        internal virtual void Start(long streamTime) { }
+        internal virtual int Start(long streamTime) { return Hr.Ok; }
 
         internal virtual void Halt() { }
 
@@ -354,10 +354,14 @@ namespace DirectShowLib
             return Hr.Ok;
         }
 
-        internal override void Start(long streamTime)
+        /// <summary>A dump filter without a file name cannot run.</summary>
+        internal override int Start(long streamTime)
         {
-            if (m_file != null && m_stream == null)
+            if (m_file == null)
+                return Hr.Fail;
+            if (m_stream == null)
                 m_stream = new FileStream(m_file, FileMode.Create, FileAccess.Write, FileShare.Read);
+            return Hr.Ok;
         }
 
         internal override void Receive(StandInPin input, byte[] data, long time)

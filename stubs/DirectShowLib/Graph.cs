@@ -34,7 +34,7 @@ namespace DirectShowLib
 
         public int AddFilter(IBaseFilter pFilter, string pName)
         {
-            var f = pFilter as StandInFilter;
+            var f = Sensoray2253Board.Unwrap(pFilter);
             if (f == null)
                 return pFilter == null ? Hr.Pointer : Hr.InvalidArg;
             lock (m_lock)
@@ -51,7 +51,7 @@ namespace DirectShowLib
 
         public int RemoveFilter(IBaseFilter pFilter)
         {
-            var f = pFilter as StandInFilter;
+            var f = Sensoray2253Board.Unwrap(pFilter);
             if (f == null)
                 return Hr.Pointer;
             lock (m_lock)
@@ -115,7 +115,11 @@ namespace DirectShowLib
                 if (m_state == FilterState.Running)
                     return Hr.Ok;
                 if (m_state == FilterState.Stopped)
-                    StartFilters();
+                {
+                    int hr = StartFilters();
+                    if (hr < 0)
+                        return hr;
+                }
                 m_state = FilterState.Running;
                 m_streamClock.Start();
                 StartPump();
@@ -128,7 +132,11 @@ namespace DirectShowLib
             lock (m_lock)
             {
                 if (m_state == FilterState.Stopped)
-                    StartFilters();
+                {
+                    int hr = StartFilters();
+                    if (hr < 0)
+                        return hr;
+                }
                 m_state = FilterState.Paused;
                 m_streamClock.Stop();
                 StartPump();
@@ -164,11 +172,23 @@ namespace DirectShowLib
             return Hr.Ok;
         }
 
-        private void StartFilters()
+        /// <summary>Readies every filter to stream; where one cannot, those readied are halted again.</summary>
+        private int StartFilters()
         {
             long now = m_streamClock.Elapsed.Ticks;
+            var started = new List<StandInFilter>();
             foreach (var f in m_filters.ToList())
-                f.Start(now);
+            {
+                int hr = f.Start(now);
+                if (hr < 0)
+                {
+                    foreach (var s in started)
+                        s.Halt();
+                    return hr;
+                }
+                started.Add(f);
+            }
+            return Hr.Ok;
         }
 
         private void StartPump()

@@ -24,10 +24,11 @@ namespace DirectShowLib
 
         protected StandInVideoRenderer(string pinName) { AddPin(pinName, PinDirection.Input); }
 
-        internal override void Start(long streamTime)
+        internal override int Start(long streamTime)
         {
             m_frames = 0;
             m_clock.Restart();
+            return Hr.Ok;
         }
 
         internal override void Halt() { m_clock.Stop(); }

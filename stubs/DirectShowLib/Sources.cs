@@ -48,12 +48,13 @@ namespace DirectShowLib
             m_ended = false;
         }
 
-        internal override void Start(long streamTime)
+        internal override int Start(long streamTime)
         {
             m_due = streamTime;
             m_ended = false;
             if (m_file != null && m_stream == null)
                 m_stream = new FileStream(m_file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
+            return Hr.Ok;
         }
 
         internal override void Produce(long streamTime)
@@ -144,9 +145,10 @@ namespace DirectShowLib
 
         internal override int LossCount() { return m_camera?.LossCount ?? 0; }
 
-        internal override void Start(long streamTime)
+        internal override int Start(long streamTime)
         {
             m_videoDue = m_audioDue = streamTime;
+            return Hr.Ok;
         }
 
         internal override void Produce(long streamTime)
