@@ -64,12 +64,12 @@ Public Class Hardware
 
         For Each item In SerialPorts
             ' Case-sensitive substring match on the hardware ID.
-            If item.HardwareId.Contains("PID_0403+VID_6001") Then
+            If item.HardwareId.Contains("VID_0403+PID_6001") Then
                 Dim _SerialHub As New SerialHub
                 ' A port that fails to open or list sensors is skipped instead of ending the scan.
                 Try
                     _SerialHub.Open(item.ComPort)
-                    _SerialHub.ListSensors()
+                    _SerialHub.ListSensors().Wait()
                     _SerialHubs.Add(_SerialHub)
                 Catch ex As Exception
 

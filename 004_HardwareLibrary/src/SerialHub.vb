@@ -29,26 +29,29 @@ Partial Public Class SerialHub
     Private _Slaves As New List(Of Slave)
 
     ''' <summary>
-    ''' These back the Overloads properties below, which hide the base SerialPort members.
-    ''' DefaultValue only informs designers; it does not set the field.
+    ''' The Overloads properties below hide the base SerialPort members and pass through to them.
+    ''' DefaultValue only informs designers, so New sets those values on the port.
     ''' </summary>
-    Private _DtrEnable As Boolean
-    Private _RtsEnable As Boolean
-    Private _ReadTimeout As Integer
-    Private _WriteTimeout As Integer
-
     Public Sub New()
-
+        DtrEnable = True
+        RtsEnable = True
+        ReadTimeout = 50
+        WriteTimeout = 50
     End Sub
 
     ''' <summary>
-    ''' Reading sends "E" and consumes all pending input, so every read is a port exchange rather
-    ''' than a stored flag.
+    ''' Reading discards pending input, sends "E" and waits up to ReadTimeout for it to come back,
+    ''' so every read is a port exchange rather than a stored flag.
     ''' </summary>
     Public Overloads Property Echo As Boolean
         Get
+            ReadPending()
             Write("E")
-            Return ReadExisting() = "E"
+            Try
+                Return ReadByte() = AscW("E"c)
+            Catch ex As TimeoutException
+                Return False
+            End Try
         End Get
         Set(value As Boolean)
             Write("ATE" + IIf(value, "1", "0"))
@@ -69,37 +72,37 @@ Partial Public Class SerialHub
     <DefaultValue(True)>
     Public Overloads Property DtrEnable As Boolean
         Get
-            Return _DtrEnable
+            Return MyBase.DtrEnable
         End Get
         Set(value As Boolean)
-            _DtrEnable = value
+            MyBase.DtrEnable = value
         End Set
     End Property
     <DefaultValue(True)>
     Public Overloads Property RtsEnable As Boolean
         Get
-            Return _RtsEnable
+            Return MyBase.RtsEnable
         End Get
         Set(value As Boolean)
-            _RtsEnable = value
+            MyBase.RtsEnable = value
         End Set
     End Property
     <DefaultValue(50)>
     Public Overloads Property ReadTimeout As Integer
         Get
-            Return _ReadTimeout
+            Return MyBase.ReadTimeout
         End Get
         Set(value As Integer)
-            _ReadTimeout = value
+            MyBase.ReadTimeout = value
         End Set
     End Property
     <DefaultValue(50)>
     Public Overloads Property WriteTimeout As Integer
         Get
-            Return _WriteTimeout
+            Return MyBase.WriteTimeout
         End Get
         Set(value As Integer)
-            _WriteTimeout = value
+            MyBase.WriteTimeout = value
         End Set
     End Property
 
@@ -134,6 +137,14 @@ Partial Public Class SerialHub
         Return {CByte((initial >> 8) And &HFF), CByte(initial And &HFF)}
     End Function
 
+    ''' <summary>
+    ''' Pending input, or "" when there is none: on an empty buffer Mono's ReadExisting waits
+    ''' ReadTimeout and throws.
+    ''' </summary>
+    Private Function ReadPending() As String
+        Return If(BytesToRead = 0, "", ReadExisting())
+    End Function
+
     Private Function Modbus_SendReceive(buffer() As Byte, count As Integer) As Byte()
         Dim echoCount As Integer = 0
         ' The upper bound grows by two to make room for the CRC. The caller's array is left
@@ -147,15 +158,17 @@ Partial Public Class SerialHub
 
         SyncLock Me
             ' Discards leftover input so the reply is not mixed with stale bytes.
-            ReadExisting()
+            ReadPending()
             Write(buffer, 0, buffer.Length)
         End SyncLock
-        ' Reads exactly count + echoCount + 5 bytes, and each ReadByte blocks until data arrives
-        ' or times out. For example, count 6 without echo reads 11 bytes.
-        ReDim buffer(0 To count + echoCount + 4)
+        ' Reads count + echoCount + 4 bytes (address, function code, count data bytes, CRC), and
+        ' each ReadByte blocks until data arrives or times out. For example, count 6 without echo
+        ' reads 10 bytes. An exception reply ends after its five bytes.
+        ReDim buffer(0 To count + echoCount + 3)
         SyncLock Me
             For i As Integer = 0 To buffer.Length - 1
                 buffer(i) = CByte(ReadByte())
+                If i = echoCount + 4 AndAlso buffer(echoCount + 1) > &H7F Then ReDim Preserve buffer(i) : Exit For
             Next
         End SyncLock
 
@@ -175,7 +188,7 @@ Partial Public Class SerialHub
         End If
 
         ' Skips the address and function code bytes.
-        Return buffer.Skip(echoCount + 2).Take(count - 4).ToArray()
+        Return buffer.Skip(echoCount + 2).Take(count).ToArray()
     End Function
     Private Function SatSystems_SendReceive(msg As String) As String
         ' Each character becomes one byte. A character above 255 makes CByte throw
@@ -186,7 +199,7 @@ Partial Public Class SerialHub
         Next
 
         SyncLock Me
-            ReadExisting()
+            ReadPending()
         End SyncLock
         ' The initial value is 0 here, unlike &HFFFF on the Modbus path.
         Dim crc() As Byte = Crc16(buffer, 0, buffer.Length)
@@ -211,13 +224,13 @@ Partial Public Class SerialHub
         ' Leaves out the last five bytes: four checksum characters and the carriage return.
         crc = Crc16(buffer, 0, buffer.Length - 5)
         Dim newIndex As Integer = buffer.Length - 5
-        If CStr(Hex$(crc(0))) <> CStr(ChrW(CByte(buffer(newIndex) + buffer(newIndex)))) OrElse CStr(Hex$(crc(1))) <> CStr(ChrW(CByte(buffer(newIndex) + buffer(newIndex)))) Then
+        If crc(0).ToString("X2") <> Encoding.GetString(buffer, newIndex, 2) OrElse crc(1).ToString("X2") <> Encoding.GetString(buffer, newIndex + 2, 2) Then
             Throw New ValidationException()
         End If
         ' Only replies starting with "!" yield text. Any other reply returns Nothing, which
         ' ListSensors treats as no device.
         If buffer(0) = AscW("!"c) Then
-            Return Encoding.GetString(buffer.Skip(7).Take(newIndex - 4).ToArray())
+            Return Encoding.GetString(buffer.Skip(7).Take(newIndex - 7).ToArray())
         Else
             Return Nothing
         End If

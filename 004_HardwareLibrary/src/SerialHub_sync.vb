@@ -66,8 +66,10 @@ Partial Public Class SerialHub
             End Try
         Next
 
-        ' Analox is probed only when no addressed device answered.
+        ' Analox is probed only when no addressed device answered. The probes have consumed its
+        ' broadcasts, so this waits about one broadcast period for a fresh line.
         If Slaves.Count = 0 Then
+            Threading.Thread.Sleep(1200)
             If Not Analox_GetReadings().IsEmpty Then
                 If (HubType And SerialHubType.AnaloxGasSensor) = 0 Then
                     ' Assigns rather than adds, replacing any bits already set.
