@@ -165,7 +165,10 @@ namespace DirectShowLib
         internal static readonly Guid VideoSelector = new Guid("DFF229E4-F70F-11D0-B917-00A0C9223196");
         internal static readonly Guid ExtensionUnit = new Guid("19A97B43-727D-6321-8257-378419267648");
         internal const int ControlSize = 10;
-        internal const int XuFirmwareVersion = 4, XuSerialNumber = 5, XuViddecFramerate = 10, XuVideoLock = 15, XuCommand = 25;
+        internal const int XuFirmwareVersion = 4, XuSerialNumber = 5, XuViddecFramerate = 10, XuVideoLock = 15;
+
+        /// <summary>The extension unit control that takes commands (reboot, firmware upload, ...).</summary>
+        public const int XuCommand = 25;
         internal const int CommandReboot = 4;
         private readonly Dictionary<int, byte[]> m_controls = new Dictionary<int, byte[]>();
         private int m_input;

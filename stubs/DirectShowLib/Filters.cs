@@ -367,6 +367,7 @@ namespace DirectShowLib
         internal override void Receive(StandInPin input, byte[] data, long time)
         {
             m_stream?.Write(data, 0, data.Length);
+            m_stream?.Flush();
         }
 
         internal override void Halt()
