@@ -107,9 +107,11 @@ Public Class ScheduleModifier_RiskFactors
         End If
     End Sub
 
+    ''' <summary>
+    ''' A changed input recomputes the editor from L0, which computes the modifiers first.
+    ''' </summary>
     Private Sub Recompute()
-        ComputeOutputs_FromTable()
-        editor.ComputeOutputs_L1_FromFirstLevelDepth()
+        editor.UpdateOutputs_L0_FromTable()
     End Sub
 
 #End Region

@@ -164,10 +164,9 @@ Public Class Camera
             Return _devicename
         End Get
         Set(value As String)
-            _devicename = value
+            _devicename = AutoIncrementName(value)
             If VHC IsNot Nothing Then
                 VHC.DeviceName = _devicename
-                NotifyPropertyChanged(VHC.DeviceName)
             End If
             NotifyPropertyChanged("DeviceName")
         End Set
@@ -182,7 +181,6 @@ Public Class Camera
             _filetime = value
             If VHC IsNot Nothing Then
                 VHC.FileTime = _filetime
-                NotifyPropertyChanged(VHC.FileTime)
             End If
             NotifyPropertyChanged("FileTime")
         End Set
@@ -376,7 +374,7 @@ Public Class Camera
         DeviceName = AutoIncrementName(XmlUtilities.LoadElement_String(node, "DeviceName", Nothing))
 
         'Get filetime
-        FileTime = XmlUtilities.LoadElement_Integer(node, "FileTime", 0)
+        FileTime = XmlUtilities.LoadElement_Integer(node, "FileTime", 30)
 
         'Get audiogain
         _AudioGain = XmlUtilities.LoadElement_Byte(node, "AudioGain", 30)
@@ -875,8 +873,7 @@ Public Class Camera
     End Function
 
     ''' <summary>
-    ''' For s2253 and s2263 only the cached Saturation parameter is set to 0, and nothing is
-    ''' scheduled on the device in that branch.
+    ''' For s2253 and s2263 the Saturation parameter is set to 0 and applied to the device.
     ''' </summary>
     Public Async Function ApplyBlackAndWhiteAsync() As Task
         If deviceclosed Then Exit Function
@@ -884,12 +881,14 @@ Public Class Camera
             For Each TYPE As ColorParameter In ColorParameters
                 If TYPE.Type = VideoLibrary.ColorParameters.Saturation Then
                     TYPE.Value = 0
+                    Await ApplyColorAsync(TYPE)
                 End If
             Next
         ElseIf CameraType = VideoLibrary.CameraType.s2263 Then
             For Each TYPE As ColorParameter In ColorParameters
                 If TYPE.Type = VideoLibrary.ColorParameters.Saturation Then
                     TYPE.Value = 0
+                    Await ApplyColorAsync(TYPE)
                 End If
             Next
         Else
@@ -1032,6 +1031,9 @@ Public Class Camera
         _SerialNumber = serial
 
         'Connect to _VHC
+        ' A device class that can't even be loaded (no WPF) fails the scheduled task itself.
+        Dim failure As Exception = Nothing
+        Try
         Await myTs.Schedule(Sub()
                                 Try
                                     ' Only the prefixes "SD" and "HD" create a device object.
@@ -1045,8 +1047,17 @@ Public Class Camera
                                     VHC.DeviceName = _devicename
                                     VHC.FileTime = _filetime
                                 Catch ex As Exception
+                                    failure = ex
                                 End Try
                             End Sub)
+        Catch ex As Exception
+            failure = ex
+        End Try
+        If VHC Is Nothing Then
+            deviceclosed = True
+            myTs.Complete()
+            Throw New InvalidOperationException($"{DeviceName}: the {defaultnameprefix} device could not be created.", failure)
+        End If
 
         'Define supported colorparameters
         For Each param As ColorParameters In VHC.SupportedColors

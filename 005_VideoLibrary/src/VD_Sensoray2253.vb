@@ -17,7 +17,7 @@ Friend Class VD_Sensoray2253
 #Region "Variables"
 
     'Device:
-    Private s2253 As Sensoray
+    Protected s2253 As Sensoray
     Private Const WM_DEVICEEVENT As Int32 = &H8002
     Const CHANNEL As Byte = 0
     Const CHANNELS As Byte = 1
@@ -27,8 +27,8 @@ Friend Class VD_Sensoray2253
     ReadOnly Wndhandle As IntPtr
 
     'Video Properites:
-    Dim videoheight As Integer = 576
-    Dim videowidth As Integer = 704
+    Protected videoheight As Integer = 576
+    Protected videowidth As Integer = 704
     Dim deinterlace As Boolean = True
 
     'Audio Properties:
@@ -54,7 +54,7 @@ Friend Class VD_Sensoray2253
     Friend Property DeviceID As Integer Implements IVideoDevice.DeviceID
     Friend Property DeviceName As String Implements IVideoDevice.DeviceName
     Friend Property FileTime As Integer Implements IVideoDevice.FileTime
-    Friend ReadOnly Property CameraType As CameraType = CameraType.s2253 Implements IVideoDevice.CameraType
+    Friend Overridable ReadOnly Property CameraType As CameraType = CameraType.s2253 Implements IVideoDevice.CameraType
     Private ReadOnly Property CameraStatus As CameraStatus = CameraStatus.Inactive Implements IVideoDevice.CameraStatus
     Friend Property Format As VideoFormat = VideoFormat.MP4
     Dim _previewing As Boolean = False
@@ -64,8 +64,16 @@ Friend Class VD_Sensoray2253
     Dim _audiopreviewing As Boolean = False
     Dim muteaudioonrec As Boolean = False
     Dim recordingactive As Boolean = False
+    Dim devicerecordstarted As Boolean = False
+    Dim ffmpegended As Boolean = False
     Dim basestreamactive As Boolean = False
     Dim erroract As Boolean = False
+
+    ''' <summary>
+    ''' The board and its AAC audio coding; the HD device class, built on this one, has its own.
+    ''' </summary>
+    Protected Overridable ReadOnly Property Board As Sensoray.BoardType = Sensoray.BoardType.S2253
+    Protected Overridable ReadOnly Property AacMode As Sensoray.AudioMode = Sensoray.AudioMode.S2253Aac
 
 #End Region 'Variables
 
@@ -126,7 +134,7 @@ Friend Class VD_Sensoray2253
 
 #Region "Device Capabilities"
 
-    Friend Function GetFirmwareVersion() As Integer Implements IVideoDevice.GetFirmwareVersion
+    Friend Overridable Function GetFirmwareVersion() As Integer Implements IVideoDevice.GetFirmwareVersion
         Return 0
     End Function
 
@@ -176,7 +184,7 @@ Friend Class VD_Sensoray2253
             CloseDevice()
             s2253 = Nothing
         End If
-        s2253 = New Sensoray(Sensoray.BoardType.S2253, DeviceID)
+        s2253 = New Sensoray(Board, DeviceID)
         s2253.Open()
         s2253.SetClock(False)
         ' Device removal is reported as WM_DEVICEEVENT to this window and handled in WndProc.
@@ -200,7 +208,7 @@ Friend Class VD_Sensoray2253
         s2253.SetH264Level(Sensoray.H264Level.L4_0)
         'Setup Audio:
         s2253.SetAudioInput(1)
-        s2253.SetAudioMode(Sensoray.AudioMode.S2253Aac)
+        s2253.SetAudioMode(AacMode)
         s2253.SetAudioBitrate(Sensoray.AudioBitrate.B128)
         'Setup Overlays:
         ClearTextOverlays()
@@ -209,7 +217,7 @@ Friend Class VD_Sensoray2253
         _CameraStatus = CameraStatus.Active
     End Sub
 
-    Friend Function GetDefaultSettings() As Camera.UserSettings Implements IVideoDevice.GetDefaultSettings
+    Friend Overridable Function GetDefaultSettings() As Camera.UserSettings Implements IVideoDevice.GetDefaultSettings
         Dim usersettings As New Camera.UserSettings
         usersettings.Standard = VideoStandard.NTSC
         usersettings.Source = VideoSource.Auto
@@ -229,7 +237,7 @@ Friend Class VD_Sensoray2253
         Return usersettings
     End Function
 
-    Friend Sub SetConfig(ByRef usersettings As Camera.UserSettings, ByRef br As Integer, ByRef ch As Byte, ByRef avde As Boolean, Optional ByVal checkChanges As Boolean = False) Implements IVideoDevice.SetConfig
+    Friend Overridable Sub SetConfig(ByRef usersettings As Camera.UserSettings, ByRef br As Integer, ByRef ch As Byte, ByRef avde As Boolean, Optional ByVal checkChanges As Boolean = False) Implements IVideoDevice.SetConfig
         ClearImageOverlays()
         'Set Static Properties:
         usersettings.Preview = VideoPreview.SD
@@ -300,8 +308,13 @@ Friend Class VD_Sensoray2253
         Threading.Thread.Sleep(5000)
     End Sub
 
-    Friend Sub GetInfo(ByRef inputtype As VideoInputTypes, ByRef res_prev As String, ByRef res_rec As String, ByRef validrecording As Boolean) Implements IVideoDevice.GetInfo
+    Friend Overridable Sub GetInfo(ByRef inputtype As VideoInputTypes, ByRef res_prev As String, ByRef res_rec As String, ByRef validrecording As Boolean) Implements IVideoDevice.GetInfo
         Dim videolocked As Boolean
+        ' An encoder that ended on its own ends online streaming, here on the device thread.
+        If ffmpegended Then
+            ffmpegended = False
+            StopStreamOnline()
+        End If
         ' The signal counts as present only when the query succeeds and reports a lock.
         If s2253.GetVideoLock(videolocked) = 0 And videolocked Then
             inputtype = VideoInputTypes.CVBS
@@ -323,6 +336,7 @@ Friend Class VD_Sensoray2253
 
     Friend Sub CloseDevice() Implements IVideoDevice.CloseDevice
         If _CameraStatus = CameraStatus.Inactive Then Exit Sub
+        Try : StopFFMPEG() : StopCallback() : Catch ex As Exception : End Try
         Try : s2253.StopRecord() : Catch ex As Exception : End Try
         Try : s2253.StopStream() : Catch ex As Exception : End Try
         Try : s2253.StopAudio() : Catch ex As Exception : End Try
@@ -332,6 +346,7 @@ Friend Class VD_Sensoray2253
         _onlinestreaming = False
         _audiopreviewing = False
         recordingactive = False
+        devicerecordstarted = False
         basestreamactive = False
         Try : s2253.Close() : Catch ex As Exception : End Try
         ' A Lost status is kept here; only Active is turned into Inactive.
@@ -345,6 +360,13 @@ Friend Class VD_Sensoray2253
     Friend Sub RebootDevice() Implements IVideoDevice.RebootDevice
         If s2253 IsNot Nothing Then s2253.RebootEncoder()
     End Sub
+
+    ''' <summary>
+    ''' Places the unit in firmware-update mode; the SD board has none, so this gives False.
+    ''' </summary>
+    Friend Function FirmwareUpdate() As Boolean Implements IVideoDevice.FirmwareUpdate
+        Return s2253 IsNot Nothing AndAlso s2253.FirmwareUpdateMode() >= 0
+    End Function
 
 #End Region 'Advanced
 
@@ -405,10 +427,11 @@ Friend Class VD_Sensoray2253
             If muteaudioonrec Then
                 s2253.SetAudioMode(Sensoray.AudioMode.None)
             Else
-                s2253.SetAudioMode(Sensoray.AudioMode.S2253Aac)
+                s2253.SetAudioMode(AacMode)
             End If
             s2253.SetFileName("")
             s2253.StartRecord()
+            devicerecordstarted = True
             If _recording Then recordingactive = True
         End If
         ' A running encoder is restarted whenever recording or online streaming is wanted. The new
@@ -423,12 +446,19 @@ Friend Class VD_Sensoray2253
     Private Sub StoppingSharedStreams()
         If Ffmpeg IsNot Nothing AndAlso Not Ffmpeg.HasExited Then StopFFMPEG()
         StopCallback()
-        ' The device record stream is stopped only when recording itself is no longer wanted. The
-        ' encoder and callback are stopped on every call.
+        ' The device record stream is stopped when recording itself is no longer wanted, and when
+        ' no output uses it any more. The encoder and callback are stopped on every call, and
+        ' started again for the outputs still running.
         If recordingactive And Not _recording Then
             s2253.StopRecord()
             recordingactive = False
+            devicerecordstarted = False
         End If
+        If devicerecordstarted And Not (_recording Or _localstreaming Or _onlinestreaming) Then
+            s2253.StopRecord()
+            devicerecordstarted = False
+        End If
+        If _recording Or _localstreaming Or _onlinestreaming Then StartingSharedStreams(False)
     End Sub
 
     Friend Sub StartRecord(Optional muteaudio As Boolean = False) Implements IVideoDevice.StartRecord
@@ -474,9 +504,10 @@ Friend Class VD_Sensoray2253
         If stream Then outputstreams.Add(streampath)
         If local IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(local) Then outputstreams.Add(local)
         'Start FFMPEG here:
+        Dim started As Boolean = False
         Try
             Ffmpeg = New Process
-            Ffmpeg.StartInfo.FileName = If(VM_IsAdmin, Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\JALVITRA", Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Jalvitra") & "\AxDDM3\ffmpeg.exe"
+            Ffmpeg.StartInfo.FileName = FfmpegPath()
             Ffmpeg.StartInfo.UseShellExecute = False
             Ffmpeg.StartInfo.RedirectStandardInput = True
             Ffmpeg.StartInfo.RedirectStandardError = True
@@ -488,27 +519,47 @@ Friend Class VD_Sensoray2253
             Ffmpeg.EnableRaisingEvents = True
             AddHandler Ffmpeg.ErrorDataReceived, AddressOf FFMPEGErrorDataReceived
             Ffmpeg.Start()
+            started = True
             Ffmpeg.BeginErrorReadLine()
             ' Any failure in this reflection lookup is swallowed by the Catch below. The encoder
             ' has already been started by then and keeps running.
-            Dim janitortype As Type = Reflection.Assembly.GetEntryAssembly.GetType("AxDDM3.Application").GetField("Janitor").FieldType
-            Dim janitor As Object = Activator.CreateInstance(janitortype)
-            janitortype.GetMethod("AddProcess", New Type() {GetType(IntPtr)}).Invoke(janitor, New Object() {Ffmpeg.Handle})
+            AddToJanitor(Ffmpeg)
         Catch ex As Exception
+            ' A process that never started is dropped, so no one asks it whether it has exited.
+            If Not started Then Ffmpeg = Nothing
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Where ffmpeg is looked for; the HD device class uses it too.
+    ''' </summary>
+    Friend Shared Function FfmpegPath() As String
+        Return If(VM_IsAdmin, Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\JALVITRA", Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Jalvitra") & "\AxDDM3\ffmpeg.exe"
+    End Function
+
+    ''' <summary>
+    ''' Hands the process to the host application's janitor; throws outside that application.
+    ''' </summary>
+    Friend Shared Sub AddToJanitor(process As Process)
+        Dim janitortype As Type = Reflection.Assembly.GetEntryAssembly.GetType("AxDDM3.Application").GetField("Janitor").FieldType
+        Dim janitor As Object = Activator.CreateInstance(janitortype)
+        janitortype.GetMethod("AddProcess", New Type() {GetType(IntPtr)}).Invoke(janitor, New Object() {process.Handle})
     End Sub
 
     Private Sub StopFFMPEG()
         Try
             If Ffmpeg Is Nothing Then Exit Sub
-            With Ffmpeg.StandardInput
+            ' Detached first (WithEvents), so this planned exit is not taken for a failure.
+            Dim stopping As Process = Ffmpeg
+            Ffmpeg = Nothing
+            With stopping.StandardInput
                 ' Sending "q" on standard input lets FFmpeg end on its own and finish its outputs.
                 ' If it has not exited within 5 seconds, it is killed.
                 .WriteLine("q")
                 .Flush()
             End With
-            If Not Ffmpeg.WaitForExit(5000) Then
-                Ffmpeg.Kill()
+            If Not stopping.WaitForExit(5000) Then
+                stopping.Kill()
             End If
             Ffmpeg = Nothing
         Catch ex As Exception
@@ -522,11 +573,11 @@ Friend Class VD_Sensoray2253
     End Sub
 
     ''' <summary>
-    ''' This runs whenever the encoder process exits while it is still assigned to Ffmpeg. It ends
-    ''' online streaming and runs the shared stop path.
+    ''' This runs on a pool thread whenever the encoder process exits while it is still assigned to
+    ''' Ffmpeg (not when StopFFMPEG ends it). GetInfo then ends online streaming on the device thread.
     ''' </summary>
     Private Sub FFMPEGExited(sender As Object, e As EventArgs) Handles Ffmpeg.Exited
-        StopStreamOnline()
+        ffmpegended = True
     End Sub
 
 #End Region 'Streaming Extra
@@ -535,14 +586,15 @@ Friend Class VD_Sensoray2253
 
     Friend Function TakeSnapshot(ByRef path As String) As BitmapImage Implements IVideoDevice.TakeSnapshot
         ' Four bytes per pixel. For example, 704 x 576 needs 1,622,016 bytes.
-        Dim bufferSize As Integer = videowidth * videoheight * 4
+        Dim size As Size = SnapshotSize()
+        Dim bufferSize As Integer = size.Width * size.Height * 4
         Dim buff1, buff2 As Byte()
         ReDim buff1(bufferSize - 1), buff2(bufferSize - 1)
         Dim currentsize As Integer = 0
         Dim error_ As Integer = s2253.TakeSnapshot(buff2, currentsize)
         If error_ = 0 Then
             'Save snapshot:
-            Using bmp As New Bitmap(videowidth, videoheight, PixelFormat.Format32bppArgb)
+            Using bmp As New Bitmap(size.Width, size.Height, PixelFormat.Format32bppArgb)
                 Dim bmpdata As BitmapData = bmp.LockBits(New Drawing.Rectangle(New Point(0, 0), bmp.Size), ImageLockMode.WriteOnly, bmp.PixelFormat)
                 Marshal.Copy(buff2, 0, bmpdata.Scan0, bufferSize)
                 bmp.UnlockBits(bmpdata)
@@ -566,6 +618,13 @@ Friend Class VD_Sensoray2253
         Else
             Return Nothing
         End If
+    End Function
+
+    ''' <summary>
+    ''' The size of the renderer's image: here the video size.
+    ''' </summary>
+    Protected Overridable Function SnapshotSize() As Size
+        Return New Size(videowidth, videoheight)
     End Function
 
 #End Region 'Snapshot
@@ -673,7 +732,7 @@ Friend Class VD_Sensoray2253
     Private Sub UploadDefaultOSD(ByVal text As String, ByVal display As Boolean, Optional ByVal errormsg As Boolean = False)
         ' Error text is drawn at 100,200 and normal text at 15,10. The flag value is 6 with
         ' deinterlacing and 5 without.
-        s2253.OverlayText(Encoding.UTF8.GetString(Encoding.GetEncoding("ISO-8859-8").GetBytes(text)), If(deinterlace, 2, 1) Or 4, If(errormsg, 100, 15), If(errormsg, 200, 10), &H3)
+        s2253.OverlayText(text, If(deinterlace, 2, 1) Or 4, If(errormsg, 100, 15), If(errormsg, 200, 10), &H3)
     End Sub
 
     Private Sub UploadAdvancedOSD(ByVal AdvancedTxtOSD As ObjectModel.ReadOnlyCollection(Of Overlays.AdvancedTxt), ByVal showAT As Boolean)
@@ -694,7 +753,7 @@ Friend Class VD_Sensoray2253
                 ElseIf osdobj.Type = VideoOSDType.OSD_Clear Then
                     txt = " "
                 Else
-                    txt = osdobj.Text
+                    txt = osdobj.Prepend & osdobj.Text
                 End If
                 If osdobj.Modified OrElse osdobj.Type = VideoOSDType.OSD_Date Then
                     'Font style is similar to Bit-Mask (bit = 1 means display)

@@ -114,7 +114,7 @@ Public Class Zoom
             ' This setter notifies and raises ZoomChanged on every set, even when the value is
             ' unchanged, including when zoom is switched off.
             Me._zoom = Value
-            Me.NotifyPropertyChanged("Zoom")
+            Me.NotifyPropertyChanged("nr")
 
             RaiseEvent ZoomChanged(Nothing, Nothing)
         End Set

@@ -40,6 +40,7 @@ Public Enum VideoOSDType
     OSD_Position = 7
     OSD_Thickness = 8
     OSD_Text = 9
+    OSD_Clear = 10
 End Enum
 Public Enum VideoPreview
     NA = 0
@@ -79,4 +80,18 @@ Public Enum VideoQuality
     Medium = 1
     High = 2
     VeryHigh = 3
+    Custom = 4
+End Enum
+''' <summary>
+''' Input choice kept in the camera settings; Auto lets the device pick the input.
+''' </summary>
+Public Enum VideoSource
+    Auto = 0
+End Enum
+''' <summary>
+''' Container of the recordings: MP4 files (".mp4") or MPEG transport stream files (".ts").
+''' </summary>
+Public Enum VideoFormat
+    MP4 = 0
+    MPEGTS = 1
 End Enum

@@ -3,6 +3,14 @@
 ''' return their results only through those arguments.
 ''' </summary>
 Friend Interface IVideoDevice
+    Property DeviceID As Integer
+    Property DeviceName As String
+    Property FileTime As Integer
+    ReadOnly Property CameraType As CameraType
+    ReadOnly Property SupportedColors As List(Of ColorParameters)
+    ReadOnly Property TxtOSDSupported As Boolean
+    ReadOnly Property ImageOSDSupported As Boolean
+    ReadOnly Property AdvancedTxtOSDs As Byte
     ReadOnly Property CameraStatus() As CameraStatus
     Function GetCurrentStatus_Previewing() As Boolean
     Function GetCurrentStatus_Recording() As Boolean

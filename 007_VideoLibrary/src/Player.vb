@@ -66,8 +66,29 @@ Public Class Player : Inherits ObservableObject
 
         _Path = file
 
-        playback.SetDecoderType(CType(VM_Decoder, RenvoLor.Playback.Decoder))
-        playback.SetRendererType(CType(VM_Renderer, RenvoLor.Playback.Renderer))
+        ' The two libraries number their decoders and renderers differently: matched by name.
+        Select Case VM_Decoder
+            Case VideoDecoder.DXVA2_Native
+                playback.SetDecoderType(RenvoLor.Playback.Decoder.DXVA2Native)
+            Case VideoDecoder.DXVA2_Copyback
+                playback.SetDecoderType(RenvoLor.Playback.Decoder.DXVA2Copyback)
+            Case VideoDecoder.Intel_QuickSync
+                playback.SetDecoderType(RenvoLor.Playback.Decoder.IntelQuickSync)
+            Case VideoDecoder.Broadcom_CrystalHD
+                playback.SetDecoderType(RenvoLor.Playback.Decoder.Broadcom)
+            Case VideoDecoder.No_Acceleration
+                playback.SetDecoderType(RenvoLor.Playback.Decoder.NoAcceleration)
+            Case Else
+                playback.SetDecoderType(RenvoLor.Playback.Decoder.Microsoft)
+        End Select
+        Select Case VM_Renderer
+            Case VideoRenderer.VMR9
+                playback.SetRendererType(RenvoLor.Playback.Renderer.Vmr9)
+            Case VideoRenderer.VMR7
+                playback.SetRendererType(RenvoLor.Playback.Renderer.Vmr7)
+            Case Else
+                playback.SetRendererType(RenvoLor.Playback.Renderer.Evr)
+        End Select
 
         If playback.StartPreview(file) Then Dispose()
 
