@@ -16,7 +16,7 @@ packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages:
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 log=$(mktemp)
 xvfb-run -a mono "$runner" tests/*/bin/Release/net48/*Tests.dll -nologo -noappdomain 2>&1 | tee "$log"
-sum() { grep -o "$1: [0-9]*" "$log" | awk '{ n += $2 } END { print n + 0 }'; }
+sum() { grep -o "$1: *[0-9]*" "$log" | awk '{ n += $2 } END { print n + 0 }'; }
 total=$(sum Total); failing=$(sum Failed); errors=$(sum Errors); skipped=$(sum Skipped)
 rm -f "$log"
 failed=$(( failing + errors ))
