@@ -54,7 +54,8 @@ Public MustInherit Class Planning
                 _oxygenlevel = value
                 NotifyPropertyChanged("OxygenLevel")
                 FirstLevel.Compute_EAD_PPO2()
-                ScheduleEditor.ComputeOutputs_L1_FromFirstLevelDepth(False)
+                ' Forced: the multi-level targets recompute their own equivalent air depths.
+                ScheduleEditor.ComputeOutputs_L1_FromFirstLevelDepth()
             End If
         End Set
     End Property

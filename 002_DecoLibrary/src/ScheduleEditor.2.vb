@@ -830,8 +830,9 @@ Public Class ScheduleEditor
         End If
 
 
-        '### Special Case
-        If sched.Steps.Count = 0 And MultiLevelDive_IsValid And (family = TableFamily.DCIEM_Ft Or family = TableFamily.DCIEM_M) Then
+        '### Special Case: a multi-level schedule without steps gets one stop (not the first
+        ' level's schedule, which L2 builds before L3 has renewed the valid levels)
+        If sched.Steps.Count = 0 And accountmultilevel And MultiLevelDive_IsValid And (family = TableFamily.DCIEM_Ft Or family = TableFamily.DCIEM_M) Then
             Dim __newstep As DecoStep
             Select Case family
                 Case TableFamily.DCIEM_Ft

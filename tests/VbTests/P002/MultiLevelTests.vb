@@ -33,6 +33,17 @@ Namespace P002
     End Sub
 
     <Fact>
+    Public Sub OxygenChangeReachesTheLevels()
+      Dim p = TwoLevels(24, 10, 20, 10)
+      Assert.Equal("24", p.MultiLevelDive_Targets(0).TableDepth)
+      p.OxygenLevel = 32
+      Assert.Equal("18", p.MultiLevelDive_Targets(0).TableDepth)
+      p.PlanningTime = 12
+      Assert.True(p.MultiLevelDive_Targets(0).IsAccounted)
+      Assert.Empty(p.ScheduleEditor.FirstLevelSchedule.Steps)
+    End Sub
+
+    <Fact>
     Public Sub LevelsBreakingTheRulesGetTheirWarnings()
       Dim notshallower = TwoLevels(30, 10, 27, 5)
       Assert.Contains("GetString335", notshallower.MultiLevelDive_Targets(0).RuleWarnings)
