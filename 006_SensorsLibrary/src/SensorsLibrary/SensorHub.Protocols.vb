@@ -103,18 +103,25 @@ Public Class SensorHub
 
     ''' <summary>
     ''' Reads what the device has sent, for at most maxwait ms, until complete says the text is
-    ''' whole. Characters are bytes (the hubs read Latin-1).
+    ''' whole. Characters are bytes (the hubs read Latin-1). A TCP hub's Available waits up to
+    ''' the read timeout for data, so the timeout is short meanwhile.
     ''' </summary>
     Private Function ReadPending(maxwait As Integer, complete As Func(Of String, Boolean)) As String
         Dim text As New StringBuilder
         Dim start As Date = Now
-        Do
-            While hub.Available AndAlso Now.Subtract(start).TotalMilliseconds < maxwait + 1000
-                text.Append(ChrW(hub.ReadByte() And &HFF))
-            End While
-            If complete(text.ToString) Then Exit Do
-            Threading.Thread.Sleep(10)
-        Loop While Now.Subtract(start).TotalMilliseconds < maxwait
+        Dim timeout As Integer = hub.ReadTimeout
+        hub.ReadTimeout = 50
+        Try
+            Do
+                While hub.Available AndAlso Now.Subtract(start).TotalMilliseconds < maxwait + 1000
+                    text.Append(ChrW(hub.ReadByte() And &HFF))
+                End While
+                If complete(text.ToString) Then Exit Do
+                Threading.Thread.Sleep(10)
+            Loop While Now.Subtract(start).TotalMilliseconds < maxwait
+        Finally
+            hub.ReadTimeout = timeout
+        End Try
         Return text.ToString
     End Function
 

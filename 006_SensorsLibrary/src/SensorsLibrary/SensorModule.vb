@@ -76,7 +76,13 @@ Friend Module SensorModule
             Dim kind As SensorTypes = s.Type
             Dim candidates = hubs.Where(Function(h) h.IsOpen AndAlso (Not found.ContainsKey(h) OrElse found(h).Contains(kind) OrElse (bus.Contains(kind) AndAlso found(h).All(Function(k) bus.Contains(k))))).
                 OrderBy(Function(h) If(found.ContainsKey(h) AndAlso found(h).Contains(kind), 0, 1))
-            s.Master = candidates.FirstOrDefault(Function(h) Answers(h, s))
+            ' Probed in order, one by one: the first hub that answers is the sensor's.
+            For Each h In candidates.ToList()
+                If Answers(h, s) Then
+                    s.Master = h
+                    Exit For
+                End If
+            Next
             If s.Master Is Nothing Then Continue For
             If Not found.ContainsKey(s.Master) Then found(s.Master) = New List(Of SensorTypes)
             found(s.Master).Add(kind)

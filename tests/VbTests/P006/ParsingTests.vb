@@ -1,0 +1,38 @@
+Imports SensorsLibrary
+
+Namespace P006
+  <Collection("P006")>
+  Public Class ParsingTests
+
+    <Fact>
+    Public Sub SentencesWithAGoodChecksumAreParsedAndABadOneIsNot()
+      Dim good = "$GPGGA,115739.00,4158.8441367,N,09147.4416929,W,4,13,0.9,255.747,M,-32.00,M,01,0000*6E"
+      Dim bad = good.Replace("*6E", "*6F")
+      Dim parsed As List(Of Object) = NmeaParser.ParseSentences(good & vbCrLf & "$GPTXT,01,01,02,ANTSTATUS=OK*3B" & vbCrLf)
+      Dim fix As NmeaParser.NmeaFixedData = parsed(0)
+      Assert.Equal(41.9807356, fix.Latitude, 6)
+      Assert.Equal(-91.7906949, fix.Longitude, 6)
+      Assert.Equal(13, fix.SatellitesCount)
+      Assert.Equal(True, parsed(1))
+
+      Dim rejected As NmeaParser.NmeaFixedData = NmeaParser.ParseSentences(bad)(0)
+      Assert.Equal(0.0, rejected.Latitude)
+      Assert.Empty(NmeaParser.ParseSentences("$GPTXT,01,01,02,ANTSTATUS=OK*3C"))
+    End Sub
+
+    <Fact>
+    Public Sub CoordinatesGiveTheirMapTile()
+      Dim t = NmeaParser.CoordinatesToTile(0, -90, 1, 256)
+      Assert.Equal({0, 1, 128, 0}, {t.TileX, t.TileY, t.PixelX, t.PixelY})
+      t = NmeaParser.CoordinatesToTile(48.8584, 2.2945, 15, 256)
+      Assert.Equal({16592, 11272}, {t.TileX, t.TileY})
+    End Sub
+
+    <Fact>
+    Public Sub TheTwoCrcStartsGiveTheKnownChecks()
+      Dim digits = Text.Encoding.ASCII.GetBytes("123456789")
+      Assert.Equal(&H4B37US, SensorHub.Crc16(digits, 0, 9, &HFFFFUS))
+      Assert.Equal(&HBB3DUS, SensorHub.Crc16(digits, 0, 9, 0))
+    End Sub
+  End Class
+End Namespace

@@ -1,0 +1,41 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports SensorsLibrary
+
+Namespace P006
+  <Collection("P006")>
+  Public Class TransportTests
+
+    <Fact>
+    Public Sub TheTcpHubCarriesEveryByteAndSeesThePeerLeave()
+      Dim listener As New TcpListener(IPAddress.Loopback, 0)
+      listener.Start()
+      Dim hub As ICommunicationHub = New TCPHub("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
+      hub.Open()
+      Try
+        Using peer = listener.AcceptTcpClient(), stream = peer.GetStream()
+          Dim all = Enumerable.Range(0, 256).Select(Function(b) CByte(b)).ToArray
+          stream.Write(all, 0, all.Length)
+          Assert.Equal(all, Enumerable.Range(0, 256).Select(Function(i) CByte(hub.ReadByte())).ToArray)
+          hub.Write({7, 8, 9, 200}, 1, 3)
+          Dim got(2) As Byte
+          Assert.Equal(3, stream.Read(got, 0, 3))
+          Assert.Equal(New Byte() {8, 9, 200}, got)
+          Assert.True(hub.IsOpen)
+          Assert.False(hub.Available)
+        End Using
+        Threading.Thread.Sleep(100)
+        Assert.False(hub.IsOpen)
+      Finally
+        listener.Stop()
+      End Try
+    End Sub
+
+    <Fact>
+    Public Sub APortNameWithoutHostAndPortIsASerialPort()
+      Dim hub As New SensorHub(Path.Combine(Path.GetTempPath(), "no-such-port"))
+      Assert.ThrowsAny(Of Exception)(Sub() hub.Open())
+      Assert.False(hub.IsOpen)
+    End Sub
+  End Class
+End Namespace
