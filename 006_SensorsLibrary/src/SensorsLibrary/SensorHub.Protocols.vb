@@ -462,11 +462,8 @@ Public Class SensorHub
                 rd._value = Decode(Reorder(data, par.Endian), par)
             End If
             rd._state = Modbus.State.Valid
-        Catch ex As DeviceException
-            rd._state = CType(ex.Code, Modbus.State)
-            Throw
-        Catch
-            rd._state = Modbus.State.Unknown
+        Catch ex As Exception
+            rd._state = If(TypeOf ex Is DeviceException, CType(DirectCast(ex, DeviceException).Code, Modbus.State), Modbus.State.Unknown)
             Throw
         End Try
     End Sub
@@ -496,11 +493,8 @@ Public Class SensorHub
                 rd._rawData = BitConverter.ToString(data).Replace("-", "")
             End If
             rd._state = Modbus.State.Valid
-        Catch ex As DeviceException
-            rd._state = CType(ex.Code, Modbus.State)
-            Throw
-        Catch
-            rd._state = Modbus.State.Unknown
+        Catch ex As Exception
+            rd._state = If(TypeOf ex Is DeviceException, CType(DirectCast(ex, DeviceException).Code, Modbus.State), Modbus.State.Unknown)
             Throw
         End Try
     End Sub

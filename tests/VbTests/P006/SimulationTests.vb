@@ -40,7 +40,8 @@ Namespace P006
         depth.ToggleReferenceReading()
         ' The windows put the WinForms context on this thread: the reading ends through its messages.
         Dim reading = depth.ReadDataAsync()
-        While Not reading.IsCompleted
+        Dim waited = Stopwatch.StartNew
+        While Not reading.IsCompleted AndAlso waited.ElapsedMilliseconds < 5000
           Application.DoEvents()
         End While
         Assert.Equal(4.0, depth.Pressure)
@@ -50,6 +51,35 @@ Namespace P006
       Finally
         sensors.OfType(Of Form).ToList.ForEach(Sub(f) f.Close())
         Reset()
+      End Try
+    End Sub
+
+    <Fact>
+    Public Sub SimulationsMadeInTheProgramAreStoredAndComeBack()
+      Dim folder = NewFolder()
+      Dim ui = Dispatcher.CurrentDispatcher
+      Dim file = LoadFile(folder, ui)
+      Dim made As New List(Of Form)
+      Try
+        Dim gas As New GasAnalyzerSimulation(ui, -886, "Gas sim")
+        Dim depth As New DepthmeterSimulation(ui, -888, "Depth sim")
+        made.AddRange({gas, depth})
+        gas.NUD_Value3.Value = 7.5D
+        gas.Tb_Unit3.Text = "%N2"
+        depth.NUD_Pressure.Value = 3.25D
+        Assert.True(file.AddSensor(gas, False))
+        Assert.True(file.AddSensor(depth, False))
+
+        Dim back = LoadFile(folder, ui).GetAllSensors()
+        made.AddRange(back.OfType(Of Form))
+        Assert.Equal({"Depth sim", "Gas sim"}, back.Select(Function(s) s.DeviceName).ToArray)
+        Dim gasback = DirectCast(back(1), GasAnalyzerSimulation)
+        gasback.ReadDataAsync().Wait()
+        Assert.Equal(7.5, gasback.Value3)
+        Assert.Equal("%N2", gasback.Unit3)
+        Assert.Equal(3.25D, DirectCast(back(0), DepthmeterSimulation).NUD_Pressure.Value)
+      Finally
+        made.ForEach(Sub(f) f.Close())
       End Try
     End Sub
 

@@ -32,6 +32,33 @@ Namespace P006
     End Sub
 
     <Fact>
+    Public Sub AReplyWithABadCrcOrFromAnotherDeviceIsRefused()
+      Dim listener As New TcpListener(IPAddress.Loopback, 0)
+      listener.Start()
+      Dim hub As New SensorHub("127.0.0.1:" & CType(listener.LocalEndpoint, IPEndPoint).Port)
+      hub.Open()
+      Try
+        Using peer = listener.AcceptTcpClient(), stream = peer.GetStream()
+          Dim request(3) As Byte
+          Dim answer = Sub(reply As Byte())
+                         Dim t = Threading.Tasks.Task.Run(Sub()
+                                                              stream.Read(request, 0, 4)
+                                                              stream.Write(reply, 0, reply.Length)
+                                                            End Sub)
+                       End Sub
+          answer({1, &H30, 5, 20, 26, 50, 0, 0, 0, 0})
+          Assert.Throws(Of InvalidDataException)(Function() hub.Keller_InitializeSlave(1))
+          Assert.Equal(New Byte() {1, &H30, &H34, 0}, request)
+          answer({2, &H30, 5, 20, 26, 50, 0, 0, 0, 0})
+          Assert.Throws(Of InvalidDataException)(Function() hub.Keller_InitializeSlave(1))
+        End Using
+      Finally
+        hub.Close()
+        listener.Stop()
+      End Try
+    End Sub
+
+    <Fact>
     Public Sub APortNameWithoutHostAndPortIsASerialPort()
       Dim hub As New SensorHub(Path.Combine(Path.GetTempPath(), "no-such-port"))
       Assert.ThrowsAny(Of Exception)(Sub() hub.Open())
