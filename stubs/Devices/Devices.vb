@@ -293,7 +293,7 @@ Public Class Gps
                                         Sentence("GPGSV,1,1,04,04,40,083,46,05,17,308,41,09,52,224,44,12,10,060,38") &
                                         Sentence("GPRMC," & hms & ".00,A," & pos & ",0.13,309.62," & t.ToString("ddMMyy", CultureInfo.InvariantCulture) & ",1.5,E") &
                                         Sentence("GPVTG,309.62,T,,M,0.13,N,0.24,K") &
-                                        Sentence("GPZDA," & hms & ".000," & t.ToString("dd,MM,yyyy", CultureInfo.InvariantCulture) & ",00,00"))
+                                        Sentence("GPZDA," & hms & ".00," & t.ToString("dd,MM,yyyy", CultureInfo.InvariantCulture) & ",00,00"))
                                 End Function)
     End Sub
 End Class

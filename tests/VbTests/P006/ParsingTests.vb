@@ -18,6 +18,10 @@ Namespace P006
       Dim rejected As NmeaParser.NmeaFixedData = NmeaParser.ParseSentences(bad)(0)
       Assert.Equal(0.0, rejected.Latitude)
       Assert.Empty(NmeaParser.ParseSentences("$GPTXT,01,01,02,ANTSTATUS=OK*3C"))
+
+      Dim zone As NmeaParser.NmeaTimeDate = NmeaParser.ParseSentences("$GPZDA,201530.25,15,12,2026,01,30*67")(0)
+      Assert.Equal(250S, zone.Millis)
+      Assert.Equal({1, 30}, {CInt(zone.LocalZoneHours), CInt(zone.LocalZoneMinutes)})
     End Sub
 
     <Fact>
