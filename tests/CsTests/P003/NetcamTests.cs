@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using System.Reflection;
 using System.Threading;
 using DirectShowLib;
 using RenvoLor;
@@ -38,6 +39,10 @@ namespace CsTests.P003
             int size = 0;
             Assert.Equal(0, n.TakeSnapshot(ref image, ref size));
             Assert.Equal(1280 * 720 * 4, size);
+            var evr = (IMFVideoDisplayControl)typeof(Netcam).GetField("m_vMfCtrl", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(n);
+            var rect = new DsRect();
+            evr.GetVideoPosition(new MFVideoNormalizedRect(), rect);
+            Assert.Equal(new[] { 0, 0, 640, 360 }, new[] { rect.left, rect.top, rect.right, rect.bottom }); // kept by the snapshot
 
             Assert.False(n.DeviceLost());
             camera.Unplug();
