@@ -54,10 +54,7 @@ namespace RenvoLor
         [Flags]
         internal enum DEVICE_FLAGS : int
         {
-            DEFAULT = 0x01,
             PRESENT = 0x02,
-            ALLCLASSES = 0x04,
-            PROFILE = 0x08,
             DEVICEINTERFACE = 0x10
         }
 

@@ -18,9 +18,9 @@ namespace DirectShowLib
     public enum VideoProcAmpProperty { Brightness = 0, Contrast = 1, Hue = 2, Saturation = 3 }
 
     [Flags]
-    public enum VideoProcAmpFlags { None = 0, Auto = 0x01, Manual = 0x02 }
+    public enum VideoProcAmpFlags { Manual = 0x02 }
 
-    public enum MediaSampleContent { TransportPacket = 0, ElementaryStream = 1 }
+    public enum MediaSampleContent { ElementaryStream = 1 }
 
     public enum VMRMode { Windowless = 0x02 }
 
