@@ -5,7 +5,6 @@
 // snapshot fills the caller's buffer with an image of the size the stream was connected with.
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
@@ -266,7 +265,7 @@ namespace DirectShowLib
 
         internal virtual void Halt() { }
 
-        /// <summary>True where this filter stands for a device that has gone since the given count.</summary>
+        /// <summary>How often the device this filter stands for has gone away (0 for filters that are no device).</summary>
         internal virtual int LossCount() { return 0; }
     }
 
