@@ -102,6 +102,7 @@ Module Program
         tcgetattr(slave, termios)
         cfmakeraw(termios)
         tcsetattr(slave, 0, termios)
+        WarmUp()
         Console.WriteLine(slavePath)
         Console.Out.Flush()
 
@@ -112,6 +113,23 @@ Module Program
             broadcaster.Start()
         End If
         Console.In.ReadToEnd()
+    End Sub
+
+    ''' <summary>
+    ''' Runs each kind of answer once, at the unused address 0 and with the replies dropped, so that
+    ''' compiling the code does not delay the first answers past the hub's 50 ms timeout.
+    ''' </summary>
+    Private Sub WarmUp()
+        Kellers.Add(New Keller With {.Address = 0})
+        Gases.Add(New SatSystems With {.Address = 0, .Model = "", .Readings = ""})
+        Dim body = Encoding.ASCII.GetBytes("*0;MD;")
+        Dim crc = Crc16(body, body.Length, 0)
+        For Each request In {Frame(0, &H49, New Byte() {1}), Frame(0, &H30, New Byte() {}), Frame(0, &H49, New Byte() {1}),
+                             body.Concat(Encoding.ASCII.GetBytes(Hex(crc >> 8) & Hex(crc And &HFF) & vbCr)).ToArray(), New Byte() {AscW("E"c)}}
+            Answer(request, New List(Of Byte))
+        Next
+        Kellers.RemoveAt(Kellers.Count - 1)
+        Gases.RemoveAt(Gases.Count - 1)
     End Sub
 
     Private Sub Broadcast(unit As String, value As String)
@@ -135,27 +153,29 @@ Module Program
             If Date.Now.Subtract(lastRead).TotalMilliseconds > 200 Then pending.Clear()
             lastRead = Date.Now
             pending.AddRange(chunk.Take(count))
+            Dim reply As New List(Of Byte)
             Do While pending.Count > 0
-                Dim used = Answer(pending.ToArray())
+                Dim used = Answer(pending.ToArray(), reply)
                 If used = 0 Then Exit Do
                 pending.RemoveRange(0, used)
             Loop
+            If reply.Count > 0 Then Send(reply.ToArray())
         Loop
     End Sub
 
     ''' <summary>
     ''' Answers the request at the start of data; returns how many bytes it used, 0 while a request
-    ''' is still arriving. A byte that starts no request is skipped.
+    ''' is still arriving. A byte that starts no request is skipped. What goes back is added to reply.
     ''' </summary>
-    Private Function Answer(data As Byte()) As Integer
+    Private Function Answer(data As Byte(), reply As List(Of Byte)) As Integer
         If data.Length < 2 AndAlso data(0) <> AscW("E"c) Then Return 0
         ' Keller: address, function 48, CRC; or address, function 73, channel, CRC.
         Dim length = If(data(0) = AscW("E"c) AndAlso data.Length = 1, 0, If(data(1) = &H30, 4, If(data(1) = &H49, 5, 0)))
         If length > 0 AndAlso data.Length < length Then Return 0
         If length > 0 AndAlso Crc16(data, length - 2, &HFFFF) = data(length - 2) * 256 + data(length - 1) Then
-            EchoBack(data, length)
+            EchoBack(data, length, reply)
             Dim device = Kellers.FirstOrDefault(Function(k) k.Address = data(0))
-            If device IsNot Nothing Then Send(KellerReply(device, data))
+            If device IsNot Nothing Then reply.AddRange(KellerReply(device, data))
             Return length
         End If
 
@@ -168,11 +188,11 @@ Module Program
         If text.StartsWith("*") Then
             Dim cr = text.IndexOf(ControlChars.Cr)
             If cr < 0 Then Return If(text.Length > 100, 1, 0)
-            EchoBack(data, cr + 1)
-            SatSystemsReply(text.Substring(0, cr))
+            EchoBack(data, cr + 1, reply)
+            SatSystemsReply(text.Substring(0, cr), reply)
             Return cr + 1
         End If
-        If data(0) = AscW("E"c) Then EchoBack(data, 1)
+        If data(0) = AscW("E"c) Then EchoBack(data, 1, reply)
         Return 1
     End Function
 
@@ -203,7 +223,7 @@ Module Program
     ''' *address;command;CRC with the address in hex and the CRC (initial 0) as two unpadded hex
     ''' bytes; the reply is !address;command;text with the CRC as four hex digits and CR.
     ''' </summary>
-    Private Sub SatSystemsReply(request As String)
+    Private Sub SatSystemsReply(request As String, reply As List(Of Byte))
         Dim fields = request.Split(";"c)
         If fields.Length <> 3 Then Return
         Dim body = Encoding.ASCII.GetBytes(request.Substring(0, request.LastIndexOf(";"c) + 1))
@@ -219,8 +239,9 @@ Module Program
             Case "RD" : text = device.Readings
             Case Else : Return
         End Select
-        Dim reply = Encoding.ASCII.GetBytes("!" & address.ToString("X2") & ";" & fields(1) & ";" & text)
-        Send(reply.Concat(Encoding.ASCII.GetBytes(Crc16(reply, reply.Length, 0).ToString("X4") & vbCr)).ToArray())
+        Dim answer = Encoding.ASCII.GetBytes("!" & address.ToString("X2") & ";" & fields(1) & ";" & text)
+        reply.AddRange(answer)
+        reply.AddRange(Encoding.ASCII.GetBytes(Crc16(answer, answer.Length, 0).ToString("X4") & vbCr))
     End Sub
 
     ''' <summary>
@@ -237,8 +258,8 @@ Module Program
         Return crc
     End Function
 
-    Private Sub EchoBack(data As Byte(), count As Integer)
-        If echoOn Then Send(data.Take(count).ToArray())
+    Private Sub EchoBack(data As Byte(), count As Integer, reply As List(Of Byte))
+        If echoOn Then reply.AddRange(data.Take(count))
     End Sub
 
     Private Sub Send(data As Byte())
