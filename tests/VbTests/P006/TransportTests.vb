@@ -59,6 +59,22 @@ Namespace P006
     End Sub
 
     <Fact>
+    Public Sub AnyOtherPortNameIsASerialPort()
+      Using devices As New P004.SerialDevices("keller:1:1.25:20.5")
+        Dim hub As New SensorHub(devices.PortName)
+        hub.Open()
+        Try
+          Assert.True(hub.IsOpen)
+          Assert.True(hub.Keller_InitializeSlave(1))
+          Assert.Equal(20.5, hub.Keller_GetReading(1, 4), 5)
+        Finally
+          hub.Close()
+        End Try
+        Assert.False(hub.IsOpen)
+      End Using
+    End Sub
+
+    <Fact>
     Public Sub APortNameWithoutHostAndPortIsASerialPort()
       Dim hub As New SensorHub(Path.Combine(Path.GetTempPath(), "no-such-port"))
       Assert.ThrowsAny(Of Exception)(Sub() hub.Open())
