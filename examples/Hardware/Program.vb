@@ -25,7 +25,8 @@ Module Program
             hubs.Add(hub)
         Next
         For Each hub In hubs
-            Console.WriteLine($"Hub {hub.PortName}: {hub.HubType}")
+            Dim kinds = [Enum].GetValues(GetType(SerialHub.SerialHubType)).Cast(Of SerialHub.SerialHubType)().Where(Function(k) (hub.HubType And k) <> 0)
+            Console.WriteLine($"Hub {hub.PortName}: {String.Join(", ", kinds)}")
             hub.Open(hub.PortName)
             For Each slave In hub.Slaves
                 If slave.Type = SerialHub.SlaveType.KellerDepthmeter Then

@@ -1,7 +1,7 @@
 ' Stand-in for the devices behind a serial hub, for 004's tests and example: not part of the
 ' product. It opens a pseudo-terminal, prints the path of its slave side (which
 ' HardwareLibrary.SerialHub opens as its serial port) and answers there as the devices named on
-' its command line, in the protocols as SerialHub speaks them. It runs until its input closes.
+' its command line, in the protocols as SerialHub speaks them. It runs until it is stopped.
 '
 '   keller:<address>:<P1 bar>:<TOB1 degC>[:<STAT>]   Keller binary protocol: F48 initialises,
 '                                                     F73 reads channel 1 (P1) or 4 (TOB1)
@@ -112,7 +112,7 @@ Module Program
             Dim broadcaster As New Thread(Sub() Broadcast(analox(1), analox(2))) With {.IsBackground = True}
             broadcaster.Start()
         End If
-        Console.In.ReadToEnd()
+        Thread.Sleep(Timeout.Infinite)
     End Sub
 
     ''' <summary>

@@ -18,7 +18,7 @@ Namespace P004
       Dim exe = Path.GetFullPath(Path.Combine(bin, "..", "..", "..", "..", "..", "stubs", "SerialDevices", "bin", config, "net48", "SerialDevices.exe"))
       Dim args = String.Join(" ", devices.Select(Function(d) """" & d & """"))
       standIn = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" {args}") With {
-        .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
+        .UseShellExecute = False, .RedirectStandardOutput = True})
       PortName = standIn.StandardOutput.ReadLine()
       Assert.StartsWith("/dev/", PortName)
     End Sub
@@ -31,8 +31,8 @@ Namespace P004
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-      standIn.StandardInput.Close()
-      If Not standIn.WaitForExit(2000) Then standIn.Kill()
+      standIn.Kill()
+      standIn.WaitForExit()
       standIn.Dispose()
     End Sub
   End Class
