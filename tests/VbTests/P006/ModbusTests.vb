@@ -27,7 +27,7 @@ Namespace P006
 
         Dim level As New Modbus.Parameter With {.Type = "Holding", .Address = "10", .Repres = Modbus.Representation.Unsigned32BitInteger,
                                                 .Endian = Modbus.Endianness.LittleEndianByteSwapped, .Scale = 0.5, .Offset = 1, .Precis = 1}
-        Dim reading As Modbus.Reading
+        Dim reading As New Modbus.Reading
         hub.SetValue(9, level, reading, 70000UL)
         Assert.Equal(CUShort(70000 And &HFFFF), slave.Registers(10))
         Assert.Equal(1US, slave.Registers(11))
