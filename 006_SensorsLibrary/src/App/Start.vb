@@ -5,7 +5,8 @@ Imports SensorsLibrary
 Namespace App
 ''' <summary>
 ''' The program's start: App.exe takes the data folder (absolute, ending with a separator) that
-''' holds axsensors.xml, sets the sensors going and runs the WinForms loop.
+''' holds axsensors.xml (and axcameras.xml), sets the sensors and the video manager going and runs
+''' the WinForms loop.
 ''' </summary>
 Module Start
 
@@ -45,6 +46,9 @@ Module Start
                                   End Try
                               End Sub
         poll.Start()
+
+        ' The video manager beside the sensors: camera list, board scan and its own polling.
+        Dim video As Task = VideoLibrary.VideoModule.StartAsync(folder)
 
         Application.Run()
     End Sub
