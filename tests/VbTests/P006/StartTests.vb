@@ -6,7 +6,7 @@ Namespace P006
 
     ''' <summary>
     ''' App.exe started on a data folder with the device stand-ins: it finds each device's hub,
-    ''' polls, and writes the raw CSV logs with the values the devices send.
+    ''' polls, and writes the raw CSV logs with the values the devices send; the video manager starts too.
     ''' </summary>
     <Fact>
     Public Sub TheProgramPollsTheDevicesAndLogsTheirValues()
@@ -41,6 +41,8 @@ Namespace P006
       Assert.EndsWith(",2.75,NaN,19.5", File.ReadAllLines(logs(0))(1))
       Assert.EndsWith(",20.9,0.04,0,0", File.ReadAllLines(logs(1))(1))
       Assert.EndsWith(",21.5,0,0,0", File.ReadAllLines(logs(2))(1))
+      ' The video manager started beside the sensors: no board here, so an empty camera list.
+      Assert.True(File.Exists(folder & "axcameras.xml"))
     End Sub
   End Class
 End Namespace
