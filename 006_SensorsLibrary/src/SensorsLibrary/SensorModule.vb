@@ -117,7 +117,7 @@ Friend Module SensorModule
     ''' broadcast in SM_AnaloxBroadcast, and drops it when the analyser has been silent for 5 s.
     ''' </summary>
     Friend Sub StartAnaloxListener(sensors As IEnumerable(Of ISensor))
-        For Each s In sensors.Where(Function(x) x.Type = SensorTypes.Analox AndAlso x.Master IsNot Nothing AndAlso Not TypeOf x Is Form)
+        For Each s In sensors.Where(Function(x) x.Type = SensorTypes.Analox AndAlso x.Master IsNot Nothing)
             Dim hub As SensorHub = s.Master, addr As Integer = s.Address
             Dim listener As New Threading.Thread(Sub()
                                                      Dim heard As Date = Now

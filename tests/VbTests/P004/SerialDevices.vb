@@ -1,5 +1,4 @@
 Imports HardwareLibrary
-Imports System.Diagnostics
 
 Namespace P004
   ''' <summary>
