@@ -507,7 +507,7 @@ Friend Class VD_Sensoray2253
         Dim started As Boolean = False
         Try
             Ffmpeg = New Process
-            Ffmpeg.StartInfo.FileName = FfmpegPath()
+            Ffmpeg.StartInfo.FileName = If(VM_IsAdmin, Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\JALVITRA", Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Jalvitra") & "\AxDDM3\ffmpeg.exe"
             Ffmpeg.StartInfo.UseShellExecute = False
             Ffmpeg.StartInfo.RedirectStandardInput = True
             Ffmpeg.StartInfo.RedirectStandardError = True
@@ -523,27 +523,13 @@ Friend Class VD_Sensoray2253
             Ffmpeg.BeginErrorReadLine()
             ' Any failure in this reflection lookup is swallowed by the Catch below. The encoder
             ' has already been started by then and keeps running.
-            AddToJanitor(Ffmpeg)
+            Dim janitortype As Type = Reflection.Assembly.GetEntryAssembly.GetType("AxDDM3.Application").GetField("Janitor").FieldType
+            Dim janitor As Object = Activator.CreateInstance(janitortype)
+            janitortype.GetMethod("AddProcess", New Type() {GetType(IntPtr)}).Invoke(janitor, New Object() {Ffmpeg.Handle})
         Catch ex As Exception
             ' A process that never started is dropped, so no one asks it whether it has exited.
             If Not started Then Ffmpeg = Nothing
         End Try
-    End Sub
-
-    ''' <summary>
-    ''' Where ffmpeg is looked for; the HD device class uses it too.
-    ''' </summary>
-    Friend Shared Function FfmpegPath() As String
-        Return If(VM_IsAdmin, Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\JALVITRA", Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\Jalvitra") & "\AxDDM3\ffmpeg.exe"
-    End Function
-
-    ''' <summary>
-    ''' Hands the process to the host application's janitor; throws outside that application.
-    ''' </summary>
-    Friend Shared Sub AddToJanitor(process As Process)
-        Dim janitortype As Type = Reflection.Assembly.GetEntryAssembly.GetType("AxDDM3.Application").GetField("Janitor").FieldType
-        Dim janitor As Object = Activator.CreateInstance(janitortype)
-        janitortype.GetMethod("AddProcess", New Type() {GetType(IntPtr)}).Invoke(janitor, New Object() {process.Handle})
     End Sub
 
     Private Sub StopFFMPEG()
