@@ -209,8 +209,6 @@ namespace DirectShowLib
             System.Threading.Interlocked.Increment(ref m_lost);
         }
 
-        public void PlugIn() { m_present = true; }
-
         /// <summary>A reboot re-connects the board to USB: its graphs see it go.</summary>
         internal void Reboot() { System.Threading.Interlocked.Increment(ref m_lost); }
 
