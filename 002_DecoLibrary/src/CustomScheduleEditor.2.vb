@@ -141,7 +141,7 @@ Public Class CustomScheduleEditor
     End Sub
 
     Public Sub UpdateOutputSchedule_FromDepth() 'Core algorithm of this program. Updates output from input.
-        ' Families ordered at or after RecTrimix skip the table lookup, and the schedule is reset
+        ' Families ordered at or after None skip the table lookup, and the schedule is reset
         ' instead.
         If decotablemanager.Family < TableFamily.None Then
             ' An out-of-range index is set to 0 through the field, so the property setter and its
