@@ -120,7 +120,6 @@ Public Class ScheduleModifier_Repetitive
     ''' <summary>
     ''' DCIEM repetitive factor read for the last group and the surface interval.
     ''' </summary>
-    Public ReadOnly Property LD_RepetitionFactor As String = ""
     Public ReadOnly Property LD_RepetitionFactorVal As Double = Double.NaN
 
     ''' <summary>
@@ -132,7 +131,6 @@ Public Class ScheduleModifier_Repetitive
     Public ReadOnly Property EffectiveBottomTime As Double = Double.NaN
     Public ReadOnly Property DiveIsRepetitive As Boolean
     Public ReadOnly Property RepetitiveError As Boolean
-    Public ReadOnly Property RepetitiveErrorMessage As String = ""
 
     Private ReadOnly Property tablemanager As DecoTableManager
         Get
@@ -167,13 +165,13 @@ Public Class ScheduleModifier_Repetitive
         End If
         If _LastGroup Is Nothing Then _LastGroup = ""
 
-        _LD_RepetitionFactor = ""
         _LD_RepetitionFactorVal = Double.NaN
         _AdjustedGroup = ""
         If IsAccounted AndAlso Not String.IsNullOrWhiteSpace(LastGroup) Then
             Select Case tablemanager.Family
                 Case TableFamily.DCIEM_Ft, TableFamily.DCIEM_M
-                    tablemanager.TableData_DCIEMRepetitive.GetFactor(LastGroup, SurfaceInterval, _LD_RepetitionFactor, _LD_RepetitionFactorVal)
+                    Dim factor As String = ""
+                    tablemanager.TableData_DCIEMRepetitive.GetFactor(LastGroup, SurfaceInterval, factor, _LD_RepetitionFactorVal)
                 Case TableFamily.Norwegian
                     tablemanager.TableData_NorwegianRepetitive.GetAjustedGroup(LastGroup, SurfaceInterval, _AdjustedGroup)
             End Select
@@ -182,7 +180,6 @@ Public Class ScheduleModifier_Repetitive
         NotifyPropertyChanged("IsAccounted")
         NotifyPropertyChanged("LastGroup")
         NotifyPropertyChanged("SurfaceInterval")
-        NotifyPropertyChanged("LD_RepetitionFactor")
         NotifyPropertyChanged("LD_RepetitionFactorVal")
         NotifyPropertyChanged("AdjustedGroup")
     End Sub
@@ -196,23 +193,22 @@ Public Class ScheduleModifier_Repetitive
         _Penality = Double.NaN
         _EffectiveBottomTime = bottomtime
         _RepetitiveError = False
-        _RepetitiveErrorMessage = ""
 
         If IsAccounted AndAlso Not String.IsNullOrWhiteSpace(LastGroup) Then
             Select Case tablemanager.Family
                 Case TableFamily.DCIEM_Ft, TableFamily.DCIEM_M
                     If Not tablemanager.TableData_DCIEMRepetitive.groups.Contains(LastGroup) Then
-                        ApplyError("Last dive group not found in repetitive table")
+                        ApplyError()
                     ElseIf Not Double.IsNaN(LD_RepetitionFactorVal) Then
                         _EffectiveBottomTime = bottomtime * LD_RepetitionFactorVal
                     End If
                 Case TableFamily.Norwegian
                     If String.IsNullOrEmpty(AdjustedGroup) Then
-                        ApplyError("Last dive group not found in repetitive table")
+                        ApplyError()
                     ElseIf AdjustedGroup <> "-" Then
                         tablemanager.TableData_NorwegianRepetitive.GetPenality(tabledepth, AdjustedGroup, _Penality)
                         If Double.IsNaN(Penality) Then
-                            ApplyError("No repetitive penalty for this depth and group")
+                            ApplyError()
                         Else
                             _EffectiveBottomTime = bottomtime + Penality
                         End If
@@ -223,13 +219,11 @@ Public Class ScheduleModifier_Repetitive
         NotifyPropertyChanged("Penality")
         NotifyPropertyChanged("EffectiveBottomTime")
         NotifyPropertyChanged("RepetitiveError")
-        NotifyPropertyChanged("RepetitiveErrorMessage")
     End Sub
 
-    Private Sub ApplyError(message As String)
+    Private Sub ApplyError()
         _EffectiveBottomTime = Double.NaN
         _RepetitiveError = True
-        _RepetitiveErrorMessage = message
     End Sub
 
     ''' <summary>
@@ -246,12 +240,10 @@ Public Class ScheduleModifier_Repetitive
         _EffectiveBottomTime = Double.NaN
         _DiveIsRepetitive = False
         _RepetitiveError = False
-        _RepetitiveErrorMessage = ""
         NotifyPropertyChanged("Penality")
         NotifyPropertyChanged("EffectiveBottomTime")
         NotifyPropertyChanged("DiveIsRepetitive")
         NotifyPropertyChanged("RepetitiveError")
-        NotifyPropertyChanged("RepetitiveErrorMessage")
     End Sub
 
 #End Region

@@ -117,15 +117,15 @@ Public Class ScheduleModifier_RiskFactors
 #End Region
 #Region " Outputs "
 
-    Public ReadOnly Property IsAccounted As Boolean
     Public ReadOnly Property TotalRiskFactor As Integer
 
     Friend Sub ComputeOutputs_FromTable()
+        Dim accounted As Boolean
         With editor.profile.DecoTableManager
-            _IsAccounted = .FamilyDetail.RiskFactorsAccountedTables.Contains(.SelectedTable)
+            accounted = .FamilyDetail.RiskFactorsAccountedTables.Contains(.SelectedTable)
         End With
         Dim total As Integer = 0
-        If IsAccounted Then
+        If accounted Then
             If AgeOver50 Then total += 1
             If BmiOver30 Then total += 1
             If Sedentary Then total += 1
@@ -133,7 +133,6 @@ Public Class ScheduleModifier_RiskFactors
             If Workload = Workloads.High Then total += 1
         End If
         _TotalRiskFactor = total
-        NotifyPropertyChanged("IsAccounted")
         NotifyPropertyChanged("TotalRiskFactor")
     End Sub
 
