@@ -1,4 +1,3 @@
-Imports System.Xml
 Imports DecoLibrary
 
 Namespace P002
@@ -141,8 +140,7 @@ Namespace P002
     <Fact>
     Public Sub TextsConvertBackToTheirValues()
       For Each f As TableFamily In [Enum].GetValues(GetType(TableFamily))
-        Dim expected = If(f = TableFamily.None, TableFamily.None, f)
-        Assert.Equal(expected, DecoStringUtilities.GetTableFamily(DecoStringUtilities.GetTableFamilyStr(f)))
+        Assert.Equal(f, DecoStringUtilities.GetTableFamily(DecoStringUtilities.GetTableFamilyStr(f)))
       Next
       Assert.Equal(TableFamily.None, DecoStringUtilities.GetTableFamily("unknown"))
       Assert.Equal(Workloads.High, DecoStringUtilities.GetWorkload(DecoStringUtilities.GetWorkloadStr(Workloads.High), DciemM))
