@@ -412,13 +412,10 @@ namespace DirectShowLib
 
     public partial class LAVVideoDecoder : StandInTransform, ILAVVideoSettings
     {
-        internal bool RuntimeConfig, TrayIcon;
-        internal LAVHWAccel HWAccel;
+        public int SetRuntimeConfig(bool bRuntimeConfig) { return Hr.Ok; }
 
-        public int SetRuntimeConfig(bool bRuntimeConfig) { RuntimeConfig = bRuntimeConfig; return Hr.Ok; }
+        public int SetTrayIcon(bool bEnabled) { return Hr.Ok; }
 
-        public int SetTrayIcon(bool bEnabled) { TrayIcon = bEnabled; return Hr.Ok; }
-
-        public int SetHWAccel(LAVHWAccel hwAccel) { HWAccel = hwAccel; return Hr.Ok; }
+        public int SetHWAccel(LAVHWAccel hwAccel) { return Hr.Ok; }
     }
 }

@@ -28,9 +28,6 @@ namespace DirectShowLib
         private Thread m_pump;
         private volatile bool m_pumping;
         private int m_volume;
-        internal IntPtr NotifyWindow;
-        internal int NotifyMessage;
-        internal IReferenceClock SyncSource;
 
         public int AddFilter(IBaseFilter pFilter, string pName)
         {
@@ -232,11 +229,7 @@ namespace DirectShowLib
                 m_events.Enqueue(code);
         }
 
-        public int SetSyncSource(IReferenceClock pClock)
-        {
-            SyncSource = pClock;
-            return Hr.Ok;
-        }
+        public int SetSyncSource(IReferenceClock pClock) { return Hr.Ok; }
 
         public int GetEvent(out EventCode lEventCode, out IntPtr lParam1, out IntPtr lParam2, int msTimeout)
         {
@@ -264,12 +257,7 @@ namespace DirectShowLib
 
         public int FreeEventParams(EventCode lEvCode, IntPtr lParam1, IntPtr lParam2) { return Hr.Ok; }
 
-        public int SetNotifyWindow(IntPtr hwnd, int lMsg, IntPtr lInstanceData)
-        {
-            NotifyWindow = hwnd;
-            NotifyMessage = lMsg;
-            return Hr.Ok;
-        }
+        public int SetNotifyWindow(IntPtr hwnd, int lMsg, IntPtr lInstanceData) { return Hr.Ok; }
 
         private ISeekableSource Seekable()
         {

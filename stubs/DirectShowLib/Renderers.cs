@@ -1,6 +1,6 @@
 // Stand-in for DirectShow's video renderers (VMR-7, VMR-9, EVR) and MPEG-2 transport stream
 // filters. A renderer draws nothing: it counts the frames it gets, keeps the last one and the
-// window and rectangle it was given, and makes a 32-bit image of the connected frame size from
+// rectangle it was given, and makes a 32-bit image of the connected frame size from
 // the last frame's bytes when a snapshot is asked for.
 using System;
 using System.Collections.Generic;
@@ -17,10 +17,7 @@ namespace DirectShowLib
         private int m_frames;
         private byte[] m_last;
         private long m_lastTime;
-        internal IntPtr Window;
         internal DsRect Destination = new DsRect();
-        internal int AspectMode;
-        internal int Deinterlace;
 
         protected StandInVideoRenderer(string pinName) { AddPin(pinName, PinDirection.Input); }
 
@@ -99,18 +96,15 @@ namespace DirectShowLib
 
     public partial class VideoMixingRenderer : StandInVideoRenderer, IVMRFilterConfig, IVMRWindowlessControl, IVMRDeinterlaceControl
     {
-        internal VMRMode Mode;
-        internal int Streams;
-
         public VideoMixingRenderer() : base("VMR Input0") { }
 
-        public int SetRenderingMode(VMRMode Mode) { this.Mode = Mode; return Hr.Ok; }
+        public int SetRenderingMode(VMRMode Mode) { return Hr.Ok; }
 
-        public int SetNumberOfStreams(int dwMaxStreams) { Streams = dwMaxStreams; return Hr.Ok; }
+        public int SetNumberOfStreams(int dwMaxStreams) { return Hr.Ok; }
 
-        public int SetAspectRatioMode(VMRAspectRatio AspectRatioMode) { AspectMode = (int)AspectRatioMode; return Hr.Ok; }
+        public int SetAspectRatioMode(VMRAspectRatio AspectRatioMode) { return Hr.Ok; }
 
-        public int SetVideoClippingWindow(IntPtr hwnd) { Window = hwnd; return Hr.Ok; }
+        public int SetVideoClippingWindow(IntPtr hwnd) { return Hr.Ok; }
 
         public int RepaintVideo(IntPtr hwnd, IntPtr hdc) { return Hr.Ok; }
 
@@ -118,23 +112,20 @@ namespace DirectShowLib
 
         public int GetCurrentImage(out IntPtr lpDib) { return DibWithHeader(out lpDib); }
 
-        public int SetDeinterlacePrefs(VMRDeinterlacePrefs dwDeinterlacePrefs) { Deinterlace = (int)dwDeinterlacePrefs; return Hr.Ok; }
+        public int SetDeinterlacePrefs(VMRDeinterlacePrefs dwDeinterlacePrefs) { return Hr.Ok; }
     }
 
     public partial class VideoMixingRenderer9 : StandInVideoRenderer, IVMRFilterConfig9, IVMRWindowlessControl9, IVMRDeinterlaceControl9
     {
-        internal VMRMode9 Mode;
-        internal int Streams;
-
         public VideoMixingRenderer9() : base("VMR Input0") { }
 
-        public int SetRenderingMode(VMRMode9 Mode) { this.Mode = Mode; return Hr.Ok; }
+        public int SetRenderingMode(VMRMode9 Mode) { return Hr.Ok; }
 
-        public int SetNumberOfStreams(int dwMaxStreams) { Streams = dwMaxStreams; return Hr.Ok; }
+        public int SetNumberOfStreams(int dwMaxStreams) { return Hr.Ok; }
 
-        public int SetAspectRatioMode(VMRAspectRatio9 AspectRatioMode) { AspectMode = (int)AspectRatioMode; return Hr.Ok; }
+        public int SetAspectRatioMode(VMRAspectRatio9 AspectRatioMode) { return Hr.Ok; }
 
-        public int SetVideoClippingWindow(IntPtr hwnd) { Window = hwnd; return Hr.Ok; }
+        public int SetVideoClippingWindow(IntPtr hwnd) { return Hr.Ok; }
 
         public int RepaintVideo(IntPtr hwnd, IntPtr hdc) { return Hr.Ok; }
 
@@ -142,7 +133,7 @@ namespace DirectShowLib
 
         public int GetCurrentImage(out IntPtr lpDib) { return DibWithHeader(out lpDib); }
 
-        public int SetDeinterlacePrefs(VMR9DeinterlacePrefs dwDeinterlacePrefs) { Deinterlace = (int)dwDeinterlacePrefs; return Hr.Ok; }
+        public int SetDeinterlacePrefs(VMR9DeinterlacePrefs dwDeinterlacePrefs) { return Hr.Ok; }
     }
 
     /// <summary>The EVR; its render and mixer services are the filter itself.</summary>
@@ -150,7 +141,6 @@ namespace DirectShowLib
     {
         internal static readonly Guid RenderService = new Guid("1092a86c-ab1a-459a-a336-831fbc4d11ff");
         internal static readonly Guid MixerService = new Guid("073cd2fc-6cf4-40b7-8859-e89552c841f8");
-        internal MFVideoMixPrefs MixPrefs;
 
         public EnhancedVideoRenderer() : base("EVR Input0") { }
 
@@ -194,13 +184,13 @@ namespace DirectShowLib
             return Hr.Ok;
         }
 
-        public int SetVideoWindow(IntPtr hwndVideo) { Window = hwndVideo; return Hr.Ok; }
+        public int SetVideoWindow(IntPtr hwndVideo) { return Hr.Ok; }
 
         public int RepaintVideo() { return Hr.Ok; }
 
-        public int SetAspectRatioMode(MFVideoARMode dwAspectRatioMode) { AspectMode = (int)dwAspectRatioMode; return Hr.Ok; }
+        public int SetAspectRatioMode(MFVideoARMode dwAspectRatioMode) { return Hr.Ok; }
 
-        public int SetMixingPrefs(MFVideoMixPrefs dwMixFlags) { MixPrefs = dwMixFlags; return Hr.Ok; }
+        public int SetMixingPrefs(MFVideoMixPrefs dwMixFlags) { return Hr.Ok; }
     }
 
     /// <summary>MPEG-2 transport stream packets of 188 bytes.</summary>
