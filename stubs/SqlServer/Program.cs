@@ -4,9 +4,8 @@
 // row counts and errors) and hands the SQL on to SQLite (Microsoft.Data.Sqlite), one in-memory
 // database per database name, kept while the stand-in runs. Logins are not checked.
 //
-// Usage: dotnet SqlServerStandIn.dll [--port N] [--log]
+// Usage: dotnet SqlServerStandIn.dll [--port N]
 //   --port 0 (the default) takes a free port; the first line printed is "listening on 127.0.0.1:PORT".
-//   --log writes each packet received, in hex, to standard error.
 using System.Net;
 using System.Net.Sockets;
 
@@ -14,15 +13,12 @@ namespace SqlServerStandIn;
 
 public static class Program
 {
-    public static bool Log;
-
     public static void Main(string[] args)
     {
         int port = 0;
         for (int i = 0; i < args.Length; i++)
         {
             if (args[i] == "--port" && i + 1 < args.Length) port = int.Parse(args[++i]);
-            else if (args[i] == "--log") Log = true;
         }
         var engine = new Engine();
         var listener = new TcpListener(IPAddress.Loopback, port);

@@ -25,7 +25,6 @@ public sealed class PacketStream
             int length = (header[2] << 8) | header[3];
             var body = new byte[length - 8];
             if (!Fill(body)) return null;
-            if (Program.Log) Console.Error.WriteLine("<< " + Convert.ToHexString(header) + " " + Convert.ToHexString(body));
             data.Write(body);
             if ((header[1] & 0x01) != 0) return (type, data.ToArray());
         }
