@@ -38,7 +38,7 @@ namespace DirectShowLib
         public string OsdText { get; private set; }
 
         /// <summary>The transport stream audio mode (0 none, 1 PCM, 2 AAC).</summary>
-        public int TsAudioMode { get; private set; }
+        internal int TsAudioMode { get; private set; }
 
         public int OverlayCount { get { lock (m_overlays) return m_overlays.Count; } }
 
@@ -186,7 +186,7 @@ namespace DirectShowLib
         }
 
         /// <summary>Number of video inputs of the selector.</summary>
-        public int Inputs { get; set; } = 2;
+        public int Inputs { get; } = 2;
 
         private byte[] Control(int id)
         {

@@ -421,11 +421,11 @@ namespace DirectShowLib
 
         public string Uri { get; }
 
-        public int Width { get; set; } = 1280;
+        public int Width { get; } = 1280;
 
-        public int Height { get; set; } = 720;
+        public int Height { get; } = 720;
 
-        public int FramesPerSecond { get; set; } = 25;
+        public int FramesPerSecond { get; } = 25;
 
         /// <summary>The WAVE format tag of its audio (0xFF AAC by default; 0 for none).</summary>
         public short AudioFormatTag { get; set; } = 0xFF;

@@ -26,7 +26,6 @@ namespace DirectShowLib
         internal const int NotConnected = unchecked((int)0x80040209);
         internal const int InvalidDirection = unchecked((int)0x80040208);
         internal const int NotInGraph = unchecked((int)0x8004025F);
-        internal const int WrongState = unchecked((int)0x80040227);
     }
 
     /// <summary>A media type with its own copy of the format block.</summary>
