@@ -297,14 +297,13 @@ namespace DirectShowLib
     public partial class SampleGrabber : StandInTransform, ISampleGrabber
     {
         private ISampleGrabberCB m_callback;
-        private int m_method;
 
+        /// <summary>Only SampleCB (0) is served: RenvoLor asks for no other.</summary>
         public int SetCallback(ISampleGrabberCB pCallback, int WhichMethodToCallback)
         {
-            if (WhichMethodToCallback != 0 && WhichMethodToCallback != 1)
-                return Hr.InvalidArg;
+            if (WhichMethodToCallback != 0)
+                return Hr.NotImpl;
             m_callback = pCallback;
-            m_method = WhichMethodToCallback;
             return Hr.Ok;
         }
 
@@ -313,17 +312,8 @@ namespace DirectShowLib
             ISampleGrabberCB cb = m_callback;
             if (cb != null)
             {
-                double seconds = time / 10000000.0;
                 using (var sample = new MediaSample(data))
-                {
-                    if (m_method == 0)
-                        cb.SampleCB(seconds, sample);
-                    else
-                    {
-                        sample.GetPointer(out IntPtr p);
-                        cb.BufferCB(seconds, p, data.Length);
-                    }
-                }
+                    cb.SampleCB(time / 10000000.0, sample);
             }
             base.Receive(input, data, time);
         }
