@@ -33,9 +33,6 @@ namespace DirectShowLib
             return Hr.Ok;
         }
 
-        /// <summary>The pin the file's chunks leave by.</summary>
-        internal abstract StandInPin Stream();
-
         private long Chunks() { return (m_length + ChunkSize - 1) / ChunkSize; }
 
         public long Duration => Chunks() * ChunkTime;
@@ -73,7 +70,7 @@ namespace DirectShowLib
                 var chunk = new byte[(int)Math.Min(ChunkSize, m_length - m_stream.Position)];
                 int n = m_stream.Read(chunk, 0, chunk.Length);
                 Array.Resize(ref chunk, n);
-                Stream()?.Deliver(chunk, m_chunk * ChunkTime);
+                Output(0)?.Deliver(chunk, m_chunk * ChunkTime);
                 m_chunk++;
                 m_due += ChunkTime;
             }
@@ -90,8 +87,6 @@ namespace DirectShowLib
     public partial class FileSource : StandInFileSource
     {
         public FileSource() { AddPin("Output", PinDirection.Output); }
-
-        internal override StandInPin Stream() { return Output(0); }
     }
 
     /// <summary>Splits a file's stream: what arrives goes out by the "Video" pin.</summary>
@@ -113,8 +108,6 @@ namespace DirectShowLib
             AddPin("Video", PinDirection.Output).Offered.Add(MediaFormat.Video(MediaSubType.Video.H264, StandInVideoRenderer.DefaultWidth, StandInVideoRenderer.DefaultHeight, ChunkTime));
             AddPin("Audio", PinDirection.Output).Offered.Add(MediaFormat.Audio(0xFF, 48000, 2));
         }
-
-        internal override StandInPin Stream() { return Output(0); }
     }
 
     /// <summary>Receives a registered camera's H.264 frames and, where it has audio, its audio frames.</summary>
