@@ -1,6 +1,5 @@
 Imports System.Collections.Concurrent
 Imports System.Threading
-Imports System.Threading.Tasks
 Imports VideoLibrary
 
 Namespace P005
