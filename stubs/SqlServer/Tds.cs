@@ -71,7 +71,6 @@ public sealed class PacketStream
 public sealed class TdsWriter
 {
     private readonly MemoryStream _m = new();
-    public int Position => (int)_m.Position;
     public byte[] ToArray() => _m.ToArray();
 
     public void Byte(int v) => _m.WriteByte((byte)v);
@@ -108,7 +107,7 @@ public sealed class TdsReader
     private readonly byte[] _b;
     public int Pos;
 
-    public TdsReader(byte[] b, int pos = 0) { _b = b; Pos = pos; }
+    public TdsReader(byte[] b) { _b = b; }
     public bool AtEnd => Pos >= _b.Length;
 
     public byte Byte() => _b[Pos++];
