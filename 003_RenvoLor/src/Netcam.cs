@@ -669,9 +669,9 @@ namespace RenvoLor {
         {
             var errc = (int)ErrorType.Unspecified;
 
-            if (m_vISample == null)
-                return (int)ErrorType.NotRunning;
             if (cb != null) {
+                if (m_vISample == null)
+                    return (int)ErrorType.NotRunning;
                 m_vCallback = new SampleGrabberCB();
                 m_vCallback.sampleEvent += cb;
                 errc = m_vISample.SetCallback(m_vCallback, 0);
