@@ -14,8 +14,6 @@ namespace RenvoLor
 
         public event callback sampleEvent;
 
-        public SampleGrabberCB() { }
-
         public int SampleCB(double SampleTime, IMediaSample pSample)
         {
             if (pSample == null)
