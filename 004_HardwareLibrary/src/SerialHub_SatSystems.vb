@@ -16,13 +16,13 @@ Partial Public Class SerialHub
         Dim part1 = response(1).Split(" ")
         Dim part2 = response(2).Split(" ")
         data.Date = DateTime.Now
-        data.Value1 = Double.Parse(CStr(part1(0)))
+        data.Value1 = Double.Parse(CStr(part1(0)), Globalization.CultureInfo.InvariantCulture)
         data.Unit1 = CStr(part1(1))
-        data.Value2 = Double.Parse(CStr(part2(0)))
+        data.Value2 = Double.Parse(CStr(part2(0)), Globalization.CultureInfo.InvariantCulture)
         data.Unit2 = CStr(part2(1))
-        ' When the second-to-last field contains "M", its number fills both Alarms and
-        ' MutedAlarms. Otherwise Alarms comes from the third-to-last field and MutedAlarms is 0.
-        data.Alarms = CUShort(If(response(response.Length - 2).Contains("M"), response(response.Length - 2).Split(" ")(0), response(response.Length - 3).Split(" ")(0)))
+        ' When the second-to-last field contains "M", its number is MutedAlarms and Alarms comes
+        ' from the third-to-last field. Otherwise Alarms is the second-to-last field and MutedAlarms is 0.
+        data.Alarms = CUShort(If(response(response.Length - 2).Contains("M"), response(response.Length - 3).Split(" ")(0), response(response.Length - 2).Split(" ")(0)))
         data.MutedAlarms = CUShort(If(response(response.Length - 2).Contains("M"), response(response.Length - 2).Split(" ")(0), Nothing))
         data.Statuses = CUShort(response(response.Length - 1).Split(" ")(0))
 

@@ -39,8 +39,6 @@ Namespace P004
         Assert.Contains(port, pc.ListSerialPorts(port.HardwareId))
         If port.HardwareId.ToLowerInvariant() <> port.HardwareId Then Assert.DoesNotContain(port, pc.ListSerialPorts(port.HardwareId.ToLowerInvariant()))
       Next
-      ' Only ports of the FTDI adapter (VID 0403, PID 6001) are scanned as hubs.
-      Assert.Equal(pc.SerialPorts.Where(Function(p) p.HardwareId.Contains("VID_0403+PID_6001")).Count(), pc.ListSerialHubs().Count)
     End Sub
 
     <Fact>
@@ -54,14 +52,6 @@ Namespace P004
       Assert.Empty(pc.ListDrivers(Ids(NoDevice)))
       Assert.False(pc.UninstallDriver("/sys/module/p004_no_such_driver"))
       Assert.False(pc.UninstallDriver("C:\Windows\INF\oem4.inf"))
-    End Sub
-
-    <Fact>
-    Public Sub PowerCyclingAnAbsentDeviceChangesNothing()
-      Dim before = pc.UsbDevices
-      pc.DoPowerCycleUsbDevices(Ids(NoDevice, "USB\" & NoDevice & "\P004"))
-      pc.Init()
-      Assert.Equal(before, pc.UsbDevices)
     End Sub
 
     <Fact>

@@ -6,7 +6,8 @@ Namespace P004
   Public Class BusDevices
     Inherits SerialDevices
     Public Sub New()
-      MyBase.New("keller:5:1.013:21.5", "keller:3:2.5:18:16", "satsystems:12:OXY-CO2 Monitor:2;20.9 %O2;0.04 %CO2;3 A;1 M;4 S")
+      MyBase.New("keller:5:1.013:21.5", "keller:3:2.5:18:16", "satsystems:12:OXY-CO2 Monitor:2;20.9 %O2;0.04 %CO2;3 A;1 M;4 S",
+                 "satsystems:14:OXY-CO2 Monitor:2;19.5 %O2;1.25 %CO2;0 A;2 S")
     End Sub
   End Class
 
@@ -48,8 +49,21 @@ Namespace P004
       Assert.False(gas.IsEmpty)
       Assert.Equal({20.9, 0.04}, {gas.Value1, gas.Value2})
       Assert.Equal({"%O2", "%CO2"}, {gas.Unit1, gas.Unit2})
-      Assert.Equal({1US, 1US, 4US}, {gas.Alarms, gas.MutedAlarms, gas.Statuses})
+      Assert.Equal({3US, 1US, 4US}, {gas.Alarms, gas.MutedAlarms, gas.Statuses})
       Assert.Throws(Of TimeoutException)(Function() hub.SatSystems_GetModel(13))
+    End Sub
+
+    <Fact>
+    Public Sub SatSystemsReadingWithoutMutedAlarmsInACommaCulture()
+      Dim culture = Thread.CurrentThread.CurrentCulture
+      Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+      Try
+        Dim gas = hub.SatSystems_GetReadings(14)
+        Assert.Equal({19.5, 1.25}, {gas.Value1, gas.Value2})
+        Assert.Equal({0US, 0US, 2US}, {gas.Alarms, gas.MutedAlarms, gas.Statuses})
+      Finally
+        Thread.CurrentThread.CurrentCulture = culture
+      End Try
     End Sub
   End Class
 
