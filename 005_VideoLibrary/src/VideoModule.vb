@@ -145,7 +145,7 @@ Public Module VideoModule
                     cam.UpdateAudioVisualData()
                 End If
             Next
-            If VM_Cameras.Any(Function(c) c.Status <> CameraStatus.Active) Then Await RescanAsync()
+            Await RescanAsync()
         Catch ex As Exception
             Console.WriteLine($"VideoModule: {ex.Message}")
         Finally

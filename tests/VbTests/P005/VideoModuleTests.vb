@@ -47,5 +47,26 @@ Namespace P005
       doc.Load(folder & "axcameras.xml")
       Assert.Empty(doc.SelectNodes("/Cameras/Camera"))
     End Sub
+
+    ''' <summary>The poll lists the boards on each tick: one plugged in after the start is tried.</summary>
+    <Fact>
+    Public Sub Poll_TriesABoardPluggedInAfterTheStart()
+      VideoModule.StartAsync(folder).Wait()
+      Dim tried As New List(Of Camera)
+      Dim added As Specialized.NotifyCollectionChangedEventHandler =
+        Sub(sender, e) If e.NewItems IsNot Nothing Then tried.AddRange(e.NewItems.Cast(Of Camera)())
+      AddHandler VideoModule.VM_Cameras.CollectionChanged, added
+      Try
+        StandInDevices.AddSensoray2253()
+        Dim until = Date.Now.AddSeconds(5)
+        While tried.Count = 0 AndAlso Date.Now < until
+          Windows.Forms.Application.DoEvents()
+          Threading.Thread.Sleep(50)
+        End While
+      Finally
+        RemoveHandler VideoModule.VM_Cameras.CollectionChanged, added
+      End Try
+      Assert.Single(tried)
+    End Sub
   End Class
 End Namespace
