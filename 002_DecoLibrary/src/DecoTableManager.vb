@@ -133,6 +133,12 @@ Public Class DecoTableManager
         End Get
     End Property
 
+    Public ReadOnly Property NitroxAllowed As Boolean
+        Get
+            Return FamilyDetail.NitroxAccountedTables.Contains(SelectedTable)
+        End Get
+    End Property
+
     Public Sub AddHandler_OnSelectionChanged(handler As EventHandler)
         _selectionchanged = CType([Delegate].Combine(_selectionchanged, handler), EventHandler)
     End Sub

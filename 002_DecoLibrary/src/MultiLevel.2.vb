@@ -651,9 +651,8 @@ Partial Public Class MultiLevel
 
     Protected Overrides Sub LoadFromXmlNode(node As System.Xml.XmlNode)
         MyBase.LoadFromXmlNode(node)
-        ' The loaded text goes through Visual Basic's implicit String-to-Double conversion.
-        ' Text that is not numeric throws an InvalidCastException.
-        _targettime = XmlUtilities.LoadElement_String(node, "TargetTime", Nothing)
+        ' Read as the other numbers are, so the saved text reads back in any culture.
+        _targettime = XmlUtilities.LoadElement_Double(node, "TargetTime")
     End Sub
 
 End Class

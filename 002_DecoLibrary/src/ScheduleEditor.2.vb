@@ -1,6 +1,7 @@
 Imports System.Collections.ObjectModel
 Imports DataStorageLibrary
 Imports System.Xml
+Imports App.Resources
 
 ''' <summary>
 ''' Computes schedules in a cascade of levels: L0 table change, L1 depth, L2 bottom time, L3
@@ -243,12 +244,16 @@ Public Class ScheduleEditor
     ReadOnly Property OutputSchedError As Boolean
 
     ReadOnly Property MultiLevelWarning As Boolean
+    ReadOnly Property NitroxWarning As Boolean
+    ReadOnly Property ArchivedTableWarning As Boolean
 
     ReadOnly Property DepthErrorMessage As String
     ReadOnly Property BottomTimeErrorMessage As String
     ReadOnly Property OutputSchedErrorMessage As String
 
     ReadOnly Property MultiLevelWarningMessage As String
+    ReadOnly Property NitroxWarningMessage As String
+    ReadOnly Property ArchivedTableWarningMessage As String
 
     ''' <summary>
     ''' Multi-level warnings and increment errors do not count as editor errors.
@@ -307,6 +312,8 @@ Public Class ScheduleEditor
         HideDepthError()
         HideBottomTimeError()
         HideIncrementError()
+        HideNitroxWarning()
+        HideArchivedTableWarning()
 
         'Compute new Modifiers => Without OutputUpdate
         ModRiskFactors.ComputeOutputs_FromTable()
@@ -544,6 +551,13 @@ Public Class ScheduleEditor
                 Return doupdate
             End If
 
+        End If
+
+        ' A ppO2 above 1.5 on a table that allows nitrox is only a warning: the table depth stays.
+        If profile.DecoTableManager.NitroxAllowed AndAlso profile.FirstLevel.PartialPressureOxygen > 1.5 Then
+            ApplyNitroxWarning(StringResources.GetString129())
+        Else
+            HideNitroxWarning()
         End If
 
         HideDepthError()
@@ -1257,6 +1271,17 @@ Public Class ScheduleEditor
 #Region " Errors Management "
 
     ''' <summary>
+    ''' A table counts as archived when its name contains the archive marker.
+    ''' </summary>
+    Sub UpdateArchivedTableWarning()
+        If profile.DecoTableManager.SelectedTable.Contains(StringResources.GetString45()) Then
+            ApplyArchivedTableWarning(StringResources.GetString118())
+        Else
+            HideArchivedTableWarning()
+        End If
+    End Sub
+
+    ''' <summary>
     ''' A depth error clears the bottom time and increment errors, because it resets their outputs
     ''' too.
     ''' </summary>
@@ -1307,6 +1332,28 @@ Public Class ScheduleEditor
 
     End Sub
 
+    Private Sub ApplyNitroxWarning(message As String)
+
+        _NitroxWarning = True
+        _NitroxWarningMessage = message
+
+        NotifyPropertyChanged("NitroxWarning")
+        NotifyPropertyChanged("NitroxWarningMessage")
+        NotifyPropertyChanged("EditorError")
+
+    End Sub
+
+    Private Sub ApplyArchivedTableWarning(message As String)
+
+        _ArchivedTableWarning = True
+        _ArchivedTableWarningMessage = message
+
+        NotifyPropertyChanged("ArchivedTableWarning")
+        NotifyPropertyChanged("ArchivedTableWarningMessage")
+        NotifyPropertyChanged("EditorError")
+
+    End Sub
+
     Private Sub HideDepthError()
 
         _DepthError = False
@@ -1335,6 +1382,28 @@ Public Class ScheduleEditor
 
         NotifyPropertyChanged("OutputSchedError")
         NotifyPropertyChanged("OutputSchedErrorMessage")
+        NotifyPropertyChanged("EditorError")
+
+    End Sub
+
+    Private Sub HideNitroxWarning()
+
+        _NitroxWarning = False
+        _NitroxWarningMessage = ""
+
+        NotifyPropertyChanged("NitroxWarning")
+        NotifyPropertyChanged("NitroxWarningMessage")
+        NotifyPropertyChanged("EditorError")
+
+    End Sub
+
+    Private Sub HideArchivedTableWarning()
+
+        _ArchivedTableWarning = False
+        _ArchivedTableWarningMessage = ""
+
+        NotifyPropertyChanged("ArchivedTableWarning")
+        NotifyPropertyChanged("ArchivedTableWarningMessage")
         NotifyPropertyChanged("EditorError")
 
     End Sub

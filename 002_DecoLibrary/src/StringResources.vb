@@ -95,6 +95,9 @@ Namespace Global.App.Resources
         Public Shared Function GetString44() As String
             Return "GetString44"
         End Function
+        Public Shared Function GetString45() As String
+            Return "GetString45"
+        End Function
         Public Shared Function GetString46() As String
             Return "GetString46"
         End Function
@@ -163,6 +166,12 @@ Namespace Global.App.Resources
         End Function
         Public Shared Function GetString108() As String
             Return "GetString108"
+        End Function
+        Public Shared Function GetString118() As String
+            Return "GetString118"
+        End Function
+        Public Shared Function GetString129() As String
+            Return "GetString129"
         End Function
         Public Shared Function GetString239() As String
             Return "GetString239"

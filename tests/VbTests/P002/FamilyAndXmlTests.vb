@@ -102,6 +102,22 @@ Namespace P002
     End Sub
 
     <Fact>
+    Public Sub LevelTargetTimeReadsBackInACommaCulture()
+      Dim saved = Threading.Thread.CurrentThread.CurrentCulture
+      Try
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Dim p = Plan(24, 35)
+        p.MultiLevelDive = True
+        p.MultiLevelDive_Targets(0).TargetTime = 12.5
+        Dim doc As New XmlDocument
+        Dim q As New PlanningTemplate(p.CreateXmlNode(doc, "Template"))
+        Assert.Equal(12.5, q.MultiLevelDive_Targets.Single().TargetTime)
+      Finally
+        Threading.Thread.CurrentThread.CurrentCulture = saved
+      End Try
+    End Sub
+
+    <Fact>
     Public Sub SurfaceStopChoiceSurvivesSavingWhereTheTableAllowsIt()
       Dim p = Plan(18, 60, NorwegianSurface, TableFamily.Norwegian)
       p.ScheduleEditor.AddSurfaceStop = True

@@ -30,6 +30,21 @@ Namespace P002
     End Sub
 
     <Fact>
+    Public Sub OxygenPartialPressureAboveTheLimitWarnsOnANitroxTable()
+      Dim p = Plan(21, 15, Norwegian, TableFamily.Norwegian)
+      p.OxygenLevel = 50
+      Assert.Equal(1.55, p.FirstLevel.PartialPressureOxygen, 5)
+      Assert.True(p.ScheduleEditor.NitroxWarning)
+      Assert.Equal("GetString129", p.ScheduleEditor.NitroxWarningMessage)
+      Assert.False(p.ScheduleEditor.EditorError)
+      p.OxygenLevel = 32
+      Assert.False(p.ScheduleEditor.NitroxWarning)
+      Dim dciem = Plan(21, 15)
+      dciem.OxygenLevel = 50
+      Assert.False(dciem.ScheduleEditor.NitroxWarning)
+    End Sub
+
+    <Fact>
     Public Sub DecompressionRowGivesItsStopsAndTheFinalAscent()
       Dim ed = Plan(18, 55).ScheduleEditor
       Assert.Equal("60", ed.FirstLevelSchedule.TableBottomTime)
