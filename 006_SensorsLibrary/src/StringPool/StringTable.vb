@@ -1,6 +1,6 @@
-' The code's own hidden strings. They are not decoded here: each member returns its own name
-' (Text160 returns "Text160") as a placeholder, so the jobs that rest on the real text (the
-' Modbus element names, CSV headers and date formats) run only as far as the README says.
+' The code's own hidden strings. They are not decoded here: each member but Text160 returns its
+' own name (Text161 returns "Text161") as a placeholder, so the jobs that rest on the real text
+' (the Modbus element names, CSV headers and formats) run only as far as the README says.
 Namespace StringPool
 Friend NotInheritable Class StringTable
     Friend Shared Function Text10() As String
@@ -39,8 +39,12 @@ Friend NotInheritable Class StringTable
     Friend Shared Function Text117() As String
         Return "Text117"
     End Function
+    ''' <summary>
+    ''' Used only as a date format whose text must read back through CDate, which no name can be:
+    ''' String.Empty is the general date format, which decodes nothing and puts no text in its place.
+    ''' </summary>
     Friend Shared Function Text160() As String
-        Return "Text160"
+        Return String.Empty
     End Function
     Friend Shared Function Text161() As String
         Return "Text161"

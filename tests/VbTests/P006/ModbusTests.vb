@@ -5,17 +5,25 @@ Namespace P006
   <Collection("P006")>
   Public Class ModbusTests
 
-    ''' <summary>
-    ''' With StringTable's placeholders the date format is "Text160", so every Modbus object throws
-    ''' as it is made, and a Modbus node stops the loading of the sensor file.
-    ''' </summary>
     <Fact>
-    Public Sub UnderThePlaceholdersNoModbusDeviceCanBeMade()
-      Assert.Throws(Of InvalidCastException)(Function() New Modbus(1, "Pump"))
+    Public Async Function AModbusDeviceFromTheSensorFileReadsItsParametersThroughTheHub() As Task
+      Dim slave As ModbusSlave = Devices.Start("modbus:0:9:10=16457;11=4059;20=65535")
+      Dim hub = OpenHub(slave)
       Dim folder = NewFolder()
-      File.WriteAllText(folder & "axsensors.xml", "<Sensors><Modbus><Text74>m</Text74><Text113>Pump</Text113><Text34>1</Text34><Type>Modbus</Type></Modbus></Sensors>")
-      Assert.Throws(Of InvalidCastException)(Sub() LoadFile(folder).GetAllSensors())
-    End Sub
+      Try
+        File.WriteAllText(folder & "axsensors.xml", "<Sensors><Modbus><Text74>m</Text74><Text113>Pump</Text113><Text34>9</Text34><Type>Modbus</Type><Text161>" &
+          "<Text162><Text82>Input</Text82><Text34>10</Text34><Text164>Single32BitFloat</Text164><Text165>Read</Text165><Text172>2</Text172></Text162>" &
+          "<Text162><Text82>Holding</Text82><Text34>20</Text34><Text164>Signed16BitInteger</Text164><Text165>Read</Text165></Text162></Text161></Modbus></Sensors>")
+        Dim pump As Modbus = LoadFile(folder).GetAllSensors().Single()
+        pump.Master = hub
+        Await pump.ReadDataAsync()
+        Assert.Equal(DeviceStatus.Active, pump.Status)
+        Assert.Equal({"3.14", "-1"}, pump.Readings.Select(Function(r) r.Value))
+      Finally
+        hub.Close()
+        slave.Close()
+      End Try
+    End Function
 
     <Fact>
     Public Sub TheHubSelectsWritesAndReadsASlave()
