@@ -206,9 +206,9 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
             Dim d As Double
             d = Double.Parse(w(2).Substring(p - 2), NumberStyles.Any, CultureInfo.InvariantCulture)
             d = d / 60
-            ' The hemisphere sign is already on the degrees, so the minutes are subtracted for S
-            ' and W. If the field has no decimal point, the coordinate stays 0.
-            r.Latitude = If(g > 0, g + d, g - d)
+            ' The hemisphere field gives the sign (the degrees may be 0), so the minutes are
+            ' subtracted for S and W. If the field has no decimal point, the coordinate stays 0.
+            r.Latitude = If(w(3) = "S", g - d, g + d)
         End If
         p = w(4).IndexOf(".")
         If Not p = -1 Then
@@ -218,7 +218,7 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
             Dim d As Double
             d = Double.Parse(w(4).Substring(p - 2), NumberStyles.Any, CultureInfo.InvariantCulture)
             d = d / 60
-            r.Longitude = If(g > 0, g + d, g - d)
+            r.Longitude = If(w(5) = "W", g - d, g + d)
         End If
         ' Integer.Parse throws on an empty field, while the TryParse fields below stay 0.
         r.PositionFix = Integer.Parse(w(6))
@@ -245,7 +245,7 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
             Dim d As Double
             d = Double.Parse(w(1).Substring(p - 2), NumberStyles.Any, CultureInfo.InvariantCulture)
             d = d / 60
-            r.Latitude = If(g > 0, g + d, g - d)
+            r.Latitude = If(w(2) = "S", g - d, g + d)
         End If
         p = w(3).IndexOf(".")
         If Not p = -1 Then
@@ -255,7 +255,7 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
             Dim d As Double
             d = Double.Parse(w(3).Substring(p - 2), NumberStyles.Any, CultureInfo.InvariantCulture)
             d = d / 60
-            r.Longitude = If(g > 0, g + d, g - d)
+            r.Longitude = If(w(4) = "W", g - d, g + d)
         End If
         r.UtcTime = New DateTime(1970, 1, 1, Integer.Parse(w(5).Substring(0, 2)), Integer.Parse(w(5).Substring(2, 2)), Integer.Parse(w(5).Substring(4, 2))).ToLongTimeString
         r.IsValid = (Split(w(6), "*", , CompareMethod.Binary)?(0) = “A”)
@@ -329,7 +329,7 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
             Dim d As Double
             d = Double.Parse(w(3).Substring(p - 2), NumberStyles.Any, CultureInfo.InvariantCulture)
             d = d / 60
-            r.Latitude = If(g > 0, g + d, g - d)
+            r.Latitude = If(w(4) = "S", g - d, g + d)
         End If
         p = w(5).IndexOf(".")
         If Not p = -1 Then
@@ -339,7 +339,7 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
             Dim d As Double
             d = Double.Parse(w(5).Substring(p - 2), NumberStyles.Any, CultureInfo.InvariantCulture)
             d = d / 60
-            r.Longitude = If(g > 0, g + d, g - d)
+            r.Longitude = If(w(6) = "W", g - d, g + d)
         End If
         Single.TryParse(w(7), r.KnotsSpeed)
         Single.TryParse(w(8), r.Heading)

@@ -25,6 +25,12 @@ Namespace P006
     End Sub
 
     <Fact>
+    Public Sub APositionWithinOneDegreeTakesItsSignFromTheHemisphere()
+      Dim fix As NmeaParser.NmeaFixedData = NmeaParser.ParseSentences("$GPGGA,120000.00,0030.000,N,00030.000,E,1,08,0.9,10.0,M,0.0,M,,*6F")(0)
+      Assert.Equal({0.5, 0.5}, {fix.Latitude, fix.Longitude})
+    End Sub
+
+    <Fact>
     Public Sub CoordinatesGiveTheirMapTile()
       Dim t = NmeaParser.CoordinatesToTile(0, -90, 1, 256)
       Assert.Equal({0, 1, 128, 0}, {t.TileX, t.TileY, t.PixelX, t.PixelY})
