@@ -27,14 +27,16 @@ Module Start
 
         Dim sensors As List(Of ISensor) = sensorsfile.GetAllSensors()
         Dim hubs As List(Of SensorHub) = sensorsfile.GetAllSensorHubs().Select(Function(p) New SensorHub(p)).ToList()
-        OpenHubs(hubs)
-        AssignMasters(sensors, hubs)
-        StartAnaloxListener(sensors)
+        ConnectSensors(sensors, hubs)
 
         ' Every sensor is read once a second on the UI thread; a slow round skips the next tick.
-        Dim busy As Boolean = False
+        ' Every tenth tick, a worker thread beside the reading opens the hubs that are closed and
+        ' finds a hub for the sensors that have none.
+        Dim busy As Boolean = False, ticks As Integer = 0, retry As Task = Task.CompletedTask
         Dim poll As New Timer With {.Interval = 1000}
         AddHandler poll.Tick, Async Sub()
+                                  ticks += 1
+                                  If ticks Mod 10 = 0 AndAlso retry.IsCompleted Then retry = Task.Run(Sub() ConnectSensors(sensors, hubs))
                                   If busy Then Return
                                   busy = True
                                   Try

@@ -63,19 +63,19 @@ Friend Module SensorModule
     End Sub
 
     ''' <summary>
-    ''' The sensors carry no port, so each one's Master is the first open hub its device answers
-    ''' on (the simulations need none). Keller, SatSystems and Modbus devices can share a bus;
-    ''' a hub carrying a device that talks by itself (Analox, NMEA, Cygnus) is left to its kind.
-    ''' A thickness gauge then gets its configuration.
+    ''' The sensors carry no port, so each one without a Master gets the first open hub its device
+    ''' answers on (the simulations need none). Keller, SatSystems and Modbus devices can share a
+    ''' bus, one sensor of a kind at an address; a hub carrying a device that talks by itself
+    ''' (Analox, NMEA, Cygnus) serves that one sensor. A thickness gauge then gets its configuration.
     ''' </summary>
     Friend Sub AssignMasters(sensors As IEnumerable(Of ISensor), hubs As IEnumerable(Of SensorHub))
         Dim bus() As SensorTypes = {SensorTypes.Keller, SensorTypes.SatSystems, SensorTypes.Modbus}
-        Dim found As New Dictionary(Of SensorHub, List(Of SensorTypes))
+        Dim served = Function(h As SensorHub) sensors.Where(Function(x) x.Master Is h)
         For Each s In sensors
-            If TypeOf s Is Form Then Continue For
+            If TypeOf s Is Form OrElse s.Master IsNot Nothing Then Continue For
             Dim kind As SensorTypes = s.Type
-            Dim candidates = hubs.Where(Function(h) h.IsOpen AndAlso (Not found.ContainsKey(h) OrElse found(h).Contains(kind) OrElse (bus.Contains(kind) AndAlso found(h).All(Function(k) bus.Contains(k))))).
-                OrderBy(Function(h) If(found.ContainsKey(h) AndAlso found(h).Contains(kind), 0, 1))
+            Dim candidates = hubs.Where(Function(h) h.IsOpen AndAlso (Not served(h).Any OrElse (bus.Contains(kind) AndAlso served(h).All(Function(x) bus.Contains(x.Type) AndAlso Not (x.Type = kind AndAlso x.Address = s.Address))))).
+                OrderBy(Function(h) If(served(h).Any(Function(x) x.Type = kind), 0, 1))
             ' Probed in order, one by one: the first hub that answers is the sensor's.
             For Each h In candidates.ToList()
                 If Answers(h, s) Then
@@ -83,10 +83,7 @@ Friend Module SensorModule
                     Exit For
                 End If
             Next
-            If s.Master Is Nothing Then Continue For
-            If Not found.ContainsKey(s.Master) Then found(s.Master) = New List(Of SensorTypes)
-            found(s.Master).Add(kind)
-            If TypeOf s Is IThicknessGauge Then DirectCast(s, IThicknessGauge).SetConfigurationAsync()
+            If s.Master IsNot Nothing AndAlso TypeOf s Is IThicknessGauge Then DirectCast(s, IThicknessGauge).SetConfigurationAsync()
         Next
     End Sub
 
@@ -114,7 +111,8 @@ Friend Module SensorModule
 
     ''' <summary>
     ''' For each Analox analyser with a hub, a background thread keeps the latest line of its
-    ''' broadcast in SM_AnaloxBroadcast, and drops it when the analyser has been silent for 5 s.
+    ''' broadcast in SM_AnaloxBroadcast, and drops it when the analyser has been silent for 5 s or
+    ''' its hub is no longer open (the thread then ends).
     ''' </summary>
     Friend Sub StartAnaloxListener(sensors As IEnumerable(Of ISensor))
         For Each s In sensors.Where(Function(x) x.Type = SensorTypes.Analox AndAlso x.Master IsNot Nothing)
@@ -137,9 +135,25 @@ Friend Module SensorModule
                                                              End If
                                                          End SyncLock
                                                      End While
+                                                     SyncLock SM_AnaloxBroadcast.ReadingsLock
+                                                         SM_AnaloxBroadcast.Readings.Remove(addr)
+                                                     End SyncLock
                                                  End Sub) With {.IsBackground = True}
             listener.Start()
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Opens the hubs that are closed, gives a hub to the sensors that have none and starts the
+    ''' Analox listener of those that get one or whose hub opened again. The start runs it, and
+    ''' then the poll from time to time.
+    ''' </summary>
+    Friend Sub ConnectSensors(sensors As IEnumerable(Of ISensor), hubs As IEnumerable(Of SensorHub))
+        Dim closed As List(Of SensorHub) = hubs.Where(Function(h) Not h.IsOpen).ToList()
+        Dim waiting As List(Of ISensor) = sensors.Where(Function(s) s.Master Is Nothing OrElse closed.Contains(s.Master)).ToList()
+        OpenHubs(closed)
+        AssignMasters(sensors, hubs)
+        StartAnaloxListener(waiting)
     End Sub
 
 End Module

@@ -23,9 +23,11 @@ Friend Class TCPHub : Implements ICommunicationHub
     End Sub
 
     Public Sub Open() Implements ICommunicationHub.Open
-        ' A fresh TcpClient on every Open lets the hub reconnect after Close.
-        client = New TcpClient With {.ReceiveTimeout = 300, .SendTimeout = 300}
-        client.Connect(_host, _port)
+        ' A fresh TcpClient on every Open lets the hub reconnect after Close. It takes the old
+        ' one's place once connected, as IsOpen may run meanwhile on another thread.
+        Dim fresh As New TcpClient With {.ReceiveTimeout = 300, .SendTimeout = 300}
+        fresh.Connect(_host, _port)
+        client = fresh
         stream = client.GetStream()
         stream.ReadTimeout = 300
         stream.WriteTimeout = 300
@@ -124,10 +126,12 @@ Friend Class TCPHub : Implements ICommunicationHub
         Get
             ' Finds this socket in the OS TCP table by local and remote endpoint. A missing entry
             ' or CloseWait (the peer has closed) counts as disconnected, and the socket is then
-            ' disconnected here.
-            Dim tcpConnection = IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().SingleOrDefault(Function(x) client.Client.Connected AndAlso x.LocalEndPoint.Equals(client.Client.LocalEndPoint) AndAlso x.RemoteEndPoint.Equals(client.Client.RemoteEndPoint))
+            ' disconnected here. The client is read once, so that a reconnecting Open on another
+            ' thread is not disconnected.
+            Dim current As TcpClient = client
+            Dim tcpConnection = IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().SingleOrDefault(Function(x) current.Client.Connected AndAlso x.LocalEndPoint.Equals(current.Client.LocalEndPoint) AndAlso x.RemoteEndPoint.Equals(current.Client.RemoteEndPoint))
             Dim connected = Not (tcpConnection Is Nothing OrElse tcpConnection.State = TcpState.CloseWait) ' this last thing seems to catch disconnections in time
-            If Not connected AndAlso client.Connected Then client.Client.Disconnect(True)
+            If Not connected AndAlso current.Connected Then current.Client.Disconnect(True)
             Return connected
         End Get
     End Property
