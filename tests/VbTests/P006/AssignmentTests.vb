@@ -60,10 +60,7 @@ Namespace P006
       Try
         ConnectSensors(sensors, hubs)
         Assert.Same(hubs(0), gas.Master)
-        Dim waited = Stopwatch.StartNew
-        While waited.ElapsedMilliseconds < 3000 AndAlso Not SM_AnaloxBroadcast.Readings.ContainsKey(300)
-          Await Task.Delay(50)
-        End While
+        Await AnaloxReadingArrives(300)
         Assert.Equal(21.5, SM_AnaloxBroadcast.Readings(300).Value1)
       Finally
         hubs(0).Close()

@@ -31,6 +31,14 @@ Namespace P006
       Return File.ReadAllLines(SM_RawData & Now.ToString("yyyy-MM-dd") & "_Sensor_" & name & ".csv")
     End Function
 
+    ''' <summary>Waits up to 3 s for the Analox listener's first reading of the address.</summary>
+    Friend Async Function AnaloxReadingArrives(address As Integer) As Task
+      Dim waited = Stopwatch.StartNew
+      While waited.ElapsedMilliseconds < 3000 AndAlso Not SM_AnaloxBroadcast.Readings.ContainsKey(address)
+        Await Task.Delay(50)
+      End While
+    End Function
+
     Friend Sub Reset()
       SM_RawData = ""
       SM_SensorsFile = Nothing

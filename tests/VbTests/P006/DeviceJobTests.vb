@@ -97,10 +97,7 @@ Namespace P006
         Dim gas As New GasAnalyzer(300, "Analox") With {.Master = hub}
         Assert.Equal(SensorTypes.Analox, gas.Type)
         StartAnaloxListener({gas})
-        Dim waited = Stopwatch.StartNew
-        While waited.ElapsedMilliseconds < 3000 AndAlso Not SM_AnaloxBroadcast.Readings.ContainsKey(300)
-          Await Task.Delay(50)
-        End While
+        Await AnaloxReadingArrives(300)
         Assert.Equal("OK", SM_AnaloxBroadcast.Readings(300).Status)
         Await gas.ReadDataAsync()
         Assert.Equal(DeviceStatus.Active, gas.Status)
