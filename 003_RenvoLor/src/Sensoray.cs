@@ -1327,7 +1327,7 @@ namespace RenvoLor
             m_rSample = (IBaseFilter)new SampleGrabber();
             m_rISample = (ISampleGrabber)m_rSample;
             m_rGraph.AddFilter(m_rSample, "Sample");
-            if (m_file == "")
+            if (string.IsNullOrEmpty(m_file))
             {
                 m_rNull = (IBaseFilter)new NullRenderer();
                 m_rGraph.AddFilter(m_rNull, "Null");
@@ -1353,7 +1353,7 @@ namespace RenvoLor
             m_rGraph.ConnectDirect(src, dst, m_type == BoardType.S2253 ? smpType : rcapType);
 
             src = DsFindPin.ByDirection(m_rSample, PinDirection.Output, 0);
-            if (m_file == "")
+            if (string.IsNullOrEmpty(m_file))
             {
                 dst = DsFindPin.ByDirection(m_rNull, PinDirection.Input, 0);
                 m_rGraph.ConnectDirect(src, dst, m_type == BoardType.S2253 ? smpType : rcapType);

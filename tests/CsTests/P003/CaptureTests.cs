@@ -141,6 +141,10 @@ namespace CsTests.P003
             Assert.Equal(0, s.RegisterCallback(feed.Callback));
             Assert.True(Until(() => feed.Samples.Count >= 2));
             s.StopRecord();
+            // A null file name also means no file.
+            Assert.Equal(0, s.SetFileName(null));
+            Assert.Equal(0, s.StartRecord());
+            s.StopRecord();
             Assert.Empty(Directory.GetFiles(Folder));
         }
 
