@@ -81,7 +81,7 @@ Public MustInherit Class XmlFile
       Dim Nodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(SubNodes)
       If Nodes IsNot Nothing AndAlso Nodes.Count > 0 Then
         'Wenn der Stopindex größer als die Anzahl ist, soll auch nicht gestoppt werden nur einfach alles eingelesen werden. >> Index ist Null-basierend.
-        If stopindex >= Nodes.Count Then stopindex = CInt(Nodes.Count - 1)
+        If stopindex >= Nodes.Count Then stopindex = Nodes.Count - 1
         If startindex >= stopindex Then startindex = stopindex
         For idx = startindex To stopindex
           ' Nodes the subclass cannot convert come back as Nothing and are dropped, so the list
