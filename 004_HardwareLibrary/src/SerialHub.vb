@@ -207,7 +207,7 @@ Partial Public Class SerialHub
         SyncLock Me
             ' Hex$ does not pad, so &H0A is sent as "A" and the checksum suffix can be two to four
             ' characters.
-            Write(msg + Hex$(crc(0)).ToString + Hex$(crc(1)).ToString + ControlChars.Cr)
+            Write(msg + Hex$(crc(0)) + Hex$(crc(1)) + ControlChars.Cr)
         End SyncLock
         ReDim buffer(0)
         Dim start As DateTime = DateTime.Now

@@ -2,14 +2,14 @@ Partial Public Class SerialHub
 
     Public Function SatSystems_GetModel(addr As UInt16) As String
         ' The address is sent as unpadded uppercase hex, so addr 10 sends "*A;MD;".
-        Return SatSystems_SendReceive("*" + Hex$(addr).ToString + ";MD;")
+        Return SatSystems_SendReceive("*" + Hex$(addr) + ";MD;")
     End Function
 
     Public Function SatSystems_GetReadings(addr As UInt16) As GasSensor_Data
         Dim response
         SyncLock Me
             ' A reply not starting with "!" gives Nothing here, and Split then throws.
-            response = SatSystems_SendReceive("*" + Hex$(addr).ToString + ";RD;").Split(";")
+            response = SatSystems_SendReceive("*" + Hex$(addr) + ";RD;").Split(";")
         End SyncLock
         Dim data As New GasSensor_Data
         data.IsEmpty = response.Length <= 1
