@@ -12,10 +12,10 @@ Partial Public Class SerialHub
         Dim response As IEnumerable(Of Byte) = Modbus_SendReceive({CByte(addr), &H49, CByte(chan)}, 5).Reverse
         Dim statusByte As New BitArray({response(0)})
         ' BitArray bit 0 is the least significant bit, and a chan above 7 throws.
-        If statusByte(CInt(chan)) OrElse statusByte(7) Then
+        If statusByte(chan) OrElse statusByte(7) Then
             Return Single.NaN
         Else
-            Return CSng(Math.Round(CDbl(BitConverter.ToSingle(response.ToArray, 1)), 7))
+            Return CSng(Math.Round(BitConverter.ToSingle(response.ToArray, 1), 7))
         End If
     End Function
 End Class
