@@ -27,7 +27,7 @@ Partial Public Class SerialHub
                 Keller_InitializeSlave(CUShort(i))
                 If (HubType And SerialHubType.KellerDepthmeter) = 0 Then
                     ' The bit is checked first, so adding it acts like Or.
-                    _HubType += CInt(SerialHubType.KellerDepthmeter)
+                    _HubType += SerialHubType.KellerDepthmeter
                 End If
                 If Not _Slaves.Contains(sal) Then
                     _Slaves.Add(sal)
@@ -49,7 +49,7 @@ Partial Public Class SerialHub
                 Dim model As String = SatSystems_GetModel(CUShort(i))
                 If Not model Is Nothing Then
                     If (HubType And SerialHubType.SatSystemsGasSensor) = 0 Then
-                        _HubType += CInt(SerialHubType.SatSystemsGasSensor)
+                        _HubType += SerialHubType.SatSystemsGasSensor
                     End If
                     If Not _Slaves.Contains(sal) Then
                         _Slaves.Add(sal)
