@@ -59,7 +59,6 @@ Public Class Hardware
         Return ret.AsReadOnly
     End Function
     Public Function ListSerialHubs() As ReadOnlyCollection(Of SerialHub)
-        Dim ret As ReadOnlyCollection(Of SerialHub)
         Dim _SerialHubs As New List(Of SerialHub)
 
         For Each item In SerialPorts
@@ -78,8 +77,7 @@ Public Class Hardware
             End If
         Next
 
-        ret = _SerialHubs.AsReadOnly
-        Return ret
+        Return _SerialHubs.AsReadOnly
     End Function
     Public Function ListSerialPorts(ByVal HardwareId As String) As ReadOnlyCollection(Of SerialPort)
         Dim _SerialPorts As New List(Of SerialPort)
