@@ -223,14 +223,14 @@ Partial Public Class SerialHub
 
         ' Leaves out the last five bytes: four checksum characters and the carriage return.
         crc = Crc16(buffer, 0, buffer.Length - 5)
-        Dim newIndex As Integer = buffer.Length - 5
-        If crc(0).ToString("X2") <> Encoding.GetString(buffer, newIndex, 2) OrElse crc(1).ToString("X2") <> Encoding.GetString(buffer, newIndex + 2, 2) Then
+        Dim crcIndex As Integer = buffer.Length - 5
+        If crc(0).ToString("X2") <> Encoding.GetString(buffer, crcIndex, 2) OrElse crc(1).ToString("X2") <> Encoding.GetString(buffer, crcIndex + 2, 2) Then
             Throw New ValidationException()
         End If
         ' Only replies starting with "!" yield text. Any other reply returns Nothing, which
         ' ListSensors treats as no device.
         If buffer(0) = AscW("!"c) Then
-            Return Encoding.GetString(buffer.Skip(7).Take(newIndex - 7).ToArray())
+            Return Encoding.GetString(buffer.Skip(7).Take(crcIndex - 7).ToArray())
         Else
             Return Nothing
         End If
