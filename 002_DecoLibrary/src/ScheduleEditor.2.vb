@@ -69,10 +69,10 @@ Public Class ScheduleEditor
             If Not _includesafetystop = value Then
                 _includesafetystop = value
 
-                ' Families of value 6 or above put the safety stop directly into
+                ' Families from None on put the safety stop directly into
                 ' FirstLevelSchedule, so they must restart from L1. Table families add it only to
                 ' the adjusted schedule, which L4 rebuilds.
-                If Not family < 6 Then
+                If Not family < TableFamily.None Then
                     ComputeOutputs_L1_FromFirstLevelDepth()
                 Else
                     ComputeOutputs_L4()
@@ -344,7 +344,7 @@ Public Class ScheduleEditor
         ' The depth step's result becomes the bottom time step's force flag, so bottom time is
         ' looked up again only when the depth row changed.
         Dim BottomtimeNeedsUpdate As Boolean
-        If Not family < 6 Then
+        If Not family < TableFamily.None Then
             BottomtimeNeedsUpdate = OutputUpdate_FirstLevelDepth_WithoutFamily()
         Else
             BottomtimeNeedsUpdate = OutputUpdate_FirstLevelDepth_WithFamily(forceupdate)
@@ -374,7 +374,7 @@ Public Class ScheduleEditor
 
         'Outputs Schedule Update
         Dim GroupNeedsUpdate As Boolean
-        If Not family < 6 Then
+        If Not family < TableFamily.None Then
             GroupNeedsUpdate = OutputUpdate_FirstLevelSchedData_WithoutFamily()
         Else
             GroupNeedsUpdate = OutputUpdate_FirstLevelSchedData_WithFamily(forceupdate)
@@ -485,7 +485,7 @@ Public Class ScheduleEditor
         'Hide Incremented Deco Key Error
         HideIncrementError()
 
-        If Not family < 6 Then
+        If Not family < TableFamily.None Then
             OutputUpdate_DefaultAndAdjustedScheds_WithoutFamily()
         Else
             If MultiLevelDive_IsValid Then
@@ -761,7 +761,7 @@ Public Class ScheduleEditor
 
         sched.NoDLimit2 = Double.NaN
 
-        If Not family < 6 Then
+        If Not family < TableFamily.None Then
             'No NoDLimit1
 
             sched.NoDLimit1 = Double.NaN
@@ -797,10 +797,10 @@ Public Class ScheduleEditor
     Private Sub OutputUpdate_SchedDecoSteps(sched As DecoSchedule, safetystop As Boolean, surfacestop As Boolean, accountrepetitive As Boolean, accountmultilevel As Boolean, waterrow As DataRow)
 
 
-        ' Families of value 6 or above never get steps from this method.
+        ' Families from None on never get steps from this method.
         sched.Steps.Clear()
 
-        If Not family < 6 Then
+        If Not family < TableFamily.None Then
             sched.NotifyDecoStepsChange()
             Exit Sub
 
