@@ -667,7 +667,7 @@ Friend Class DecoTableData_DCIEMRepetitive
     Friend Sub New(ByVal ft As Boolean)
 
         Try
-            Dim mystring As String = CType(My.Resources.DCIEM_Repetitive, String)
+            Dim mystring As String = My.Resources.DCIEM_Repetitive
             Dim stringreader As New StringReader(mystring)
             Dim dataset1 As New DataSet()
             dataset1.ReadXml(stringreader)
@@ -751,7 +751,7 @@ Friend Class DecoTableData_DCIEMRepetitive
                         Dim colfactorstring As String = Me.table_nod.Columns.Item(x).ColumnName
                         Dim colfactorval As Double = DecoStringUtilities.StringToDouble(colfactorstring.Substring(1))
                         If colfactorval = tablefactorval Then
-                            result = CType(DecoStringUtilities.StringToDouble(CType(row.Item(x), String)), Double)
+                            result = DecoStringUtilities.StringToDouble(CType(row.Item(x), String))
                             Exit Sub
                         End If
                     Next x
