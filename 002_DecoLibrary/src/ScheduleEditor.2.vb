@@ -1445,24 +1445,15 @@ Public Class ScheduleEditor
         Dim element As XmlElement = node
         ' Fields are assigned directly, so loading triggers no recompute.
         _additionalbottomtimeincrements = XmlUtilities.LoadElement_Integer(element, "AdditionalBottomTimeIncrements", 0)
-        node = element
 
-        element = node
         _includesafetystop = XmlUtilities.LoadElement_Boolean(element, "IncludeSafetyStop", False)
-        node = element
 
-        element = node
         _addsurfacestop = XmlUtilities.LoadElement_Boolean(element, "AddSurfaceStop", False)
-        node = element
 
 
-        element = node
         _customascentspeed = XmlUtilities.LoadElement_Boolean(element, "CustomAscentSpeed", False)
-        node = element
 
-        element = node
         _customascentspeedvalue = XmlUtilities.LoadElement_Double(element, "CustomAscentSpeedValue", Double.NaN)
-        node = element
 
         Dim subnode As XmlNode = node.SelectSingleNode("ModRiskFactors")
         If subnode IsNot Nothing Then
