@@ -473,11 +473,11 @@ Public Class DecoStep
     ''' <param name="depth">The depth.</param>
     ''' <param name="time">The time.</param>
     ''' <param name="gas">The gas.</param>
-    ''' <param name="surd">if set to <c>true</c> [surd].</param>
-    Friend Sub New(name As String, depth As Double, time As Double, gas As String, surd As Boolean)
+    ''' <param name="surfacedecompression">if set to <c>true</c> [surface decompression].</param>
+    Friend Sub New(name As String, depth As Double, time As Double, gas As String, surfacedecompression As Boolean)
         MyBase.New(name, depth, time)
         _Gas = gas
-        _SurfaceDecompression = surd
+        _SurfaceDecompression = surfacedecompression
     End Sub
 
     Friend Sub New(node As XmlNode)
@@ -490,11 +490,11 @@ Public Class DecoStep
     ''' <param name="dstep"></param>
     ''' <returns>A copy</returns>
     Friend Shared Function CopyStep(dstep As DecoStep) As DecoStep
-        Dim ds3 = New DecoStep(dstep.Name, dstep.Depth, dstep.Time, dstep.Gas, dstep.SurfaceDecompression)
+        Dim copy = New DecoStep(dstep.Name, dstep.Depth, dstep.Time, dstep.Gas, dstep.SurfaceDecompression)
         ' The constructor takes no penalty, so it is copied separately. Without this line the copy
         ' would have a penalty of 0 and a shorter TotalTime.
-        ds3._slowascentpenality = dstep.SlowAscentPenality
-        Return ds3
+        copy._slowascentpenality = dstep.SlowAscentPenality
+        Return copy
     End Function
 
     Friend Sub SetDepthAndTime(newdepth As Double, newtime As Double)
