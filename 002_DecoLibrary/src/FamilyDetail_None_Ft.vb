@@ -50,10 +50,10 @@ Public Class FamilyDetail_None_Ft
             Return _ascentspeed
         End Get
     End Property
-    Private _ckascentspeed As Double = 60
+    Private _chamberascentspeed As Double = 60
     Public ReadOnly Property ChamberAscentSpeed As Double Implements IFamilyDetail.ChamberAscentSpeed
         Get
-            Return _ckascentspeed
+            Return _chamberascentspeed
         End Get
     End Property
 
@@ -128,10 +128,10 @@ Public Class FamilyDetail_None_Ft
         End Get
     End Property
 
-    Private _sscount As New ReadOnlyCollection(Of String)({})
+    Private _surfacestoptables As New ReadOnlyCollection(Of String)({})
     Public ReadOnly Property SurfaceStopAccountedTables As System.Collections.ObjectModel.ReadOnlyCollection(Of String) Implements IFamilyDetail.SurfaceStopAccountedTables
         Get
-            Return _sscount
+            Return _surfacestoptables
         End Get
     End Property
 
