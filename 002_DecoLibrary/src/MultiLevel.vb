@@ -97,10 +97,10 @@ Public Class MultiLevel
     End Property
 
     ' Effective Bottom Time
-    Private _crb As Double
+    Private _effectivebottomtime As Double
     Public ReadOnly Property EffectiveBottomTime As Double
         Get
-            Return _crb
+            Return _effectivebottomtime
         End Get
     End Property
 
@@ -433,7 +433,7 @@ Public Class MultiLevel
         'Get EBT
         '==================================================
         'The bottom time is adjusted by the penality
-        _crb = Me.Time + Penality
+        _effectivebottomtime = Me.Time + Penality
         If Double.IsNaN(EffectiveBottomTime) Then
             BottomTimeElementError(StringResources.GetString343()) 'this is user error, not the program's error
             Exit Sub
@@ -596,7 +596,7 @@ Public Class MultiLevel
         ' A NaN here forces the next bottom time search, because the cache check needs both
         ' bounds non-NaN.
         _prevstepbartime = Double.NaN
-        _crb = Double.NaN
+        _effectivebottomtime = Double.NaN
         _tablebottomtime = StringResources.GetString70()
         _repgroup = StringResources.GetString70()
         _requiresdecompression = False
