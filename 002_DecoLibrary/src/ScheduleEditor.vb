@@ -1202,8 +1202,8 @@ Public Class ScheduleEditor
             Dim DecompressionLength As Double = 0
             If ModifiedSchedule.Decompression Then
                 ' Stop times count only when the schedule requires decompression.
-                For Each Stop_Colleciton As DecoStep In ModifiedSchedule.Steps
-                    DecompressionLength = DecompressionLength + Stop_Colleciton.Time
+                For Each decostop As DecoStep In ModifiedSchedule.Steps
+                    DecompressionLength = DecompressionLength + decostop.Time
                 Next
             End If
 
