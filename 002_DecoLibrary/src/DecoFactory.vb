@@ -542,13 +542,13 @@ Namespace Global.DiveDecompression
                         ' steps, both at depth 12. If no later column qualifies, the pending step
                         ' stays at depth 0.
                         If pendingDepth Then
-                            CType(result.Last, DiveStep).SetDepth(DecoStringUtilities.ParseInvariantDouble(parts(1)))
+                            result.Last.SetDepth(DecoStringUtilities.ParseInvariantDouble(parts(1)))
                             pendingDepth = False
                         End If
                         If parts(1) = StringResources.GetString87() Then
                             pendingDepth = True
                         Else
-                            CType(newStep, DiveStep).SetDepth(DecoStringUtilities.ParseInvariantDouble(parts(1)))
+                            newStep.SetDepth(DecoStringUtilities.ParseInvariantDouble(parts(1)))
                         End If
                         result.Add(newStep)
                     End If
