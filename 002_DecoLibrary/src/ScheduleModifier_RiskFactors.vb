@@ -154,7 +154,7 @@ Public Class ScheduleModifier_RiskFactors
         _ageover50 = XmlUtilities.LoadElement_Boolean(element, "AgeOver50", False)
         _bmiover30 = XmlUtilities.LoadElement_Boolean(element, "BmiOver30", False)
         _sedentary = XmlUtilities.LoadElement_Boolean(element, "Sedentary", False)
-        _thermalcomfort = CType(XmlUtilities.LoadElement_Integer(element, "ThermalComfort", 0), ThermalComforts)
+        _thermalcomfort = CType(XmlUtilities.LoadElement_Integer(element, "ThermalComfort", CInt(ThermalComforts.Neutral_Warm)), ThermalComforts)
         _workload = CType(XmlUtilities.LoadElement_Integer(element, "Workload", CInt(Workloads.Low_Medium)), Workloads)
     End Sub
 
