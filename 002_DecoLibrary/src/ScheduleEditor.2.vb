@@ -95,8 +95,7 @@ Public Class ScheduleEditor
     Property AddSurfaceStop As Boolean
         Get
             ' The stored choice is kept but hidden while the table disallows surface stops.
-            Dim __addsurfacestopallowed = profile.DecoTableManager.SurfaceStopAllowed
-            If __addsurfacestopallowed Then
+            If profile.DecoTableManager.SurfaceStopAllowed Then
                 Return _addsurfacestop
             Else
                 Return False
@@ -121,8 +120,7 @@ Public Class ScheduleEditor
     Private _customascentspeed As Boolean = False
     Property CustomAscentSpeed As Boolean
         Get
-            Dim customspeedallowed = profile.DecoTableManager.CustomSpeedAllowed
-            If customspeedallowed Then
+            If profile.DecoTableManager.CustomSpeedAllowed Then
                 Return _customascentspeed
             Else
                 Return False
@@ -130,8 +128,7 @@ Public Class ScheduleEditor
         End Get
         Set(value As Boolean)
             Dim updateoutputs = False
-            Dim customspeedallowed = profile.DecoTableManager.CustomSpeedAllowed
-            If customspeedallowed Then
+            If profile.DecoTableManager.CustomSpeedAllowed Then
                 If Not _customascentspeed = value Then
                     _customascentspeed = value
                     updateoutputs = True
