@@ -63,8 +63,7 @@ Public Class CustomScheduleEditor
     Public ReadOnly Property TableValue_Depths As ObjectModel.ReadOnlyCollection(Of String)
         Get
             If divingtabledata Is Nothing OrElse divingtabledata.Depthlist Is Nothing OrElse divingtabledata.Depthlist.Count = 0 Then
-                Dim x As New List(Of String)
-                Return x.AsReadOnly 'readonly memberwrapper
+                Return New List(Of String)().AsReadOnly 'readonly memberwrapper
             Else
                 Return divingtabledata.Depthlist
             End If

@@ -19,8 +19,7 @@ Friend Class DecoTableData
             If Me._depthlist IsNot Nothing Then
                 Return Me._depthlist.AsReadOnly
             Else
-                Dim newlist As New List(Of String)
-                Return newlist.AsReadOnly
+                Return New List(Of String)().AsReadOnly
             End If
         End Get
     End Property
