@@ -591,7 +591,7 @@ namespace RenvoLor
             {
                 int hr, returnVal;
                 hr = m_vQualProp.get_AvgFrameRate(out returnVal);
-                value = (float)returnVal / 100f;
+                value = returnVal / 100f;
                 return hr;
             }
             return -1;

@@ -2873,7 +2873,7 @@ namespace RenvoLor
             if (m_vQualProp != null)
             {
                 int hr = m_vQualProp.get_AvgFrameRate(out int rate);
-                value = (float)rate / 100.0f;
+                value = rate / 100.0f;
                 return hr;
             }
 
