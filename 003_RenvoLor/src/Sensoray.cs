@@ -2240,7 +2240,7 @@ namespace RenvoLor
         {
             switch (m_type)
             {
-                case BoardType.S2253: int r = GetS2253Param(S2253Parameters.S2253_PREVIEW_WIDTH, out value); return r;
+                case BoardType.S2253: return GetS2253Param(S2253Parameters.S2253_PREVIEW_WIDTH, out value);
                 case BoardType.S2263: return GetExtensionUnitControl(S2263XUControls.XU_VIDDEC_FRAMERATE, 4, out value, 0xffff);
             }
             return -1;
@@ -2255,7 +2255,7 @@ namespace RenvoLor
         {
             switch (m_type)
             {
-                case BoardType.S2253: int r = GetS2253Param(S2253Parameters.S2253_PREVIEW_HEIGHT, out value); return r;
+                case BoardType.S2253: return GetS2253Param(S2253Parameters.S2253_PREVIEW_HEIGHT, out value);
                 case BoardType.S2263: return GetExtensionUnitControl(S2263XUControls.XU_VIDDEC_FRAMERATE, 6, out value, 0xffff);
             }
             return -1;
@@ -2823,7 +2823,7 @@ namespace RenvoLor
             switch (m_type)
             {
                 case BoardType.S2253: break;
-                case BoardType.S2263: int hr = GetExtensionUnitControl(S2263XUControls.XU_H264_PROFILE, 0, out int v4); value = v4; return hr;
+                case BoardType.S2263: return GetExtensionUnitControl(S2263XUControls.XU_H264_PROFILE, 0, out value);
             }
             return -1;
         }
@@ -3074,7 +3074,7 @@ namespace RenvoLor
         {
             switch (m_type)
             {
-                case BoardType.S2253: int r = GetS2253Param(S2253Parameters.S2253_CAPTURE_GOPSIZE, out value); return r;
+                case BoardType.S2253: return GetS2253Param(S2253Parameters.S2253_CAPTURE_GOPSIZE, out value);
                 case BoardType.S2263: return GetExtensionUnitControl(S2263XUControls.XU_VIDDEC_INTERLACED, 2, out value, 0xff);
             }
             return -1;
@@ -3522,8 +3522,7 @@ namespace RenvoLor
             {
                 m_aCallback = new SampleGrabberCB();
                 m_aCallback.sampleEvent += cb;
-                int hr = m_aISample.SetCallback(m_aCallback, 0);
-                return hr;
+                return m_aISample.SetCallback(m_aCallback, 0);
             }
             else
             {
@@ -3554,8 +3553,7 @@ namespace RenvoLor
                 {
                     dBVal = 0;
                 }
-                int hr = m_aBasic.put_Volume(dBVal * 100);
-                return hr;
+                return m_aBasic.put_Volume(dBVal * 100);
             }
             return 0;
         }
@@ -3655,8 +3653,8 @@ namespace RenvoLor
         {
             switch (m_type)
             {
-                case BoardType.S2253: int r = GetS2253Param(S2253Parameters.S2253_RECORD_INPUT, out value); return r;
-                case BoardType.S2263: int hr = GetExtensionUnitControl(S2263XUControls.XU_AUDIO_INPUT, 0, out value, 0xff); return hr;
+                case BoardType.S2253: return GetS2253Param(S2253Parameters.S2253_RECORD_INPUT, out value);
+                case BoardType.S2263: return GetExtensionUnitControl(S2263XUControls.XU_AUDIO_INPUT, 0, out value, 0xff);
             }
             return -1;
         }
@@ -3827,7 +3825,6 @@ namespace RenvoLor
                     ovlData.length = length;
                     return SetS2253Ovl(ref ovlData, data);
                 case BoardType.S2263:
-                    int r4;
                     S2263Ovl ovlData1 = new S2263Ovl();
                     ovlData1.length = length;
                     ovlData1.id = (byte)(((stream & 3) << 4) | (channel & 0xf));
@@ -3851,8 +3848,7 @@ namespace RenvoLor
                             Marshal.Copy(buff, buff2, 2, sz);
                             if (data != null)
                                 Buffer.BlockCopy(data, 0, buff2, 2 + sz, length);
-                            r4 = SendBulkOut(m_winusb.m_winusbHandle, buff2, (uint)sz2);
-                            return r4;
+                            return SendBulkOut(m_winusb.m_winusbHandle, buff2, (uint)sz2);
                         }
                     }
                     finally
