@@ -233,11 +233,11 @@ namespace RenvoLor
             else
                 demuxer = m_demux;
             IPin videoStream = DsFindPin.ByName(demuxer, "Video");
-            IPin vLayerIn = DsFindPin.ByDirection(m_vDecoder, PinDirection.Input, 0);
-            m_graph.Connect(videoStream, vLayerIn);
-            IPin vLayOut = DsFindPin.ByDirection(m_vDecoder, PinDirection.Output, 0);
+            IPin vdIn = DsFindPin.ByDirection(m_vDecoder, PinDirection.Input, 0);
+            m_graph.Connect(videoStream, vdIn);
+            IPin vdOut = DsFindPin.ByDirection(m_vDecoder, PinDirection.Output, 0);
             IPin vRender = DsFindPin.ByExactName(m_vRenderer, m_preview == Renderer.Evr ? "EVR Input0" : "VMR Input0");
-            m_graph.Connect(vLayOut, vRender);
+            m_graph.Connect(vdOut, vRender);
             IPin audioStream = DsFindPin.ByName(demuxer, "Audio");
             if (audioStream != null)
             {
