@@ -2343,8 +2343,8 @@ namespace RenvoLor
             int r, val;
             switch (m_type)
             {
-                case BoardType.S2253: r = GetS2253Param(S2253Parameters.S2253_INPUT_VIDEO_STANDARD, out val); value = val == 2 ? 16 : 1; return r;
-                case BoardType.S2263: value = m_framerate == 25 ? 16 : 1; return 0;
+                case BoardType.S2253: r = GetS2253Param(S2253Parameters.S2253_INPUT_VIDEO_STANDARD, out val); value = val == 2 ? (int)VideoStandard.Pal : (int)VideoStandard.Ntsc; return r;
+                case BoardType.S2263: value = m_framerate == 25 ? (int)VideoStandard.Pal : (int)VideoStandard.Ntsc; return 0;
             }
             return -1;
         }
