@@ -1791,8 +1791,7 @@ namespace RenvoLor
                                     return hr;
                                 if (sources < input)
                                     return -1;
-                                int src = input;
-                                hr = sel.put_SourceNodeId(src);
+                                hr = sel.put_SourceNodeId(input);
                                 if (hr < 0)
                                     return hr;
                             }
