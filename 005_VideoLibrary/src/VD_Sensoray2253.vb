@@ -242,7 +242,7 @@ Friend Class VD_Sensoray2253
         'Set Static Properties:
         usersettings.Preview = VideoPreview.SD
         ' These outputs are fixed for this device, whatever the caller passed.
-        ch = 1
+        ch = CHANNELS
         avde = True
         streampath = usersettings.Endpoint
         'Deinterlace:
@@ -718,7 +718,7 @@ Friend Class VD_Sensoray2253
     Private Sub UploadDefaultOSD(ByVal text As String, ByVal display As Boolean, Optional ByVal errormsg As Boolean = False)
         ' Error text is drawn at 100,200 and normal text at 15,10. The flag value is 6 with
         ' deinterlacing and 5 without.
-        s2253.OverlayText(text, If(deinterlace, 2, 1) Or 4, If(errormsg, 100, 15), If(errormsg, 200, 10), &H3)
+        s2253.OverlayText(text, If(deinterlace, Sensoray.OverlayMode.Font16x16, Sensoray.OverlayMode.Font8x14) Or Sensoray.OverlayMode.BackTransparent, If(errormsg, 100, 15), If(errormsg, 200, 10), &H3)
     End Sub
 
     Private Sub UploadAdvancedOSD(ByVal AdvancedTxtOSD As ObjectModel.ReadOnlyCollection(Of Overlays.AdvancedTxt), ByVal showAT As Boolean)
@@ -770,10 +770,10 @@ Friend Class VD_Sensoray2253
     End Sub
 
     Private Sub ClearTextOverlays()
-        s2253.OverlayText(" ", 0, 0, 0, 0)
-        s2253.OverlayText(" ", 0, 0, 0, 1)
-        s2253.OverlayText(" ", 0, 0, 0, 2)
-        s2253.OverlayText(" ", 0, 0, 0, 3)
+        s2253.OverlayText(" ", Sensoray.OverlayMode.Disabled, 0, 0, 0)
+        s2253.OverlayText(" ", Sensoray.OverlayMode.Disabled, 0, 0, 1)
+        s2253.OverlayText(" ", Sensoray.OverlayMode.Disabled, 0, 0, 2)
+        s2253.OverlayText(" ", Sensoray.OverlayMode.Disabled, 0, 0, 3)
         Dim oi As Integer
         Dim [of] As Byte() = Utilities.ProduceStringOverlay(" ", "Tahoma", 15, 0, 0, False)
         ' Text overlays use the last argument values 0..11 and images use 12..15 (see
