@@ -85,9 +85,9 @@ Friend Class VD_Sensoray2253
     ''' </summary>
     Friend Function GetCurrentStatus_Previewing() As Boolean Implements IVideoDevice.GetCurrentStatus_Previewing
         If s2253 Is Nothing Then Return False
-        Dim AV As Boolean
-        s2253.GetPreviewStatus(AV)
-        Return AV
+        Dim previewing As Boolean
+        s2253.GetPreviewStatus(previewing)
+        Return previewing
     End Function
 
     Friend Function GetCurrentStatus_Recording() As Boolean Implements IVideoDevice.GetCurrentStatus_Recording
@@ -105,9 +105,9 @@ Friend Class VD_Sensoray2253
 
     Friend Function GetCurrentStatus_AudioPreviewing() As Boolean Implements IVideoDevice.GetCurrentStatus_AudioPreviewing
         If s2253 Is Nothing Then Return False
-        Dim AA As Boolean
-        s2253.GetAudioStatus(AA)
-        Return AA
+        Dim audiorunning As Boolean
+        s2253.GetAudioStatus(audiorunning)
+        Return audiorunning
     End Function
 
     Friend Function GetTargetStatus_Previewing() As Boolean Implements IVideoDevice.GetTargetStatus_Previewing
@@ -619,39 +619,39 @@ Friend Class VD_Sensoray2253
 
     Friend Sub ApplyColor(ByVal clr As ColorParameter) Implements IVideoDevice.ApplyColor
         If clr Is Nothing Then Exit Sub
-        Dim ab, aa, at As Integer
+        Dim curbrightness, curcontrast, cursaturation As Integer
         Select Case clr.Type
             Case ColorParameters.Brightness
                 ' This maps 0..100 to 0..255; for example, 50 becomes 128 (127.5 rounds to even).
                 ' The read-back check skips writes that would not change anything.
                 Dim bv As Integer = CInt(clr.Value * 255 / 100)
-                s2253.GetBrightness(ab)
-                If ab = bv Then Exit Sub
+                s2253.GetBrightness(curbrightness)
+                If curbrightness = bv Then Exit Sub
                 s2253.SetBrightness(bv)
             Case ColorParameters.Contrast
                 Dim cv As Integer = CInt(clr.Value * 255 / 100)
-                s2253.GetContrast(aa)
-                If aa = cv Then Exit Sub
+                s2253.GetContrast(curcontrast)
+                If curcontrast = cv Then Exit Sub
                 s2253.SetContrast(cv)
             Case ColorParameters.Saturation
                 Dim sv As Integer = CInt(clr.Value * 255 / 100)
-                s2253.GetSaturation(at)
-                If at = sv Then Exit Sub
+                s2253.GetSaturation(cursaturation)
+                If cursaturation = sv Then Exit Sub
                 s2253.SetSaturation(sv)
             Case ColorParameters.Hue
                 ' Hue maps 0..100 to -127..127, so 50 becomes 0.
                 Dim hv As Integer = CInt(clr.Value * 254 / 100 - 127)
-                Dim ah As Integer
-                s2253.GetHue(ah)
-                If ah = hv Then Exit Sub
+                Dim curhue As Integer
+                s2253.GetHue(curhue)
+                If curhue = hv Then Exit Sub
                 s2253.SetHue(hv)
         End Select
     End Sub
 
     Friend Sub ApplyBlackAndWhite() Implements IVideoDevice.ApplyBlackAndWhite
-        Dim ta As Integer
-        s2253.GetSaturation(ta)
-        If ta = 0 Then Exit Sub
+        Dim saturation As Integer
+        s2253.GetSaturation(saturation)
+        If saturation = 0 Then Exit Sub
         s2253.SetSaturation(0)
     End Sub
 
@@ -774,13 +774,13 @@ Friend Class VD_Sensoray2253
         s2253.OverlayText(" ", Sensoray.OverlayMode.Disabled, 0, 0, 1)
         s2253.OverlayText(" ", Sensoray.OverlayMode.Disabled, 0, 0, 2)
         s2253.OverlayText(" ", Sensoray.OverlayMode.Disabled, 0, 0, 3)
-        Dim oi As Integer
-        Dim [of] As Byte() = Utilities.ProduceStringOverlay(" ", "Tahoma", 15, 0, 0, False)
+        Dim stream As Integer
+        Dim blank As Byte() = Utilities.ProduceStringOverlay(" ", "Tahoma", 15, 0, 0, False)
         ' Text overlays use the last argument values 0..11 and images use 12..15 (see
         ' ClearImageOverlays). Clearing one group leaves the other alone.
         For commandadvancedtech = 0 To 11
-            For oi = 0 To 3
-                s2253.OverlayData([of], [of].Length, 0, 0, 0, oi, commandadvancedtech)
+            For stream = 0 To 3
+                s2253.OverlayData(blank, blank.Length, 0, 0, 0, stream, commandadvancedtech)
             Next
         Next
     End Sub
@@ -811,11 +811,11 @@ Friend Class VD_Sensoray2253
     End Sub
 
     Private Sub ClearImageOverlays()
-        Dim ia As Byte() = Utilities.ProduceStringOverlay(" ", "Tahoma", 15, 0, 0, False)
+        Dim blank As Byte() = Utilities.ProduceStringOverlay(" ", "Tahoma", 15, 0, 0, False)
         For ic = 12 To 15
-            s2253.OverlayData(ia, ia.Length, 0, 0, 0, 0, ic)
-            s2253.OverlayData(ia, ia.Length, 0, 0, 0, 1, ic)
-            s2253.OverlayData(ia, ia.Length, 0, 0, 0, 2, ic)
+            s2253.OverlayData(blank, blank.Length, 0, 0, 0, 0, ic)
+            s2253.OverlayData(blank, blank.Length, 0, 0, 0, 1, ic)
+            s2253.OverlayData(blank, blank.Length, 0, 0, 0, 2, ic)
         Next
     End Sub
 
