@@ -574,8 +574,8 @@ Friend Class VD_Sensoray2253
         ' Four bytes per pixel. For example, 704 x 576 needs 1,622,016 bytes.
         Dim size As Size = SnapshotSize()
         Dim bufferSize As Integer = size.Width * size.Height * 4
-        Dim buff1, buff2 As Byte()
-        ReDim buff1(bufferSize - 1), buff2(bufferSize - 1)
+        Dim buff2 As Byte()
+        ReDim buff2(bufferSize - 1)
         Dim currentsize As Integer = 0
         Dim error_ As Integer = s2253.TakeSnapshot(buff2, currentsize)
         If error_ = 0 Then
@@ -666,8 +666,7 @@ Friend Class VD_Sensoray2253
             If Not erroract Then
                 ClearTextOverlays()
                 ' "^n" is the line separator used for all text passed to UploadDefaultOSD.
-                Dim err As String = errormsg.Replace(vbCrLf, "^n")
-                UploadDefaultOSD(err, True, True)
+                UploadDefaultOSD(errormsg.Replace(vbCrLf, "^n"), True, True)
                 erroract = True
             End If
             Exit Sub
