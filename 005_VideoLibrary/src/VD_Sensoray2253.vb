@@ -574,15 +574,15 @@ Friend Class VD_Sensoray2253
         ' Four bytes per pixel. For example, 704 x 576 needs 1,622,016 bytes.
         Dim size As Size = SnapshotSize()
         Dim bufferSize As Integer = size.Width * size.Height * 4
-        Dim buff2 As Byte()
-        ReDim buff2(bufferSize - 1)
+        Dim snapshot As Byte()
+        ReDim snapshot(bufferSize - 1)
         Dim currentsize As Integer = 0
-        Dim error_ As Integer = s2253.TakeSnapshot(buff2, currentsize)
+        Dim error_ As Integer = s2253.TakeSnapshot(snapshot, currentsize)
         If error_ = 0 Then
             'Save snapshot:
             Using bmp As New Bitmap(size.Width, size.Height, PixelFormat.Format32bppArgb)
                 Dim bmpdata As BitmapData = bmp.LockBits(New Drawing.Rectangle(New Point(0, 0), bmp.Size), ImageLockMode.WriteOnly, bmp.PixelFormat)
-                Marshal.Copy(buff2, 0, bmpdata.Scan0, bufferSize)
+                Marshal.Copy(snapshot, 0, bmpdata.Scan0, bufferSize)
                 bmp.UnlockBits(bmpdata)
                 ' Rotate180FlipX is the same as a vertical flip, so the first buffer row ends up
                 ' at the bottom of the image.
