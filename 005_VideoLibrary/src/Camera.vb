@@ -878,17 +878,17 @@ Public Class Camera
     Public Async Function ApplyBlackAndWhiteAsync() As Task
         If deviceclosed Then Exit Function
         If CameraType = VideoLibrary.CameraType.s2253 Then
-            For Each TYPE As ColorParameter In ColorParameters
-                If TYPE.Type = VideoLibrary.ColorParameters.Saturation Then
-                    TYPE.Value = 0
-                    Await ApplyColorAsync(TYPE)
+            For Each param As ColorParameter In ColorParameters
+                If param.Type = VideoLibrary.ColorParameters.Saturation Then
+                    param.Value = 0
+                    Await ApplyColorAsync(param)
                 End If
             Next
         ElseIf CameraType = VideoLibrary.CameraType.s2263 Then
-            For Each TYPE As ColorParameter In ColorParameters
-                If TYPE.Type = VideoLibrary.ColorParameters.Saturation Then
-                    TYPE.Value = 0
-                    Await ApplyColorAsync(TYPE)
+            For Each param As ColorParameter In ColorParameters
+                If param.Type = VideoLibrary.ColorParameters.Saturation Then
+                    param.Value = 0
+                    Await ApplyColorAsync(param)
                 End If
             Next
         Else

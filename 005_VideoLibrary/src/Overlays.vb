@@ -67,30 +67,30 @@ Public Class Overlays
     End Sub
     Friend Sub UpdateFromNode(ByVal node As XmlNode)
         If node IsNot Nothing Then
-            Dim x As XmlNode = node.SelectSingleNode("TxtOSD")
-            If _TxtOSD IsNot Nothing And x IsNot Nothing Then
+            Dim txtnode As XmlNode = node.SelectSingleNode("TxtOSD")
+            If _TxtOSD IsNot Nothing And txtnode IsNot Nothing Then
                 ' This replaces the object rather than updating it, so a BasicTxt taken from
                 ' TxtOSD before loading keeps the old values. It is skipped when the caption
                 ' was not created, so loading never adds a caption the constructor left out.
-                _TxtOSD = New BasicTxt(x)
+                _TxtOSD = New BasicTxt(txtnode)
             End If
             ' This goes through the property setter, so a value that differs from the current
             ' one marks every advanced line Modified. A missing element is read as False.
             AdvancedTxtOSDEnabled = XmlUtilities.LoadElement_Boolean(node, "AdvancedTxtOSDEnabled", False)
-            Dim x3 As XmlNode = node.SelectSingleNode("AdvancedTxtOSD")
-            If x3 IsNot Nothing Then
-                Dim x3nl As XmlNodeList = x3.SelectNodes("AdvancedTxt")
-                If x3nl IsNot Nothing Then
-                    For i As Integer = 0 To Math.Min(x3nl.Count, AdvancedTxtOSD.Count) - 1
-                        _AdvancedTxtOSD(i).UpdateFromNode(x3nl(i))
+            Dim advancednode As XmlNode = node.SelectSingleNode("AdvancedTxtOSD")
+            If advancednode IsNot Nothing Then
+                Dim advancednodes As XmlNodeList = advancednode.SelectNodes("AdvancedTxt")
+                If advancednodes IsNot Nothing Then
+                    For i As Integer = 0 To Math.Min(advancednodes.Count, AdvancedTxtOSD.Count) - 1
+                        _AdvancedTxtOSD(i).UpdateFromNode(advancednodes(i))
                     Next
                 End If
             End If
-            Dim x4 As XmlNode = node.SelectSingleNode("ImageOSD")
+            Dim imagenode As XmlNode = node.SelectSingleNode("ImageOSD")
             ' The same replace-only-if-present rule as TxtOSD applies, and the new Image
             ' starts out Modified.
-            If _ImageOSD IsNot Nothing And x4 IsNot Nothing Then
-                _ImageOSD = New Image(x4)
+            If _ImageOSD IsNot Nothing And imagenode IsNot Nothing Then
+                _ImageOSD = New Image(imagenode)
             End If
         End If
     End Sub
@@ -104,11 +104,11 @@ Public Class Overlays
         If (TxtOSD IsNot Nothing) Then ele.AppendChild(TxtOSD.CreateXmlNode(xmlDoc, "TxtOSD"))
         XmlUtilities.AppendChild(xmlDoc, ele, AdvancedTxtOSDEnabled, "AdvancedTxtOSDEnabled")
 
-        Dim x3AdvancedTxtOSD As XmlElement = xmlDoc.CreateElement("AdvancedTxtOSD")
+        Dim advancednode As XmlElement = xmlDoc.CreateElement("AdvancedTxtOSD")
         For Each advOSD As AdvancedTxt In _AdvancedTxtOSD
-            x3AdvancedTxtOSD.AppendChild(advOSD.CreateXmlNode(xmlDoc, "AdvancedTxt"))
+            advancednode.AppendChild(advOSD.CreateXmlNode(xmlDoc, "AdvancedTxt"))
         Next
-        ele.AppendChild(x3AdvancedTxtOSD)
+        ele.AppendChild(advancednode)
 
         If (ImageOSD IsNot Nothing) Then ele.AppendChild(ImageOSD.CreateXmlNode(xmlDoc, "ImageOSD"))
         Return ele
