@@ -364,9 +364,6 @@ Public Class Camera
     Private Sub LoadFromXmlNode(node As XmlNode)                        'Retrieve information from XML, backward compatible
         If node Is Nothing Then Exit Sub
 
-        'Load first the data node
-        Dim nodedata As XmlNode = node
-
         'Get unique code
         _SerialNumber = XmlUtilities.LoadElement_String(node, "SerialNumber", Nothing)
 
@@ -384,7 +381,7 @@ Public Class Camera
 
         'Get standard subtree
         Try
-            Dim n_standard As XmlNode = nodedata.SelectSingleNode("Standard")
+            Dim n_standard As XmlNode = node.SelectSingleNode("Standard")
             If n_standard IsNot Nothing Then
                 ' Enum.Parse throws on an unknown name, and the Catch falls back to the same
                 ' default as a missing element.
@@ -398,7 +395,7 @@ Public Class Camera
 
         'Get source subtree
         Try
-            Dim n_source As XmlNode = nodedata.SelectSingleNode("Source")
+            Dim n_source As XmlNode = node.SelectSingleNode("Source")
             If n_source IsNot Nothing Then
                 data.Source = [Enum].Parse(GetType(VideoSource), n_source.InnerText)
             Else
@@ -410,7 +407,7 @@ Public Class Camera
 
         'Get renderer subtree
         Try
-            Dim n_renderer As XmlNode = nodedata.SelectSingleNode("Renderer")
+            Dim n_renderer As XmlNode = node.SelectSingleNode("Renderer")
             If n_renderer IsNot Nothing Then
                 data.Renderer = [Enum].Parse(GetType(VideoRenderer), n_renderer.InnerText)
             Else
@@ -425,7 +422,7 @@ Public Class Camera
 
         'Get decoder subtree
         Try
-            Dim n_decoder As XmlNode = nodedata.SelectSingleNode("Decoder")
+            Dim n_decoder As XmlNode = node.SelectSingleNode("Decoder")
             If n_decoder IsNot Nothing Then
                 data.Decoder = [Enum].Parse(GetType(VideoDecoder), n_decoder.InnerText)
             Else
@@ -444,7 +441,7 @@ Public Class Camera
 
         'Get format subtree
         Try
-            Dim n_format As XmlNode = nodedata.SelectSingleNode("Format")
+            Dim n_format As XmlNode = node.SelectSingleNode("Format")
             If n_format IsNot Nothing Then
                 data.Format = [Enum].Parse(GetType(VideoFormat), n_format.InnerText)
             Else
@@ -456,7 +453,7 @@ Public Class Camera
 
         'Get quality subtree
         Try
-            Dim n_quality As XmlNode = nodedata.SelectSingleNode("Quality")
+            Dim n_quality As XmlNode = node.SelectSingleNode("Quality")
             If n_quality IsNot Nothing Then
                 data.Quality = [Enum].Parse(GetType(VideoQuality), n_quality.InnerText)
             Else
@@ -471,7 +468,7 @@ Public Class Camera
 
         'Get Ratio subtree
         Try
-            Dim n_ratio As XmlNode = nodedata.SelectSingleNode("Ratio")
+            Dim n_ratio As XmlNode = node.SelectSingleNode("Ratio")
             If n_ratio IsNot Nothing Then
                 data.Ratio = [Enum].Parse(GetType(VideoRatio), n_ratio.InnerText)
             Else
@@ -483,7 +480,7 @@ Public Class Camera
 
         'Get Preview subtree
         Try
-            Dim n_preview As XmlNode = nodedata.SelectSingleNode("Preview")
+            Dim n_preview As XmlNode = node.SelectSingleNode("Preview")
             If n_preview IsNot Nothing Then
                 data.Preview = [Enum].Parse(GetType(VideoPreview), n_preview.InnerText)
             Else
@@ -507,7 +504,7 @@ Public Class Camera
         NotifyPropertyChanged("Settings")
 
         'Now load all the ColorParameters, that should exist
-        Dim colornode As XmlNode = nodedata.SelectSingleNode("ColorParameters")
+        Dim colornode As XmlNode = node.SelectSingleNode("ColorParameters")
         If colornode IsNot Nothing Then
             Dim clrnodes As XmlNodeList = colornode.SelectNodes("ClrP")
             If clrnodes IsNot Nothing Then
@@ -523,7 +520,7 @@ Public Class Camera
         End If
 
         'Load Overlay subtree
-        Dim textnode As XmlNode = nodedata.SelectSingleNode("Overlays")
+        Dim textnode As XmlNode = node.SelectSingleNode("Overlays")
         If textnode IsNot Nothing Then
             ' Overlays only exists after CreateDeviceAsync, so loading requires that method to
             ' have run first.
