@@ -860,11 +860,11 @@ Friend Class VD_Sensoray2253
     End Function
 
     Friend Function GetAudioGain() As Byte Implements IVideoDevice.GetAudioGain
-        Dim b As Boolean : Dim g As Integer
-        s2253.GetAudioGain(b, g)
+        Dim agc As Boolean : Dim gain As Integer
+        s2253.GetAudioGain(agc, gain)
         ' The device gain range 0..127 maps to 0..100. For example, 64 reads back as 50, and 50 is
         ' written as 64, so the value survives a round trip.
-        Return CByte(g * 100 / 127)
+        Return CByte(gain * 100 / 127)
     End Function
 
     Friend Sub SetAudioGain(ByVal value As Byte) Implements IVideoDevice.SetAudioGain
