@@ -2,9 +2,9 @@ Imports System.Globalization
 
 Namespace SensorsLibrary
 Public Class NmeaParser ' Aka GPS receiver parser class.
-    Private Const lm = 6378137 ' semi-major axis
-    Private Const ln = 85.0511287798 ' max Latitude
-    Private Const lo = 2.495320233665337E-08
+    Private Const SemiMajorAxis = 6378137 ' semi-major axis
+    Private Const MaxLatitude = 85.0511287798 ' max Latitude
+    Private Const InverseCircumference = 2.495320233665337E-08
 
     ''' <summary>
     ''' PixelX and PixelY are offsets inside the tile, in the range 0 to TileSize.
