@@ -74,13 +74,13 @@ Friend Class FilteredData
     ''' and 0, 0, 0, 0, 15 gives 75 / 15 = 5.
     ''' </summary>
     Private Function GetWeightedMean(values() As Double) As Double
-        Dim w As Double = 0
-        Dim id As Double = 0
+        Dim weightedsum As Double = 0
+        Dim weightsum As Double = 0
         For i = 0 To values.Length - 1
-            w += (i + 1) * values(i)
-            id += (i + 1)
+            weightedsum += (i + 1) * values(i)
+            weightsum += (i + 1)
         Next
-        Return w / id
+        Return weightedsum / weightsum
     End Function
 
 
