@@ -177,31 +177,31 @@ Public Class Modbus : Implements IModbus
                 RaiseEvent NewReading(Me, Nothing)
                 If Parameters.Count > 0 AndAlso SM_RawData <> "" Then
                     Dim rec As String = Nothing
-                    Dim hdr As String = StringTable.Text19()
-                    Dim hds As String = StringTable.Text192()
+                    Dim row As String = StringTable.Text19()
+                    Dim header As String = StringTable.Text192()
                     'Loop modbus parameters
-                    Dim lsthd As New List(Of String)
+                    Dim headercolumns As New List(Of String)
                     For Each par In Parameters
                         ' Empty unit parts are skipped and the outer spaces are trimmed. For
                         ' example, no prepend and an append of " %" give "%".
                         Dim unit As String = String.Join(StringTable.Text62(), {par.UnitPrepend?.TrimEnd(), par.UnitAppend?.TrimStart()}.Where(Function(s) Not String.IsNullOrEmpty(s)))
                         ' Each parameter gives two header columns, matching the raw and value
                         ' columns that each reading adds below.
-                        lsthd.Add((If(String.IsNullOrWhiteSpace(par.Name), StringTable.Text193(), par.Name)) + If(String.IsNullOrWhiteSpace(unit), StringTable.Text62(), StringTable.Text194() + unit + StringTable.Text195()) + StringTable.Text196())
-                        lsthd.Add((If(String.IsNullOrWhiteSpace(par.Name), StringTable.Text193(), par.Name)) + If(String.IsNullOrWhiteSpace(unit), StringTable.Text62(), StringTable.Text194() + unit + StringTable.Text195()) + StringTable.Text197())
+                        headercolumns.Add((If(String.IsNullOrWhiteSpace(par.Name), StringTable.Text193(), par.Name)) + If(String.IsNullOrWhiteSpace(unit), StringTable.Text62(), StringTable.Text194() + unit + StringTable.Text195()) + StringTable.Text196())
+                        headercolumns.Add((If(String.IsNullOrWhiteSpace(par.Name), StringTable.Text193(), par.Name)) + If(String.IsNullOrWhiteSpace(unit), StringTable.Text62(), StringTable.Text194() + unit + StringTable.Text195()) + StringTable.Text197())
                     Next
-                    hds += String.Join(StringTable.Text10(), lsthd)
+                    header += String.Join(StringTable.Text10(), headercolumns)
                     'Loop modbus readings
-                    Dim lstrd As New List(Of String)
+                    Dim rowcolumns As New List(Of String)
                     ' This relies on Readings matching Parameters one to one; otherwise the data
                     ' row and the header have different column counts.
                     For Each read In Readings
-                        lstrd.Add(read.RawData)
+                        rowcolumns.Add(read.RawData)
                         ' The column separator inside a value is replaced so the value cannot
                         ' split into extra columns.
-                        lstrd.Add(read.Value?.Replace(StringTable.Text10(), StringTable.Text11()))
+                        rowcolumns.Add(read.Value?.Replace(StringTable.Text10(), StringTable.Text11()))
                     Next
-                    hdr += String.Join(StringTable.Text10(), lstrd)
+                    row += String.Join(StringTable.Text10(), rowcolumns)
                     'Store readings
                     'Get timestamp
                     Dim ts = Now.ToString(StringTable.Text160())
@@ -210,7 +210,7 @@ Public Class Modbus : Implements IModbus
                         _lastStatusChangeDate = CDate(ts)
                         _sameDayCount = 0
                     End If
-                    rec = ts + StringTable.Text10() + Now.ToString(StringTable.Text182()) + StringTable.Text10() + hdr + Environment.NewLine
+                    rec = ts + StringTable.Text10() + Now.ToString(StringTable.Text182()) + StringTable.Text10() + row + Environment.NewLine
                     While True
                         Try
                             Directory.CreateDirectory(SM_RawData)
@@ -220,8 +220,8 @@ Public Class Modbus : Implements IModbus
                             ' A missing or zero-length file gets the header before the first
                             ' record.
                             If Not File.Exists(filename) OrElse FileLen(filename) <= 0 Then
-                                File.AppendAllText(filename, hds + Environment.NewLine, Text.Encoding.UTF8)
-                            ElseIf File.ReadLines(filename, Text.Encoding.UTF8)(0) <> hds Then
+                                File.AppendAllText(filename, header + Environment.NewLine, Text.Encoding.UTF8)
+                            ElseIf File.ReadLines(filename, Text.Encoding.UTF8)(0) <> header Then
                                 _sameDayCount += 1
                                 Continue While
                             End If
