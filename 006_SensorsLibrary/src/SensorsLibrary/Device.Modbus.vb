@@ -316,7 +316,7 @@ Public Class Modbus : Implements IModbus
             Exit Sub
         End If
         ID = XmlUtilities.LoadElement_String(node, StringTable.Text74(), String.Empty)
-        DeviceName = XmlUtilities.LoadElement_String(node, {StringTable.Text113(), String.Empty}, CStr(Nothing))
+        DeviceName = XmlUtilities.LoadElement_String(node, {StringTable.Text113(), String.Empty}, Nothing)
         _Address = XmlUtilities.LoadElement_Integer(node, StringTable.Text34(), -1)
         ' Parameters are appended, not cleared, so loading the same object twice duplicates them.
         Dim node2 As XmlNode = node.SelectSingleNode(StringTable.Text161())
@@ -334,12 +334,12 @@ Public Class Modbus : Implements IModbus
                         .Endian = XmlUtilities.LoadElement_Enum(Of Endianness)(nodelist(i), StringTable.Text163()),
                         .Repres = XmlUtilities.LoadElement_Enum(Of Representation)(nodelist(i), StringTable.Text164()),
                         .Attrib = XmlUtilities.LoadElement_Enum(Of Attribute)(nodelist(i), StringTable.Text165()),
-                        .InitVal = XmlUtilities.LoadElement_ULong(nodelist(i), StringTable.Text166(), CULng(Nothing)),
-                        .MeanFilter = XmlUtilities.LoadElement_Boolean(nodelist(i), StringTable.Text167(), CBool(Nothing)),
+                        .InitVal = XmlUtilities.LoadElement_ULong(nodelist(i), StringTable.Text166(), Nothing),
+                        .MeanFilter = XmlUtilities.LoadElement_Boolean(nodelist(i), StringTable.Text167(), Nothing),
                         .UnitPrepend = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text168(), String.Empty),
                         .UnitAppend = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text169(), String.Empty),
                         .Scale = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text170(), 1.0),
-                        .Offset = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text171(), CDbl(Nothing)),
+                        .Offset = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text171(), Nothing),
                         .Precis = XmlUtilities.LoadElement_Integer(nodelist(i), StringTable.Text172(), 4)})
                     Readings.Add(New Reading() With {._address = addr})
                 Next
@@ -387,12 +387,12 @@ Public Class Modbus : Implements IModbus
                 .Endian = XmlUtilities.LoadElement_Enum(Of Endianness)(nodelist(i), StringTable.Text163()),
                 .Repres = XmlUtilities.LoadElement_Enum(Of Representation)(nodelist(i), StringTable.Text164()),
                 .Attrib = XmlUtilities.LoadElement_Enum(Of Attribute)(nodelist(i), StringTable.Text165()),
-                .InitVal = XmlUtilities.LoadElement_ULong(nodelist(i), StringTable.Text166(), CULng(Nothing)),
-                .MeanFilter = XmlUtilities.LoadElement_Boolean(nodelist(i), StringTable.Text167(), CBool(Nothing)),
+                .InitVal = XmlUtilities.LoadElement_ULong(nodelist(i), StringTable.Text166(), Nothing),
+                .MeanFilter = XmlUtilities.LoadElement_Boolean(nodelist(i), StringTable.Text167(), Nothing),
                 .UnitPrepend = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text168(), String.Empty),
                 .UnitAppend = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text169(), String.Empty),
                 .Scale = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text170(), 1.0),
-                .Offset = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text171(), CDbl(Nothing)),
+                .Offset = XmlUtilities.LoadElement_Double(nodelist(i), StringTable.Text171(), Nothing),
                 .Precis = XmlUtilities.LoadElement_Integer(nodelist(i), StringTable.Text172(), 4)})
             ' Each reading copies its parameter's address so a result can be matched back to its
             ' parameter.
