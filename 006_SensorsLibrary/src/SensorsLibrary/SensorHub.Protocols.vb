@@ -475,20 +475,20 @@ Public Class SensorHub
     Friend Sub SetValue(addr As Integer, par As Modbus.Parameter, ByRef rd As Modbus.Reading, value As ULong)
         Try
             Dim start As Integer = Integer.Parse(par.Address, CultureInfo.InvariantCulture)
-            Dim a As Byte() = {CByte(addr), 0, CByte(start >> 8), CByte(start And &HFF)}
+            Dim request As Byte() = {CByte(addr), 0, CByte(start >> 8), CByte(start And &HFF)}
             If ReadFunction(par.Type) <= 2 Then
-                a(1) = 5
-                Transact(a.Concat({CByte(If(value <> 0, &HFF, 0)), CByte(0)}).ToArray, 4, False)
+                request(1) = 5
+                Transact(request.Concat({CByte(If(value <> 0, &HFF, 0)), CByte(0)}).ToArray, 4, False)
                 rd._rawData = If(value <> 0, 1, 0).ToString
             Else
                 Dim n As Integer = RegisterCount(par)
                 Dim data() As Byte = Reorder(BitConverter.GetBytes(value).Take(2 * n).Concat(New Byte(Math.Max(0, 2 * n - 8) - 1) {}).Reverse.ToArray, par.Endian)
                 If n = 1 Then
-                    a(1) = 6
-                    Transact(a.Concat(data).ToArray, 4, False)
+                    request(1) = 6
+                    Transact(request.Concat(data).ToArray, 4, False)
                 Else
-                    a(1) = 16
-                    Transact(a.Concat({CByte(0), CByte(n), CByte(2 * n)}).Concat(data).ToArray, 4, False)
+                    request(1) = 16
+                    Transact(request.Concat({CByte(0), CByte(n), CByte(2 * n)}).Concat(data).ToArray, 4, False)
                 End If
                 rd._rawData = BitConverter.ToString(data).Replace("-", "")
             End If
