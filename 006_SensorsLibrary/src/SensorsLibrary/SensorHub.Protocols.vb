@@ -189,8 +189,8 @@ Public Class SensorHub
     Friend Function Keller_GetReading(addr As Byte, chan As Byte) As Double
         Dim data() As Byte = Transact({addr, &H49, chan}, 5, True)
         Dim status As New BitArray({data(4)})
-        If status(CInt(chan)) OrElse status(7) Then Return Double.NaN
-        Return Math.Round(CDbl(BitConverter.ToSingle({data(3), data(2), data(1), data(0)}, 0)), 7)
+        If status(chan) OrElse status(7) Then Return Double.NaN
+        Return Math.Round(BitConverter.ToSingle({data(3), data(2), data(1), data(0)}, 0), 7)
     End Function
 
 #End Region
