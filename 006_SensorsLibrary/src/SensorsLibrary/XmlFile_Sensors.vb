@@ -106,30 +106,30 @@ Friend Class XmlFile_Sensors
     Friend Function AddSensor(item As ISensor, updateifexists As Boolean) As Boolean
         If item Is Nothing Then Return False
         'define type of node
-        Dim substitle As String = String.Empty
+        Dim xpath As String = String.Empty
         ' Analox and SatSystems share the GasAnalyzer element. This mapping must match CreateNode
         ' and GetNodeItem, or saved items are not found again.
         If item.Type = SensorTypes.Analox Or
            item.Type = SensorTypes.SatSystems Then
-            substitle = SubNodes_GA
+            xpath = SubNodes_GA
         ElseIf item.Type = SensorTypes.Keller Then
-            substitle = SubNodes_DM
+            xpath = SubNodes_DM
         ElseIf item.Type = SensorTypes.NmeaPos Then
-            substitle = SubNodes_PD
+            xpath = SubNodes_PD
         ElseIf item.Type = SensorTypes.Cygnus Then
-            substitle = SubNodes_TG
+            xpath = SubNodes_TG
         ElseIf item.Type = SensorTypes.Modbus Then
-            substitle = SubNodes_MB
+            xpath = SubNodes_MB
         Else
             Return False
         End If
         'check loading
-        If String.IsNullOrWhiteSpace(substitle) Then Return False
+        If String.IsNullOrWhiteSpace(xpath) Then Return False
         If xmlDoc Is Nothing Then Return False
         If xmlDoc.DocumentElement Is Nothing Then Return False
         'check if with this id already exists and update if updateifexists is true
         If Not String.IsNullOrWhiteSpace(item.ID) Then
-            Dim nodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(substitle)
+            Dim nodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(xpath)
             If nodes IsNot Nothing Then
                 For Each node As XmlNode In nodes
                     Dim idNode As XmlNode = node.SelectSingleNode(NodeID)
@@ -180,27 +180,27 @@ Friend Class XmlFile_Sensors
 
         If item Is Nothing Then Return False
         'define type of node
-        Dim substitle As String = String.Empty
+        Dim xpath As String = String.Empty
         If item.Type = SensorTypes.Analox Or
             item.Type = SensorTypes.SatSystems Then
-            substitle = SubNodes_GA
+            xpath = SubNodes_GA
         ElseIf item.Type = SensorTypes.Keller Then
-            substitle = SubNodes_DM
+            xpath = SubNodes_DM
         ElseIf item.Type = SensorTypes.NmeaPos Then
-            substitle = SubNodes_PD
+            xpath = SubNodes_PD
         ElseIf item.Type = SensorTypes.Cygnus Then
-            substitle = SubNodes_TG
+            xpath = SubNodes_TG
         ElseIf item.Type = SensorTypes.Modbus Then
-            substitle = SubNodes_MB
+            xpath = SubNodes_MB
         Else
             Return False
         End If
         'check loading
-        If String.IsNullOrWhiteSpace(substitle) Then Return False
+        If String.IsNullOrWhiteSpace(xpath) Then Return False
         If xmlDoc Is Nothing Then Return False
         If xmlDoc.DocumentElement Is Nothing Then Return False
         'update
-        Dim nodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(substitle)
+        Dim nodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(xpath)
         If nodes IsNot Nothing Then
             For Each node As XmlNode In nodes
                 Dim idNode As XmlNode = node.SelectSingleNode(NodeID)
@@ -233,27 +233,27 @@ Friend Class XmlFile_Sensors
 
         If item Is Nothing Then Return False
         'define type of node
-        Dim substitle As String = String.Empty
+        Dim xpath As String = String.Empty
         If item.Type = SensorTypes.Analox Or
             item.Type = SensorTypes.SatSystems Then
-            substitle = SubNodes_GA
+            xpath = SubNodes_GA
         ElseIf item.Type = SensorTypes.Keller Then
-            substitle = SubNodes_DM
+            xpath = SubNodes_DM
         ElseIf item.Type = SensorTypes.NmeaPos Then
-            substitle = SubNodes_PD
+            xpath = SubNodes_PD
         ElseIf item.Type = SensorTypes.Cygnus Then
-            substitle = SubNodes_TG
+            xpath = SubNodes_TG
         ElseIf item.Type = SensorTypes.Modbus Then
-            substitle = SubNodes_MB
+            xpath = SubNodes_MB
         Else
             Return False
         End If
         'check loading
-        If String.IsNullOrWhiteSpace(substitle) Then Return False
+        If String.IsNullOrWhiteSpace(xpath) Then Return False
         If xmlDoc Is Nothing Then Return False
         If xmlDoc.DocumentElement Is Nothing Then Return False
         'update
-        Dim nodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(substitle)
+        Dim nodes As XmlNodeList = xmlDoc.DocumentElement.SelectNodes(xpath)
         If nodes IsNot Nothing Then
             For Each node As XmlNode In nodes
                 Dim idNode As XmlNode = node.SelectSingleNode(NodeID)
