@@ -163,11 +163,9 @@ Namespace SensorsLibrary
             ' Handlers that touch UI must marshal themselves.
             RaiseEvent NewReading(Me, Nothing)
 
-            ' The reading is already finished here, so the returned task is always complete.
-            Dim t As Task(Of Integer) = Task.FromResult(0)
-
             _IsReading = False
-            Return t
+            ' The reading is already finished here, so the returned task is always complete.
+            Return Task.FromResult(0)
 
         End Function
 

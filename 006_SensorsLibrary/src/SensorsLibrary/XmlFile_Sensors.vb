@@ -155,8 +155,7 @@ Friend Class XmlFile_Sensors
         Else
             ' The ID is set on the caller's item before the node is built, so the saved node and
             ' the item carry the same Guid.
-            Dim newid As Guid = Guid.NewGuid
-            item.ID = newid.ToString
+            item.ID = Guid.NewGuid.ToString
         End If
         ' Also reached when a non-blank ID matched no node, so the item is appended under its own
         ' ID.
@@ -206,7 +205,6 @@ Friend Class XmlFile_Sensors
                 Dim idNode As XmlNode = node.SelectSingleNode(NodeID)
                 If idNode IsNot Nothing Then
                     Dim nodeid As String = idNode.InnerText
-                    nodeid = idNode.InnerText
                     ' Search stops at the first match, so later duplicates of an ID are never
                     ' updated.
                     If item.ID = nodeid Then
