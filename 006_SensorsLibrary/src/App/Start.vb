@@ -50,7 +50,7 @@ Module Start
         poll.Start()
 
         ' The video manager beside the sensors: camera list, board scan and its own polling.
-        Dim video As Task = VideoLibrary.VideoModule.StartAsync(folder)
+        VideoLibrary.VideoModule.StartAsync(folder)
 
         Application.Run()
     End Sub
