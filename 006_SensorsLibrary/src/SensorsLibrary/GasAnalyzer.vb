@@ -74,8 +74,8 @@ Friend Class GasAnalyzer
                                             If _Type = SensorTypes.SatSystems Then
                                                 Return (Master.SatSystems_GetModel(CUShort(Address)) IsNot Nothing)
                                             ElseIf _Type = SensorTypes.Analox Then
-                                                Dim temp As GasAnalyzer_Data = Master.Analox_GetReadings(Address)
-                                                If Not temp.IsEmpty AndAlso temp.Address = Address Then Return True
+                                                Dim reading As GasAnalyzer_Data = Master.Analox_GetReadings(Address)
+                                                If Not reading.IsEmpty AndAlso reading.Address = Address Then Return True
                                             End If
                                             Return False
 

@@ -182,13 +182,13 @@ Implements IThicknessGauge
 
             'Query device (asynchronous) > on error, a NULL object shall be returned
             Dim Flag_Error As Boolean = False
-            Dim device As Object = Nothing
-            Try : device = Await Me.ReadValuesAsync()
-            Catch ex As Exception : device = Nothing
+            Dim reading As Object = Nothing
+            Try : reading = Await Me.ReadValuesAsync()
+            Catch ex As Exception : reading = Nothing
             End Try
-            ' device is declared as Object, so IsEmpty, Serial and Value are resolved late at run
+            ' reading is declared as Object, so IsEmpty, Serial and Value are resolved late at run
             ' time. A Nothing result or an empty reading both take the read-error path below.
-            If device Is Nothing OrElse device.IsEmpty Then Flag_Error = True
+            If reading Is Nothing OrElse reading.IsEmpty Then Flag_Error = True
 
             'If task was successful in reading the value
             If Not Flag_Error Then
@@ -196,8 +196,8 @@ Implements IThicknessGauge
                 readerrors = 0
                 'Set read values to device
                 Me._ReadingTimeStamp = Now
-                Me._Serial = device.Serial
-                Me._Value = device.Value
+                Me._Serial = reading.Serial
+                Me._Value = reading.Value
                 'Fire new reading event
                 RaiseEvent NewReading(Me, Nothing)
                 'Update sensor status
