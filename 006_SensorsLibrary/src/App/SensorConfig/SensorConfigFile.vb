@@ -15,19 +15,19 @@ Friend Class SensorConfigFile
 
     Private Const SENSORS_ROOT_NODE_NAME As String = "Sensors"
 
-    Private Const SENSOR_DEPTHMETER_NODE_NAME As String = "/" + SENSORS_ROOT_NODE_NAME + "/Depthmeter"
-    Private Const SENSOR_GASANALYZER_NODE_NAME As String = "/" + SENSORS_ROOT_NODE_NAME + "/GasAnalyzer"
-    Private Const SENSOR_MODBUS_NODE_NAME As String = "/" + SENSORS_ROOT_NODE_NAME + "/Modbus"
-    Private Const SENSOR_POSITIONINGDEVICE_NODE_NAME As String = "/" + SENSORS_ROOT_NODE_NAME + "/PositioningDevice"
-    Private Const SENSOR_THICKNESSGAUGE_NODE_NAME As String = "/" + SENSORS_ROOT_NODE_NAME + "/ThicknessGauge"
-    Private Const SENSOR_VIRTUALPORT_NODE_NAME As String = "/" + SENSORS_ROOT_NODE_NAME + "/VirtualPort"
+    Private Const SENSOR_DEPTHMETER_XPATH As String = "/" + SENSORS_ROOT_NODE_NAME + "/Depthmeter"
+    Private Const SENSOR_GASANALYZER_XPATH As String = "/" + SENSORS_ROOT_NODE_NAME + "/GasAnalyzer"
+    Private Const SENSOR_MODBUS_XPATH As String = "/" + SENSORS_ROOT_NODE_NAME + "/Modbus"
+    Private Const SENSOR_POSITIONINGDEVICE_XPATH As String = "/" + SENSORS_ROOT_NODE_NAME + "/PositioningDevice"
+    Private Const SENSOR_THICKNESSGAUGE_XPATH As String = "/" + SENSORS_ROOT_NODE_NAME + "/ThicknessGauge"
+    Private Const SENSOR_VIRTUALPORT_XPATH As String = "/" + SENSORS_ROOT_NODE_NAME + "/VirtualPort"
 
-    Private Const SENSOR_DEPTHMETER_XPATH As String = "Depthmeter"
-    Private Const SENSOR_GASANALYZER_XPATH As String = "GasAnalyzer"
-    Private Const SENSOR_MODBUS_XPATH As String = "Modbus"
-    Private Const SENSOR_POSITIONINGDEVICE_XPATH As String = "PositioningDevice"
-    Private Const SENSOR_THICKNESSGAUGE_XPATH As String = "ThicknessGauge"
-    Private Const SENSOR_VIRTUALPORT_XPATH As String = "VirtualPort"
+    Private Const SENSOR_DEPTHMETER_NODE_NAME As String = "Depthmeter"
+    Private Const SENSOR_GASANALYZER_NODE_NAME As String = "GasAnalyzer"
+    Private Const SENSOR_MODBUS_NODE_NAME As String = "Modbus"
+    Private Const SENSOR_POSITIONINGDEVICE_NODE_NAME As String = "PositioningDevice"
+    Private Const SENSOR_THICKNESSGAUGE_NODE_NAME As String = "ThicknessGauge"
+    Private Const SENSOR_VIRTUALPORT_NODE_NAME As String = "VirtualPort"
 
     Private mXmlDocument As XmlDocument
 
