@@ -55,11 +55,11 @@ Friend Class TCPHub : Implements ICommunicationHub
 
     Public Function ReadByte() As Integer Implements ICommunicationHub.ReadByte
         Dim buffer(0) As Char
-        Dim tmout = Date.Now
+        Dim start = Date.Now
         ' Read returns 0 at end of stream. The loop retries until ReadTimeout ms pass, then throws
         ' TimeoutException as SerialPort does. A socket timeout surfaces as IOException instead.
         While reader.Read(buffer, 0, 1) = 0
-            If Date.Now.Subtract(tmout).TotalMilliseconds >= Me.ReadTimeout Then Throw New TimeoutException
+            If Date.Now.Subtract(start).TotalMilliseconds >= Me.ReadTimeout Then Throw New TimeoutException
         End While
         ' The reader decodes Latin-1, so the character code equals the byte value.
         Return AscW(buffer(0))

@@ -200,17 +200,17 @@ Friend Class XmlUtilities
             ' Date.TryParse in the current culture.
             If Not String.IsNullOrWhiteSpace(cnode.InnerText) AndAlso cnode.InnerText.Substring(0, 3) = "ADS" Then
                 Try
-                    Dim ss() As String = cnode.InnerText.Split(","c)
+                    Dim fields() As String = cnode.InnerText.Split(","c)
                     Dim year, month, day, hour, minute, second As Integer
                     ' A field that fails to parse stays 0. A 0 month or day then makes the Date
                     ' constructor throw, and the default is returned, as it is when fields are
                     ' missing.
-                    Integer.TryParse(ss(1), year)
-                    Integer.TryParse(ss(2), month)
-                    Integer.TryParse(ss(3), day)
-                    Integer.TryParse(ss(4), hour)
-                    Integer.TryParse(ss(5), minute)
-                    Integer.TryParse(ss(6), second)
+                    Integer.TryParse(fields(1), year)
+                    Integer.TryParse(fields(2), month)
+                    Integer.TryParse(fields(3), day)
+                    Integer.TryParse(fields(4), hour)
+                    Integer.TryParse(fields(5), minute)
+                    Integer.TryParse(fields(6), second)
                     cvalue = New Date(year, month, day, hour, minute, second)
                     Return cvalue
                 Catch ex As Exception
@@ -238,14 +238,14 @@ Friend Class XmlUtilities
                     Dim cvalue As Date
                     If Not String.IsNullOrWhiteSpace(cnode.InnerText) AndAlso cnode.InnerText.Substring(0, 3) = "ADS" Then
                         Try
-                            Dim ss() As String = cnode.InnerText.Split(","c)
+                            Dim fields() As String = cnode.InnerText.Split(","c)
                             Dim year, month, day, hour, minute, second As Integer
-                            Integer.TryParse(ss(1), year)
-                            Integer.TryParse(ss(2), month)
-                            Integer.TryParse(ss(3), day)
-                            Integer.TryParse(ss(4), hour)
-                            Integer.TryParse(ss(5), minute)
-                            Integer.TryParse(ss(6), second)
+                            Integer.TryParse(fields(1), year)
+                            Integer.TryParse(fields(2), month)
+                            Integer.TryParse(fields(3), day)
+                            Integer.TryParse(fields(4), hour)
+                            Integer.TryParse(fields(5), minute)
+                            Integer.TryParse(fields(6), second)
                             cvalue = New Date(year, month, day, hour, minute, second)
                             Return cvalue
                         Catch ex As Exception
