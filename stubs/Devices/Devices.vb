@@ -148,8 +148,8 @@ Public MustInherit Class Device
 
     Protected Shared Function WithCrc(frame() As Byte, highfirst As Boolean) As Byte()
         Dim crc As Integer = Crc16(frame, frame.Length, &HFFFF)
-        Dim a As Byte = CByte(crc >> 8), b As Byte = CByte(crc And &HFF)
-        Return frame.Concat(If(highfirst, {a, b}, {b, a})).ToArray
+        Dim high As Byte = CByte(crc >> 8), low As Byte = CByte(crc And &HFF)
+        Return frame.Concat(If(highfirst, {high, low}, {low, high})).ToArray
     End Function
 
     Protected Shared Function CrcValid(frame() As Byte, highfirst As Boolean) As Boolean
