@@ -41,10 +41,10 @@ Namespace P006
         Using peer = listener.AcceptTcpClient(), stream = peer.GetStream()
           Dim request(3) As Byte
           Dim answer = Sub(reply As Byte())
-                         Dim t = Threading.Tasks.Task.Run(Sub()
-                                                              stream.Read(request, 0, 4)
-                                                              stream.Write(reply, 0, reply.Length)
-                                                            End Sub)
+                         Threading.Tasks.Task.Run(Sub()
+                                                      stream.Read(request, 0, 4)
+                                                      stream.Write(reply, 0, reply.Length)
+                                                    End Sub)
                        End Sub
           answer({1, &H30, 5, 20, 26, 50, 0, 0, 0, 0})
           Assert.Throws(Of InvalidDataException)(Function() hub.Keller_InitializeSlave(1))
