@@ -196,7 +196,6 @@ Public MustInherit Class XmlFile
           Dim IDNode As XmlNode = Node.SelectSingleNode(RefID)
           If IDNode IsNot Nothing Then
             Dim id = IDNode.InnerText
-            id = IDNode.InnerText
             If item.ID = id Then
               Dim pnode As XmlNode = Node.ParentNode
               Dim child As XmlElement = CreateNode(xmlDoc, item)
