@@ -243,8 +243,9 @@ Public MustInherit Class XmlFile
 
 
   ''' <summary>
-  ''' Returns Nothing when the file is missing and the folder path fails IsValidFilePath; callers
-  ''' then return empty results or False.
+  ''' Returns Nothing when the file is missing and the folder path fails IsValidFilePath, or when
+  ''' the existing file cannot be read, which is then left as it is; callers return empty results
+  ''' or False.
   ''' </summary>
   Private Function MyXmlDocument() As XmlDocument
     Dim xmlDoc As New XmlDocument
@@ -259,6 +260,7 @@ Public MustInherit Class XmlFile
         End SyncLock
         Return xmlDoc
       Catch ex As Exception
+        Return Nothing
       End Try
     Else
       If Not IsValidFilePath(MyFolderPath) Then
