@@ -131,6 +131,17 @@ Public Class CustomScheduleEditor
                 'Carica le decosteps in maniera semplice
                 divingtabledata.GetDecoSteps(DecoSchedule.Steps, tabledivedata, tablesurfacedata, parent.ScheduleEditor.IncludeSafetyStop, parent.ScheduleEditor.AddSurfaceStop, decotablemanager, False, DecoSchedule.TableDepthVal)
 
+                If (decotablemanager.Family = TableFamily.Norwegian) Then
+                    Dim totaldecotime As Double = 0 ' minuti
+                    If DecoSchedule.Decompression Then
+                        For Each i As DecoStep In DecoSchedule.Steps
+                            totaldecotime += i.Time
+                        Next
+                    End If
+                    DecoSchedule.IsStrenuous = (DecoSchedule.TableDepthVal > 30) Or (totaldecotime > 15)
+                Else DecoSchedule.IsStrenuous = False
+                End If
+
 
                 'Aggiorna UI
                 DecoSchedule.NotifyDecoStepsChange()
