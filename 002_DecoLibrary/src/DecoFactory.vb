@@ -305,7 +305,8 @@ Namespace Global.DiveDecompression
                     value = CStr(row.Item(StringResources.GetString71()))
                     For column As Integer = Me._firstStepColumn To _mainTable.Columns.Count - 1
                         If Not _mainTable.Columns.Item(column).ColumnName().Contains(StringResources.GetString74()) Then
-                            Dim stepTime As Double = DecoStringUtilities.ParseInvariantDouble(CStr(row(column)))
+                            Dim cellText As String = If(row.IsNull(column), String.Empty, CStr(row(column)))
+                            Dim stepTime As Double = If(String.IsNullOrWhiteSpace(cellText), 0, DecoStringUtilities.ParseInvariantDouble(cellText))
                             If stepTime > 0 Then
                                 ' This is the first row at this depth with a positive time in a
                                 ' step column. It returns the value stepIndex places back from the
