@@ -465,7 +465,7 @@ free:
                 steplist.Add(st)
             Next
         Catch ex As Exception
-
+            Throw
         End Try
 
         'safety stop
