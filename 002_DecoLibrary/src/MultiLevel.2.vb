@@ -479,7 +479,7 @@ Partial Public Class MultiLevel
         _RequiresDecompression = False
         ' Time is compared without the penalty, because NoDLimit already has the penalty
         ' subtracted.
-        If Time > NoDLimit Then
+        If Double.IsNaN(NoDLimit) OrElse Time > NoDLimit Then
             ShowRuleWarning(ruleerror4)
             _RequiresDecompression = True
         Else
