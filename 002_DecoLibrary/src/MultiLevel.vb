@@ -283,8 +283,8 @@ Public Class MultiLevel
                 passo2he = True
                 _oxygendefinition = oxygenDefinition ' keep track of the last conditions
                 _mixname = mixName
-                _leveldepth = levelDepth
             End If
+            _leveldepth = levelDepth
             RecalculateLevel(passo2he)
         End If
         NotifyPropertyChanged(StringResources.GetString330())
