@@ -175,14 +175,17 @@ Public Class PlanningTemplate
     End Sub
 
     ''' <summary>
-    ''' LoadFromXmlNode creates the table manager, so it must run before the handlers below use
-    ''' DecoTableManager.
+    ''' LoadFromXmlNode creates the table manager, or the default below does for a missing node, so
+    ''' both must run before the handlers below use DecoTableManager.
     ''' </summary>
     Public Sub New(node As XmlNode)
         _scheduleeditor = New ScheduleEditor(Me)
         _customeditor = New CustomScheduleEditor(Me)
 
         LoadFromXmlNode(node)
+        If Me.DecoTableManager Is Nothing Then
+            _decotablemanager = New DecoTableManager(TableFamily.None, DepthUnit.Ft, StringResources.GetString70())
+        End If
 
         AddHandler Me.CustomEditor.ScheduleComputed, AddressOf Me.UpdateOutputsFromCustom
 
