@@ -661,6 +661,7 @@ Public Class ScheduleEditor
         If GetDiveProfile().DecoTableManager.NitroxAllowed = True AndAlso GetDiveProfile().FirstLevel.PartialPressureOxygen > 1.5 Then
             ShowNitroxWarning(StringResources.GetString129())
 
+            DepthErrorOff()
             Return RequiresTableUpdate
         Else
             NitroxWarningOff()
