@@ -71,7 +71,7 @@ Public Class Hardware
                     _SerialHub.ListSensors().Wait()
                     _SerialHubs.Add(_SerialHub)
                 Catch ex As Exception
-
+                    _SerialHub.Dispose()
                 End Try
 
             End If
