@@ -13,6 +13,7 @@ Partial Public Class SerialHub
         End SyncLock
         Dim data As New GasSensor_Data
         data.IsEmpty = response.Length <= 1
+        If data.IsEmpty Then Return data
         Dim part1 = response(1).Split(" ")
         Dim part2 = response(2).Split(" ")
         data.Date = DateTime.Now
