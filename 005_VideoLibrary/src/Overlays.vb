@@ -629,7 +629,7 @@ Public Class Overlays
                 Else
                     val = value
                 End If
-                If _position <> value Then
+                If _position <> val Then
                     _position = val
                     _Modified = True
                 End If
@@ -702,10 +702,8 @@ Public Class Overlays
             If node IsNot Nothing Then
                 DiverID = XmlUtilities.LoadElement_String(node, "DiverID", Nothing)
                 SensorID = XmlUtilities.LoadElement_String(node, "SensorID", Nothing)
-                Prepend = XmlUtilities.LoadElement_String(node, "Prepend", Nothing)
-                Text = XmlUtilities.LoadElement_String(node, "Text", Nothing)
                 Try
-                    ' Type is applied after Prepend and Text but before the numeric fields.
+                    ' Type is applied before Prepend, Text and the numeric fields.
                     ' When it switches to OSD_Empty, the setter writes its layout defaults,
                     ' and the stored Fontsize, offsets, Outline and Opacity that follow then
                     ' overwrite them.
@@ -718,6 +716,8 @@ Public Class Overlays
                 Catch ex As Exception
                     Type = VideoOSDType.OSD_Empty
                 End Try
+                Prepend = XmlUtilities.LoadElement_String(node, "Prepend", Nothing)
+                Text = XmlUtilities.LoadElement_String(node, "Text", Nothing)
                 ' Every loaded value is given 0 as fallback. A saved line without Fontsize or
                 ' Opacity therefore loads with size 0 and opacity 0, not the constructor
                 ' values of 15 and 100.
@@ -866,7 +866,7 @@ Public Class Overlays
                 Else
                     val = value
                 End If
-                If _position <> value Then
+                If _position <> val Then
                     _position = val
                     _Modified = True
                 End If
