@@ -104,8 +104,8 @@ Partial Friend Class DepthmeterForm
         If dp IsNot Nothing Then
             dp.Invoke(Sub()
                           Me.Show()
+                          _surfaceReference = Convert.ToDouble(NUD_Pressure.Value)
                       End Sub)
-            _surfaceReference = Convert.ToDouble(NUD_Pressure.Value)
         Else
             Me.Show()
             _surfaceReference = Convert.ToDouble(NUD_Pressure.Value)
