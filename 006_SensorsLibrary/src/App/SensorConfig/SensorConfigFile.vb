@@ -429,8 +429,8 @@ Friend Class SensorConfigFile
     End Function
 
     ''' <summary>
-    ''' Builds a new document on every call. A file that cannot be opened or parsed falls through to
-    ''' the code below and is overwritten with an empty root, so its entries are lost.
+    ''' Builds a new document on every call. A file that cannot be opened or parsed leaves the
+    ''' document Nothing and the file as it is.
     ''' </summary>
     Friend Sub Load()
         mXmlDocument = New XmlDocument
@@ -444,6 +444,8 @@ Friend Class SensorConfigFile
                 End SyncLock
                 Return
             Catch ex As Exception
+                mXmlDocument = Nothing
+                Return
             End Try
         Else
             ' A missing file is created only under a rooted, normalized folder path. Otherwise the
