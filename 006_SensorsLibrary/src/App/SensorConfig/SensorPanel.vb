@@ -453,10 +453,10 @@ Partial Friend Class SensorPanel
     ''' <param name="address">Address</param>
     Private Sub Start(val As Double, address As Integer)
         'Starting setup
-        Value1Spinner.Value = Value1
-        Value2Spinner.Value = Value2
-        Value3Spinner.Value = Value3
-        Value4Spinner.Value = Value4
+        Value1Spinner.Value = CDec(val)
+        Value2Spinner.Value = CDec(val)
+        Value3Spinner.Value = CDec(val)
+        Value4Spinner.Value = CDec(val)
         Unit1Box.Text = Unit1
         Unit2Box.Text = Unit2
         Unit3Box.Text = Unit3
