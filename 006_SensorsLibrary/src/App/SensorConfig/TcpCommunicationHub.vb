@@ -37,6 +37,7 @@ Namespace App.SensorConfig
 		Public Sub Open() Implements SensorsLibrary.ICommunicationHub.Open
             ' A fresh client is built on each Open because a closed TcpClient cannot connect
             ' again.
+            _tcpClient.Close()
             _tcpClient = New TcpClient With {
                 .ReceiveTimeout = 300,
                 .SendTimeout = 300
@@ -71,11 +72,16 @@ Namespace App.SensorConfig
 
             ' The loop waits until one character arrives or the elapsed time reaches ReadTimeout,
             ' then throws TimeoutException as the serial port would.
-            While _reader.Read(buffer, 0, 1) = 0
-                If Date.Now.Subtract(startTime).TotalMilliseconds >= Me.ReadTimeout Then
-                    Throw New TimeoutException
-                End If
-            End While
+            Try
+                While _reader.Read(buffer, 0, 1) = 0
+                    If Date.Now.Subtract(startTime).TotalMilliseconds >= Me.ReadTimeout Then
+                        Throw New TimeoutException
+                    End If
+                End While
+            Catch ex As IOException When TypeOf ex.InnerException Is SocketException AndAlso
+                    DirectCast(ex.InnerException, SocketException).SocketErrorCode = SocketError.TimedOut
+                Throw New TimeoutException(ex.Message, ex)
+            End Try
 
             ' This returns a character code decoded by the reader, not a raw byte.
             Return Asc(buffer(0))
@@ -104,7 +110,9 @@ Namespace App.SensorConfig
                         Exit While
                     End If
                 Else
-                    position = 0
+                    While position > 0 AndAlso stringBuilder.ToString(stringBuilder.Length - position, position) <> value.Substring(0, position)
+                        position -= 1
+                    End While
                 End If
             End While
 
