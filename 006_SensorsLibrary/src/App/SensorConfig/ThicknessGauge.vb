@@ -122,7 +122,7 @@ Namespace App.SensorConfig
             Return Task.Run(
                 Function()
                     Try
-                        SetConfigurationAsync()
+                        SetConfigurationAsync().GetAwaiter().GetResult()
                         Return True
                     Catch ex As Exception
                         Return False
