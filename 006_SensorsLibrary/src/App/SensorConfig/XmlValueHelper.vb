@@ -243,12 +243,11 @@ Friend Class XmlValueHelper
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetUInt(ByRef CurrentXmlNode As XmlElement, ByVal XPath As String, Optional ByVal Def As UInt64 = 0) As UInt32
-        ' Parses as UInt64 but returns UInt32. Text such as 5000000000 parses here yet does not
-        ' fit the return type.
+        ' Parses as UInt32. Text such as 5000000000 does not fit the return type and returns Def.
         Dim xNode As XmlNode = ReadValue(CurrentXmlNode, XPath)
         If Not xNode Is Nothing Then
-            Dim val As UInt64
-            If UInt64.TryParse(xNode.InnerText, val) Then
+            Dim val As UInt32
+            If UInt32.TryParse(xNode.InnerText, val) Then
                 Return val
             End If
         End If
@@ -319,8 +318,8 @@ Friend Class XmlValueHelper
             Return defaultvalue
         End If
         Dim outdatetime As New DateTime
-        ' Text of one or two characters makes Substring throw here, outside the Try.
-        If Not String.IsNullOrWhiteSpace(xnode.InnerText) AndAlso xnode.InnerText.Substring(0, 3) = StringPool.StringTable.Text94() Then
+        ' Text shorter than three characters skips the marker check.
+        If Not String.IsNullOrWhiteSpace(xnode.InnerText) AndAlso xnode.InnerText.Length >= 3 AndAlso xnode.InnerText.Substring(0, 3) = StringPool.StringTable.Text94() Then
             Try
                 Dim datake() As String = xnode.InnerText.Split(","c)
                 Dim YY As Integer
@@ -367,7 +366,7 @@ Friend Class XmlValueHelper
                     Dim outdatetime As New DateTime
                     ' Marker text decides this path even when it fails and returns the default.
                     ' Other unparsable text moves on to the next path.
-                    If Not String.IsNullOrWhiteSpace(xnode.InnerText) AndAlso xnode.InnerText.Substring(0, 3) = StringPool.StringTable.Text94() Then
+                    If Not String.IsNullOrWhiteSpace(xnode.InnerText) AndAlso xnode.InnerText.Length >= 3 AndAlso xnode.InnerText.Substring(0, 3) = StringPool.StringTable.Text94() Then
                         Try
                             Dim datake() As String = xnode.InnerText.Split(","c)
                             Dim YY As Integer
