@@ -151,7 +151,7 @@ Friend Class GasAnalyzer
         If String.IsNullOrWhiteSpace(ID) Or
            String.IsNullOrWhiteSpace(DeviceName) Or
            Address = 0 Or
-           String.IsNullOrWhiteSpace(Type) Then _XmlLoadingFailed = True
+           Type = SensorTypes.Undefined Or Not [Enum].IsDefined(GetType(SensorTypes), Type) Then _XmlLoadingFailed = True
 
     End Sub
 
@@ -209,8 +209,8 @@ Friend Class GasAnalyzer
             End Try
 
             ' A reading for a different address is dropped. It is neither stored nor counted as an
-            ' error.
-            If Not reading.Address = Address Then
+            ' error. An empty reading counts as an error, whatever its address.
+            If Not reading.IsEmpty AndAlso Not reading.Address = Address Then
                 _IsReading = False
                 Return
             End If
