@@ -84,7 +84,10 @@ Friend Class TCPHub : Implements ICommunicationHub
                 match += 1
                 If match = len Then Exit While
             Else
-                match = 0
+                ' The longest end of the text read that begins value is the match kept.
+                While match > 0 AndAlso readstr.ToString(readstr.Length - match, match) <> value.Substring(0, match)
+                    match -= 1
+                End While
             End If
         End While
         If match <> len Then Return ""
