@@ -91,7 +91,7 @@ Implements IThicknessGauge
 
                             Try
 
-                                Me.SetConfigurationAsync()
+                                Me.SetConfigurationAsync().GetAwaiter().GetResult()
                                 'If above call failed to produce an error, then assume setstettings was a success
                                 Return True
 
