@@ -198,7 +198,7 @@ Friend Class XmlUtilities
             Dim cvalue As Date
             ' Text starting with ADS is read as the field list above. Any other text goes to
             ' Date.TryParse in the current culture.
-            If Not String.IsNullOrWhiteSpace(cnode.InnerText) AndAlso cnode.InnerText.Substring(0, 3) = "ADS" Then
+            If Not String.IsNullOrWhiteSpace(cnode.InnerText) AndAlso cnode.InnerText.StartsWith("ADS", StringComparison.Ordinal) Then
                 Try
                     Dim fields() As String = cnode.InnerText.Split(","c)
                     Dim year, month, day, hour, minute, second As Integer
@@ -236,7 +236,7 @@ Friend Class XmlUtilities
                 Dim cnode As XmlNode = GetNode(parentnode, childnodename)
                 If cnode IsNot Nothing Then
                     Dim cvalue As Date
-                    If Not String.IsNullOrWhiteSpace(cnode.InnerText) AndAlso cnode.InnerText.Substring(0, 3) = "ADS" Then
+                    If Not String.IsNullOrWhiteSpace(cnode.InnerText) AndAlso cnode.InnerText.StartsWith("ADS", StringComparison.Ordinal) Then
                         Try
                             Dim fields() As String = cnode.InnerText.Split(","c)
                             Dim year, month, day, hour, minute, second As Integer
