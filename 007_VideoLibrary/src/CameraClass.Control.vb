@@ -130,6 +130,9 @@ Partial Public Class Camera
 
 #Region " FUNC: RECORD "
 
+    ' The audio choice of the last explicit start, reused when the recording is restarted.
+    Private recordmuteaudio As Boolean
+
     Public Async Function StartRecordAsync(ByVal path As String, Optional muteaudio As Boolean = False) As Task
         If deviceclosed Then Exit Function
         ' An explicit start clears any restart still pending from a configuration change or a lost
@@ -141,6 +144,7 @@ Partial Public Class Camera
         Dim nowrecording As Boolean
         'prepare mp4handler, load path
         recordpath = path
+        recordmuteaudio = muteaudio
         'start recording
         Await myTs.Schedule(New Action(Sub()
                                            'set mp4handler and start recording
@@ -194,8 +198,8 @@ Partial Public Class Camera
         restartneeded_videorecord = False
         'BOTH 
         Dim recording As Boolean
-        ' Stop, new path and start run in one action; audio is never muted on a restart, whatever
-        ' the original start used.
+        ' Stop, new path and start run in one action; audio is muted on a restart as the original
+        ' start asked.
         Await myTs.Schedule(New Action(Sub()
                                            'stop current recording and start new one
                                            Try
@@ -204,7 +208,7 @@ Partial Public Class Camera
                                                VHC.StopRecord()
                                                'restart recording
                                                VHC.SetRecordPath(recordpath)
-                                               VHC.StartRecord(False)
+                                               VHC.StartRecord(recordmuteaudio)
                                            Catch ex As Exception
                                            End Try
                                            'end result
