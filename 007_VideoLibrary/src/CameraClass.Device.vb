@@ -44,6 +44,7 @@ Partial Public Class Camera
                                                VHC.DeviceName = _devicename
                                                VHC.FileTime = _filetime
                                            Catch ex As Exception
+                                               Throw
                                            End Try
                                        End Sub))
 
@@ -184,6 +185,7 @@ Partial Public Class Camera
                                            Try
                                                restartneeded = VHC.GetTargetStatus_LocalStreaming()
                                            Catch ex As Exception
+                                               restartneeded = False
                                            End Try
                                        End Sub))
         If restartneeded Then
