@@ -92,7 +92,6 @@ Partial Public Class Camera
         End Get
         Set(ByVal value As Integer)
             VHC.FileTime = value
-            NotifyPropertyChanged(VHC.FileTime)
             _filetime = value
             NotifyPropertyChanged("FileTime")
         End Set
