@@ -115,7 +115,7 @@ Public Class Overlays
                 If N_List IsNot Nothing Then
                     ' Overlays are matched to XML entries by position. An index past the end of
                     ' the node list gives Nothing, and that item keeps its current settings.
-                    For i As Integer = 0 To Math.Max(N_List.Count, Me.AdvancedTxtOSD.Count) - 1
+                    For i As Integer = 0 To Me.AdvancedTxtOSD.Count - 1
                         _AdvancedTxtOSD(i).UpdateFromNode(N_List(i))
                     Next
                 End If
@@ -658,7 +658,7 @@ Public Class Overlays
                 Else
                     tmp = value
                 End If
-                If _position <> value Then
+                If _position <> tmp Then
                     _position = tmp
                     _Modified = True
                 End If
@@ -750,7 +750,6 @@ Public Class Overlays
 
                 Me.DiverID = XmlUtilities.LoadElement_String(node, "DiverID")
                 Me.SensorID = XmlUtilities.LoadElement_String(node, "SensorID")
-                Me.Text = XmlUtilities.LoadElement_String(node, "Text")
                 ' A missing Type element makes SelectSingleNode return Nothing and the access
                 ' throw. An unknown name makes Enum.Parse throw. Both cases fall back to
                 ' OSD_Empty.
@@ -759,6 +758,7 @@ Public Class Overlays
                 Catch ex As Exception
                     Me.Type = VideoOSDType.OSD_Empty
                 End Try
+                Me.Text = XmlUtilities.LoadElement_String(node, "Text")
                 ' The style values are loaded after Type. The reset that happens when the type
                 ' changes to OSD_Empty is therefore overwritten by the saved style.
                 Me.Fontsize = XmlUtilities.LoadElement_Byte(node, "Fontsize")
