@@ -107,6 +107,7 @@ Public Class Player : Inherits ObservableObject
         If Not disposedValue Then
 
             RemoveHandler timer.Elapsed, AddressOf TimerElapsed
+            timer.Dispose()
 
             playback.StopStream()
             Closed = True
