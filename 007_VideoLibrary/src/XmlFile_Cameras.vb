@@ -219,18 +219,18 @@ Friend Class XmlFile_Cameras
             Try
 
                 SyncLock lockobject
-                    ' This FileStream constructor requests read-write access, so a file that can't
-                    ' be opened for writing also ends up at Create.
-                    Using stream = New IO.FileStream(fullpath, IO.FileMode.Open)
+                    ' The file is opened for reading only and may be shared with other readers
+                    ' and writers.
+                    Using stream = New IO.FileStream(fullpath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                         xmlDoc.Load(stream)
                         stream.Close()
                     End Using
                 End SyncLock
 
             Catch ex As Exception
-                ' On a load failure the Create block saves an empty Cameras root over the existing
-                ' file, so every stored camera entry is lost.
-                GoTo Create
+                ' On a load failure the existing file is left untouched and the document is
+                ' dropped, so every other member becomes a no-op.
+                GoTo Free
             End Try
 
             Exit Sub

@@ -45,7 +45,7 @@ Namespace P005
     End Sub
 
     <Fact>
-    Public Sub File_IsMadeWhenMissing_AndRemadeWhenUnreadable()
+    Public Sub File_IsMadeWhenMissing_AndKeptWhenUnreadable()
       Dim list As New XmlFile_Cameras(folder)
       list.LoadXmlDocument()
       Assert.Equal("Cameras", Load().DocumentElement.Name)
@@ -53,7 +53,8 @@ Namespace P005
 
       File.WriteAllText(folder & "axcameras.xml", "<Cameras><Camera>")
       list.LoadXmlDocument()
-      Assert.Empty(Load().DocumentElement.ChildNodes)
+      Assert.False(list.UpdateSystemNode())
+      Assert.Equal("<Cameras><Camera>", File.ReadAllText(folder & "axcameras.xml"))
     End Sub
 
     <Fact>
