@@ -455,7 +455,7 @@ Public Class XmlUtilities
         If Not String.IsNullOrWhiteSpace(xmlNode.InnerText) Then
             ' Only the first three characters decide the format. Anything else goes through
             ' DateTime.TryParse.
-            If xmlNode.InnerText.Substring(0, 3) = "ADS" Then
+            If xmlNode.InnerText.StartsWith("ADS", StringComparison.Ordinal) Then
                 isnew = True
             End If
         End If
@@ -512,7 +512,7 @@ Public Class XmlUtilities
                 Dim isnew As Boolean = False
 
                 If Not String.IsNullOrWhiteSpace(xmlNode.InnerText) Then
-                    If xmlNode.InnerText.Substring(0, 3) = "ADS" Then
+                    If xmlNode.InnerText.StartsWith("ADS", StringComparison.Ordinal) Then
                         isnew = True
                     End If
                 End If
@@ -543,9 +543,7 @@ Public Class XmlUtilities
                         Return value
 
                     Catch ex As Exception
-                        ' A failed ADS parse returns the default at once, without trying the
-                        ' remaining names.
-                        Return defaultvalue
+                        ' A failed ADS parse falls through to the next name.
                     End Try
 
                 End If
