@@ -445,9 +445,8 @@ Friend Class XmlFile_Sensors
     End Function
 
     ''' <summary>
-    ''' An existing file that loads is kept as is. If it fails to parse, a fresh document with an
-    ''' empty Sensors root overwrites it. If the folder path fails IsValidPath, or creation fails,
-    ''' the document stays Nothing.
+    ''' An existing file is kept as is; if it fails to load, the document stays Nothing. If the
+    ''' folder path fails IsValidPath, or creation fails, the document stays Nothing too.
     ''' </summary>
     Friend Sub LoadXmlDocument()
 
@@ -466,7 +465,8 @@ Friend Class XmlFile_Sensors
                 loaded = True
             Catch ex As Exception
             End Try
-            If loaded Then Return
+            If Not loaded Then xmlDoc = Nothing
+            Return
             'file doesn't exist
         Else
             'define if folder name is correct and create directory structure if necassary
