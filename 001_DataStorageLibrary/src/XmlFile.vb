@@ -253,7 +253,7 @@ Public MustInherit Class XmlFile
       Try
         ' The lock is this instance, so only calls on the same object wait for each other.
         SyncLock Me
-          Using fs As New FileStream(FilePath, FileMode.Open)
+          Using fs As New FileStream(FilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             xmlDoc.Load(fs)
             fs.Close()
           End Using

@@ -357,7 +357,7 @@ Public Class Modbus : Implements IModbus
         xmlDoc.XmlResolver = Nothing
 
         Try
-            Using fs As New FileStream(path, FileMode.Open)
+            Using fs As New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 xmlDoc.Load(fs)
                 fs.Close()
             End Using

@@ -457,7 +457,7 @@ Friend Class XmlFile_Sensors
             Try
                 ' The lock only orders file access through this instance.
                 SyncLock lockobject
-                    Using fs As New FileStream(fullpath, FileMode.Open)
+                    Using fs As New FileStream(fullpath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                         xmlDoc.Load(fs)
                         fs.Close()
                     End Using

@@ -437,7 +437,7 @@ Friend Class SensorConfigFile
         If File.Exists(mFile) Then
             Try
                 SyncLock mSyncRoot
-                    Using fileStream As New FileStream(mFile, FileMode.Open)
+                    Using fileStream As New FileStream(mFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                         mXmlDocument.Load(fileStream)
                         fileStream.Close()
                     End Using
