@@ -119,6 +119,14 @@ Namespace P001
     End Sub
 
     <Fact>
+    Public Sub AnUnreadableFileIsLeftAsItIs()
+      Directory.CreateDirectory(folder)
+      File.WriteAllText(folder & "Orders.xml", "<Orders><Order>")
+      Assert.False(New Orders(folder).Add(Named("A", "a"), True))
+      Assert.Equal("<Orders><Order>", File.ReadAllText(folder & "Orders.xml"))
+    End Sub
+
+    <Fact>
     Public Sub ReferencesFollowTheStartAndStopIndices()
       Dim f As New Orders(folder)
       For Each id In {"a", "b", "c", "d", "e"}

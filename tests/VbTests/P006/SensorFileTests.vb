@@ -71,6 +71,14 @@ Namespace P006
     End Sub
 
     <Fact>
+    Public Sub AnUnreadableFileIsLeftAsItIs()
+      Dim folder = NewFolder()
+      File.WriteAllText(folder & "axsensors.xml", "<Sensors><Depthmeter>")
+      Assert.False(LoadFile(folder).AddSensorHub("COM1"))
+      Assert.Equal("<Sensors><Depthmeter>", File.ReadAllText(folder & "axsensors.xml"))
+    End Sub
+
+    <Fact>
     Public Sub ARelativeFolderGivesNoFile()
       Dim file As New XmlFile_Sensors(Nothing, "relative" & Path.DirectorySeparatorChar)
       file.LoadXmlDocument()
