@@ -20,6 +20,7 @@ Public Class Camera
     ''' </summary>
     Private recordwarnings As Integer                                   'Counted warnings while recording
     Private recordpath As String                                        'Current recordpath
+    Private recordmuteaudio As Boolean                                  'Mute choice of the current recording
     ''' <summary>
     ''' The restart flags are set by SetConfigurationAsync and CheckDeviceLostAsync, and cleared
     ''' by every Start or Stop of the same activity.
@@ -675,6 +676,7 @@ Public Class Camera
 
         'Reset recordpath
         recordpath = path
+        recordmuteaudio = muteaudio
 
         'Start record
         Dim recording As Boolean
@@ -723,8 +725,7 @@ Public Class Camera
     End Function
 
     ''' <summary>
-    ''' This reuses the last path given to StartRecordAsync and always passes False for mute,
-    ''' whatever the original call used.
+    ''' This reuses the last path and mute choice given to StartRecordAsync.
     ''' </summary>
     Friend Async Function RestartRecordAsync() As Task                  'Restart recording (in progress)
         If deviceclosed Then Exit Function
@@ -737,7 +738,7 @@ Public Class Camera
                                 Try
                                     VHC.StopRecord()
                                     VHC.SetRecordPath(recordpath)
-                                    VHC.StartRecord(False)
+                                    VHC.StartRecord(recordmuteaudio)
                                 Catch ex As Exception
                                 End Try
 
