@@ -122,6 +122,23 @@ Namespace P005
     End Sub
 
     <Fact>
+    Public Sub AdvancedText_LoadedOverALineOfAnotherType_KeepsItsText()
+      Dim doc As New XmlDocument()
+      Dim saved As New Overlays(True, True, 1)
+      saved.AdvancedTxtOSD(0).Type = VideoOSDType.OSD_Depth
+      saved.AdvancedTxtOSD(0).Prepend = "Depth: "
+      saved.AdvancedTxtOSD(0).Text = "12.5 m"
+
+      Dim ov As New Overlays(True, True, 1)
+      ov.AdvancedTxtOSD(0).Type = VideoOSDType.OSD_Text
+      ov.AdvancedTxtOSD(0).Text = "J. Smith"
+      ov.UpdateFromNode(saved.CreateXmlNode(doc, "Overlays"))
+      Assert.Equal(VideoOSDType.OSD_Depth, ov.AdvancedTxtOSD(0).Type)
+      Assert.Equal("Depth: ", ov.AdvancedTxtOSD(0).Prepend)
+      Assert.Equal("12.5 m", ov.AdvancedTxtOSD(0).Text)
+    End Sub
+
+    <Fact>
     Public Sub AdvancedText_SwitchMarksEveryLineModified()
       Dim ov As New Overlays(True, True, 3)
       For Each line In ov.AdvancedTxtOSD
