@@ -263,7 +263,7 @@ Public Class PlanningTemplate
         ' Values below 1, and NaN, are raised to 1.
         If Not Me.FirstLevel.Depth >= 1 Then Me.FirstLevel.SetDepth(1)
         If Not Me.FirstLevel.Time >= 1 Then Me.FirstLevel.SetTime(1)
-        _oxygenlevel = XmlUtilities.LoadElement_Double(node, {StringResources.GetString321(), StringResources.GetString283()}, 21)
+        _oxygenlevel = XmlUtilities.LoadElement_Double(node, {StringResources.GetString321(), StringResources.GetString283()}, Double.NaN)
         subnode = node.SelectSingleNode(StringResources.GetString296())
         If subnode IsNot Nothing Then
             Me.ScheduleEditor.LoadFromXmlNode(subnode)
