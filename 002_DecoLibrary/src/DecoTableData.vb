@@ -334,6 +334,7 @@ Friend Class DecoTableData
                         For y As Integer = Me.waterdecostepstartindex To (Me.table_water.Columns.Count - 1)
                             'check for non travel-time column and positive step value
                             If Not Me.table_water.Columns.Item(y).ColumnName.Contains("Travel") _
+                                AndAlso Not dr.IsNull(y) _
                                 AndAlso DecoStringUtilities.StringToDouble(CType(dr.Item(y), String)) > 0 Then
 
                                 ' The bottom time just before the first row at this depth that has
