@@ -165,6 +165,15 @@ Namespace P002
     End Sub
 
     <Fact>
+    Public Sub CustomScheduleSetAtStartRatesTheNorwegianStrenuousDive()
+      Dim custom = Plan(12, 40, Norwegian, TableFamily.Norwegian).CustomEditor
+      Assert.False(custom.DecoSchedule.IsStrenuous)
+      custom.InitOutputSchedule("21", "60")
+      Assert.Equal("60", custom.DecoSchedule.TableBottomTime)
+      Assert.True(custom.DecoSchedule.IsStrenuous)
+    End Sub
+
+    <Fact>
     Public Sub TemplateFromADiveCopiesItsPlanAndOptions()
       Dim d As New Dive(TableFamily.DCIEM_M, DepthUnit.MSW, DciemM)
       Dim source = Plan(24, 35)
