@@ -102,6 +102,20 @@ Namespace P002
     End Sub
 
     <Fact>
+    Public Sub OxygenKeptInTheEditorElementOfAnOlderFileIsRead()
+      Dim p = Plan(24, 35)
+      p.OxygenLevel = 28
+      Dim doc As New XmlDocument
+      Dim node = p.CreateXmlNode(doc, "Template")
+      node.RemoveChild(node.Item(App.Resources.StringResources.GetString321()))
+      node.Item(App.Resources.StringResources.GetString296()).AppendChild(doc.CreateElement(App.Resources.StringResources.GetString283())).InnerText = "28"
+      Assert.Equal(28.0, New PlanningTemplate(node).OxygenLevel)
+      Dim d As New Dive(TableFamily.DCIEM_M, DepthUnit.MSW, DciemM)
+      d.LoadPlanning(node)
+      Assert.Equal(28.0, d.Planning.OxygenLevel)
+    End Sub
+
+    <Fact>
     Public Sub LevelTargetTimeReadsBackInACommaCulture()
       Dim saved = Threading.Thread.CurrentThread.CurrentCulture
       Try
