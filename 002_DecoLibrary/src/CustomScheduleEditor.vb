@@ -139,8 +139,7 @@ Public Class CustomScheduleEditor
 
     Public Sub InitOutputSchedule(tabledepth As String, tablebt As String)
         ' This path is used only for table families below GradientFactor. Otherwise it returns and
-        ' leaves the indices and schedule untouched. On success it neither raises ScheduleComputed
-        ' nor sets IsStrenuous.
+        ' leaves the indices and schedule untouched. On success it does not raise ScheduleComputed.
         If Not DecoTableManager.Family < TableFamily.GradientFactor Then Exit Sub
 
         ' tabledepth must match a candidate string exactly. If it does not, or no candidates
@@ -182,6 +181,9 @@ Public Class CustomScheduleEditor
                                  DecoTableManager,
                                  False,
                                  Me.DecoSchedule.TableDepthVal)
+        Dim totaltime = 0.0R
+        If Me.DecoSchedule.Decompression Then totaltime = Me.DecoSchedule.Steps.Sum(Function(s) s.Time)
+        Me.DecoSchedule.IsStrenuous = DecoTableManager.Family = TableFamily.Norwegian AndAlso (Me.DecoSchedule.TableDepthVal > 30.0 Or totaltime > 15.0)
         Me.DecoSchedule.FinishSchedule()
     End Sub
 
