@@ -487,7 +487,7 @@ Public Class MultiLevel
         ' begin check
         '_________________________________________________________________________________________________
         _requiresdecompression = False
-        If actbtatedepth > NoDLimit Then
+        If Double.IsNaN(NoDLimit) OrElse actbtatedepth > NoDLimit Then
             SetRuleWarning(StringResources.GetString338())
             _requiresdecompression = True
         ElseIf RuleWarnings.Contains(StringResources.GetString338()) Then
