@@ -24,9 +24,11 @@ Friend Class TCPHub : Implements ICommunicationHub
 
     Public Sub Open() Implements ICommunicationHub.Open
         ' A fresh TcpClient on every Open lets the hub reconnect after Close. It takes the old
-        ' one's place once connected, as IsOpen may run meanwhile on another thread.
+        ' one's place once connected, as IsOpen may run meanwhile on another thread; the old one
+        ' is closed then.
         Dim fresh As New TcpClient With {.ReceiveTimeout = 300, .SendTimeout = 300}
         fresh.Connect(_host, _port)
+        client.Close()
         client = fresh
         stream = client.GetStream()
         stream.ReadTimeout = 300
