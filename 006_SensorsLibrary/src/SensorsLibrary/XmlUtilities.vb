@@ -142,14 +142,13 @@ Friend Class XmlUtilities
 #Region "UInteger"
 
     ''' <summary>
-    ''' Parsed as ULong but returned as UInteger. CUInt throws OverflowException above 4294967295,
-    ''' so the text "5000000000" throws rather than giving the default.
+    ''' Parsed and returned as ULong, so the text "5000000000" (a 64-bit Modbus init value) loads.
     ''' </summary>
-    Public Shared Function LoadElement_ULong(ByRef parentnode As XmlElement, childnodename As String, Optional defaultvalue As ULong = 0) As UInteger
+    Public Shared Function LoadElement_ULong(ByRef parentnode As XmlElement, childnodename As String, Optional defaultvalue As ULong = 0) As ULong
         Dim cnode As XmlNode = GetNode(parentnode, childnodename)
         Dim cvalue As ULong
-        If cnode IsNot Nothing AndAlso ULong.TryParse(cnode.InnerText, cvalue) Then Return CUInt(cvalue)
-        Return CUInt(defaultvalue)
+        If cnode IsNot Nothing AndAlso ULong.TryParse(cnode.InnerText, cvalue) Then Return cvalue
+        Return defaultvalue
     End Function
 
 #End Region
