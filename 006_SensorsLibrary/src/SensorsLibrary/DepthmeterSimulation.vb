@@ -91,8 +91,8 @@ Friend Class DepthmeterSimulation
         If UIdispatcher IsNot Nothing Then
             UIdispatcher.InvokeOnUI(Sub()
                                     Show()
+                                    _surfacereference = NUD_Pressure.Value
                                 End Sub)
-            _surfacereference = NUD_Pressure.Value
 
         Else
             Show()
