@@ -53,6 +53,9 @@ Namespace SensorsLibrary
 
             End If
 
+            ' The boxes start at the starting value 1, which SetValues takes from these fields.
+            Me._Value1 = 1.0 : Me._Value2 = 1.0 : Me._Value3 = 1.0 : Me._Value4 = 1.0
+
             'il form è aperto su un thread diverso
             If Me.UIdispatcher IsNot Nothing Then
                 ' Invoke is synchronous, so the window handle is created on the dispatcher thread
@@ -62,9 +65,8 @@ Namespace SensorsLibrary
 
                                            Me.Show()
 
-                                           ' Value1..Value4 are still 0 and the units Nothing
-                                           ' here, so this sets the boxes to 0 and empty text,
-                                           ' replacing the designer's starting value of 1.
+                                           ' The units are still Nothing here, so this sets
+                                           ' the unit boxes to empty text.
                                            Me.SetValues(1.0, deviceaddress)
                                        End Sub)
             Else
