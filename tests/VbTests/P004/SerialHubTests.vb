@@ -7,7 +7,7 @@ Namespace P004
     Inherits SerialDevices
     Public Sub New()
       MyBase.New("keller:5:1.013:21.5", "keller:3:2.5:18:16", "satsystems:12:OXY-CO2 Monitor:2;20.9 %O2;0.04 %CO2;3 A;1 M;4 S",
-                 "satsystems:14:OXY-CO2 Monitor:2;19.5 %O2;1.25 %CO2;0 A;2 S")
+                 "satsystems:14:OXY-CO2 Monitor:2;19.5 %O2;1.25 %CO2;0 A;2 S", "satsystems:15:OXY-CO2 Monitor:")
     End Sub
   End Class
 
@@ -51,6 +51,11 @@ Namespace P004
       Assert.Equal({"%O2", "%CO2"}, {gas.Unit1, gas.Unit2})
       Assert.Equal({3US, 1US, 4US}, {gas.Alarms, gas.MutedAlarms, gas.Statuses})
       Assert.Throws(Of TimeoutException)(Function() hub.SatSystems_GetModel(13))
+    End Sub
+
+    <Fact>
+    Public Sub SatSystemsReplyWithoutReadingsIsAnEmptyReading()
+      Assert.True(hub.SatSystems_GetReadings(15).IsEmpty)
     End Sub
 
     <Fact>
