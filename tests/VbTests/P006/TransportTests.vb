@@ -32,6 +32,24 @@ Namespace P006
     End Sub
 
     <Fact>
+    Public Sub ReadToFindsTheDelimiterAfterAPartOfIt()
+      Dim listener As New TcpListener(IPAddress.Loopback, 0)
+      listener.Start()
+      Dim hub As ICommunicationHub = New TCPHub("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
+      hub.Open()
+      Try
+        Using peer = listener.AcceptTcpClient(), stream = peer.GetStream()
+          Dim sent = System.Text.Encoding.ASCII.GetBytes("OK" & vbCr & vbCrLf & "next")
+          stream.Write(sent, 0, sent.Length)
+          Assert.Equal("OK" & vbCr & vbCrLf, hub.ReadTo(vbCrLf))
+        End Using
+      Finally
+        hub.Close()
+        listener.Stop()
+      End Try
+    End Sub
+
+    <Fact>
     Public Sub AReplyWithABadCrcOrFromAnotherDeviceIsRefused()
       Dim listener As New TcpListener(IPAddress.Loopback, 0)
       listener.Start()
