@@ -79,6 +79,14 @@ Namespace P006
     End Sub
 
     <Fact>
+    Public Sub AShortSurfaceReferenceTimeLoadsAsNone()
+      Dim folder = NewFolder()
+      File.WriteAllText(folder & "axsensors.xml", "<Sensors><Depthmeter><ID>a</ID><DeviceName>A</DeviceName><Address>1</Address><Type>Keller</Type>" &
+        "<SurfaceReferenceTimeStamp>0</SurfaceReferenceTimeStamp></Depthmeter></Sensors>")
+      Assert.Equal(Date.MinValue, LoadFile(folder).GetAllSensors().OfType(Of IDepthmeter).Single.SurfaceReferenceTimeStamp)
+    End Sub
+
+    <Fact>
     Public Sub ARelativeFolderGivesNoFile()
       Dim file As New XmlFile_Sensors(Nothing, "relative" & Path.DirectorySeparatorChar)
       file.LoadXmlDocument()
