@@ -26,6 +26,15 @@ Namespace P006
     End Function
 
     <Fact>
+    Public Sub A64BitInitValueLoads()
+      Dim folder = NewFolder()
+      File.WriteAllText(folder & "axsensors.xml", "<Sensors><Modbus><Text74>m</Text74><Text113>Pump</Text113><Text34>9</Text34><Type>Modbus</Type><Text161>" &
+        "<Text162><Text82>Holding</Text82><Text34>10</Text34><Text164>Unsigned64BitInteger</Text164><Text165>Init</Text165><Text166>5000000000</Text166></Text162></Text161></Modbus></Sensors>")
+      Dim pump As Modbus = LoadFile(folder).GetAllSensors().Single()
+      Assert.Equal(5000000000UL, pump.Parameters.Single().InitVal)
+    End Sub
+
+    <Fact>
     Public Sub TheHubSelectsWritesAndReadsASlave()
       Dim slave As ModbusSlave = Devices.Start("modbus:0:9:10=0;11=0;20=16457;21=0;30=1")
       Dim hub = OpenHub(slave)
