@@ -429,9 +429,8 @@ Public Class XmlUtilities
                 Dim node As XmlNode = GetXmlChildNode(parentnode, childnodename)
                 If node IsNot Nothing Then
                     Dim result As Date
-                    ' A malformed [D] value returns the default at once and skips the remaining
-                    ' names. A missing element or unparsable plain text moves on to the next name
-                    ' instead.
+                    ' A missing element, a malformed [D] value or unparsable plain text moves on
+                    ' to the next name.
                     If Not String.IsNullOrWhiteSpace(node.InnerText) AndAlso node.InnerText.Length >= 3 AndAlso node.InnerText.Substring(0, 3) = "[D]" Then
                         Try
                             Dim datex As String() = node.InnerText.Split(","c)
@@ -450,7 +449,6 @@ Public Class XmlUtilities
                             result = New Date(intyear, intmonth, intday, inthour, intmin, intsec)
                             Return result
                         Catch ex As Exception
-                            Return defaultvalue
                         End Try
                     Else
                         If Date.TryParse(node.InnerText, result) Then
