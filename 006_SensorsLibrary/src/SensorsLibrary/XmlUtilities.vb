@@ -226,8 +226,7 @@ Friend Class XmlUtilities
     End Function
 
     ''' <summary>
-    ''' A malformed ADS value returns the default at once, without trying later names. Other
-    ''' unparsable text moves on to the next name.
+    ''' A malformed ADS value, or other unparsable text, moves on to the next name.
     ''' </summary>
     Public Shared Function LoadElement_Date(ByRef parentnode As XmlElement, childnodenames() As String, Optional defaultvalue As Date = Nothing) As Date
         If childnodenames IsNot Nothing Then
@@ -248,7 +247,6 @@ Friend Class XmlUtilities
                             cvalue = New Date(year, month, day, hour, minute, second)
                             Return cvalue
                         Catch ex As Exception
-                            Return defaultvalue
                         End Try
                     Else
                         If Date.TryParse(cnode.InnerText, cvalue) Then
