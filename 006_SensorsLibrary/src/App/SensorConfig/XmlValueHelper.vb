@@ -364,8 +364,7 @@ Friend Class XmlValueHelper
                 Dim xnode As XmlNode = ReadValue(CurrentXmlNode, XPath)
                 If Not xnode Is Nothing Then
                     Dim outdatetime As New DateTime
-                    ' Marker text decides this path even when it fails and returns the default.
-                    ' Other unparsable text moves on to the next path.
+                    ' Marker text that fails, or other unparsable text, moves on to the next path.
                     If Not String.IsNullOrWhiteSpace(xnode.InnerText) AndAlso xnode.InnerText.Length >= 3 AndAlso xnode.InnerText.Substring(0, 3) = StringPool.StringTable.Text94() Then
                         Try
                             Dim datake() As String = xnode.InnerText.Split(","c)
@@ -384,7 +383,6 @@ Friend Class XmlValueHelper
                             outdatetime = New DateTime(YY, MM, DD, HH, mm___, ss)
                             Return outdatetime
                         Catch ex As Exception
-                            Return defaultvalue
                         End Try
                     End If
                     If DateTime.TryParse(xnode.InnerText, outdatetime) Then
