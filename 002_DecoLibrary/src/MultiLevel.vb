@@ -22,9 +22,9 @@ Public Class MultiLevel
     ' Lookup state carried between recalculations
     Private _thisstepdepth As Double
     Private _prevstepbartime As Double
-    Private _oxygendefinition As String
-    Private _mixname As String
-    Private _leveldepth As String
+    Private _previousgroup As String
+    Private _previoustabledepth As String
+    Private _previoustabledepthval As String
 
     ' Planning targets
     Private _targettime As Double
@@ -263,10 +263,10 @@ Public Class MultiLevel
         MyBase.UpdateEquivalentDepths()
     End Sub
 
-    ' Level validity and the diving gases that determine the table
-    Friend Sub SetDiveState(mixName As String,
-                            levelDepth As String,
-                            oxygenDefinition As String,
+    ' Level validity and the previous level's table depth and group that determine the table
+    Friend Sub SetDiveState(prevTableDepth As String,
+                            prevTableDepthVal As String,
+                            prevGroup As String,
                             prevDeco As Boolean,
                             prevError As Boolean)
         _previouserror = prevError
@@ -277,15 +277,15 @@ Public Class MultiLevel
             ClearDepthValues()
             SetRuleWarning(String.Empty)
         Else
-            Dim passo2he As Boolean = False 'determines whether a table gas change is required
-            ' check if base gas change is required
-            If _oxygendefinition <> oxygenDefinition Or _mixname <> mixName Then
-                passo2he = True
-                _oxygendefinition = oxygenDefinition ' keep track of the last conditions
-                _mixname = mixName
+            Dim forcesearch As Boolean = False 'determines whether a full table search is required
+            ' check if the previous level's group or table depth changed
+            If _previousgroup <> prevGroup Or _previoustabledepth <> prevTableDepth Then
+                forcesearch = True
+                _previousgroup = prevGroup ' keep track of the last conditions
+                _previoustabledepth = prevTableDepth
             End If
-            _leveldepth = levelDepth
-            RecalculateLevel(passo2he)
+            _previoustabledepthval = prevTableDepthVal
+            RecalculateLevel(forcesearch)
         End If
         NotifyPropertyChanged(StringResources.GetString330())
         NotifyPropertyChanged(StringResources.GetString331())
@@ -344,9 +344,9 @@ Public Class MultiLevel
             'Get penality
             '------------
             If TableManager.Family = TableFamily.Norwegian Then
-                TableManager.NorwegianTables.DetermineSurfDecoPnF(TableDepth, _oxygendefinition, _penality)
+                TableManager.NorwegianTables.DetermineSurfDecoPnF(TableDepth, _previousgroup, _penality)
             ElseIf TableManager.Family = TableFamily.DCIEM_Ft Or TableManager.Family = TableFamily.DCIEM_M Then
-                _penality = TableManager.DCIEMTables.DetermineSurfDecoPnF(TableDepth, _oxygendefinition)
+                _penality = TableManager.DCIEMTables.DetermineSurfDecoPnF(TableDepth, _previousgroup)
             End If
 
             'check for possible errors
@@ -361,13 +361,13 @@ Public Class MultiLevel
             RuleWarnings.Clear()
 
             'Check table depth limits
-            If TableDepthVal >= CDbl(_leveldepth) Then
+            If TableDepthVal >= CDbl(_previoustabledepthval) Then
                 SetRuleWarning(StringResources.GetString335())
-            ElseIf CDbl(_leveldepth) > 30 Then
-                If CDbl(_leveldepth) - 9 < TableDepthVal Then
+            ElseIf CDbl(_previoustabledepthval) > 30 Then
+                If CDbl(_previoustabledepthval) - 9 < TableDepthVal Then
                     SetRuleWarning(StringResources.GetString336())
                 End If
-            ElseIf CDbl(_leveldepth) - 6 < TableDepthVal Then
+            ElseIf CDbl(_previoustabledepthval) - 6 < TableDepthVal Then
                 SetRuleWarning(StringResources.GetString337())
             End If
 
@@ -556,13 +556,13 @@ Public Class MultiLevel
 
     'Reset Level
     Friend Sub ResetState()
-        ' The stored gas values are reset, so the next SetDiveState call compares against
-        ' these and a different gas forces a full search.
-        _mixname = StringResources.GetString70()
-        ' The level depth is reset to "0" rather than emptied, so the CDbl parse in
-        ' RecalculateLevel still succeeds.
-        _leveldepth = CStr(0)
-        _oxygendefinition = StringResources.GetString70()
+        ' The stored previous-level values are reset, so the next SetDiveState call compares
+        ' against these and a different group or table depth forces a full search.
+        _previoustabledepth = StringResources.GetString70()
+        ' The previous table depth value is reset to "0" rather than emptied, so the CDbl parse
+        ' in RecalculateLevel still succeeds.
+        _previoustabledepthval = CStr(0)
+        _previousgroup = StringResources.GetString70()
         _previousdeco = False
         _previouserror = False
 
