@@ -214,7 +214,7 @@ Public Class CustomScheduleEditor
         Else
             ' With an empty candidate list, the depth becomes "0" instead of failing on the index
             ' lookup.
-            Me.DecoSchedule.TableDepth = CStr(0)
+            Me.DecoSchedule.TableDepth = "0"
         End If
         Me.DecoSchedule.TableDepthVal = DecoStringUtilities.ParseInvariantDouble(Me.DecoSchedule.TableDepth)
 
@@ -253,7 +253,7 @@ Public Class CustomScheduleEditor
         If (Me.TableValue_BottomTimes.Count > 0) Then
             Me.DecoSchedule.TableBottomTime = Me.TableValue_BottomTimes(Me.CustomBottomTimeIndex)
         Else
-            Me.DecoSchedule.TableBottomTime = CStr(0)
+            Me.DecoSchedule.TableBottomTime = "0"
         End If
         Me.DecoSchedule.TableBottomTimeVal = DecoStringUtilities.ParseInvariantDouble(Me.DecoSchedule.TableBottomTime)
 

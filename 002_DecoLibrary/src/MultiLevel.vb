@@ -561,7 +561,7 @@ Public Class MultiLevel
         _previoustabledepth = StringResources.GetString70()
         ' The previous table depth value is reset to "0" rather than emptied, so the CDbl parse
         ' in RecalculateLevel still succeeds.
-        _previoustabledepthval = CStr(0)
+        _previoustabledepthval = "0"
         _previousgroup = StringResources.GetString70()
         _previousdeco = False
         _previouserror = False
