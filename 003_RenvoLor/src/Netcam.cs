@@ -255,8 +255,6 @@ namespace RenvoLor {
 
         private int BuildPreviewGraph()
         {
-            int errc = 0;
-
             m_vGraph = new FilterGraph() as IGraphBuilder;
             m_media = m_vGraph as IMediaControl;
             m_filt = m_vGraph as IMediaFilter;
@@ -354,7 +352,7 @@ namespace RenvoLor {
                 m_vGraph.Render(pAudioSampleOutput);
             }
 
-            return errc;
+            return 0;
         }
 
         public bool DeviceLost()

@@ -977,9 +977,8 @@ namespace RenvoLor
         }
         int BuildDecodedPreviewGraph()
         {
-            int hr = 0;
             if (m_type != BoardType.S2263)
-                return hr;
+                return 0;
 
             // Where we're going we don't need null renderers
             m_vGraph = (IGraphBuilder)new FilterGraph();
@@ -1096,13 +1095,12 @@ namespace RenvoLor
             DsUtils.FreeAMMediaType(ocapType);
             DsUtils.FreeAMMediaType(intCapType);
 
-            return hr;
+            return 0;
         }
         int BuildDecodedRecordGraph()
         {
-            int hr = 0;
             if (m_type != BoardType.S2263)
-                return hr;
+                return 0;
 
             // Where we're going we don't need null renderers
             m_vGraph = (IGraphBuilder)new FilterGraph();
@@ -1234,7 +1232,7 @@ namespace RenvoLor
             DsUtils.FreeAMMediaType(ocapType);
             DsUtils.FreeAMMediaType(intCapType);
 
-            return hr;
+            return 0;
         }
         int BuildRecordGraph()
         {
