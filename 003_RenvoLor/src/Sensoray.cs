@@ -1587,7 +1587,7 @@ namespace RenvoLor
                 }
                 i++;
             }
-            WinusbPath = string.Copy(DevPath);
+            WinusbPath = DevPath;
             return bl;
         }
         private int SendBulkIn(WinUSBHandle handle, byte[] data, uint len)
