@@ -700,10 +700,10 @@ namespace RenvoLor {
                 return (int)ErrorType.NotRunning;
 
             if (m_vQualProp != null) {
-                int h, errc;
-                errc = m_vQualProp.get_AvgFrameRate(out h);
+                int rate, errc;
+                errc = m_vQualProp.get_AvgFrameRate(out rate);
 
-                value = (float)h / 100;
+                value = (float)rate / 100;
                 return errc;
             }
 

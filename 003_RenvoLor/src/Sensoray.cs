@@ -989,7 +989,7 @@ namespace RenvoLor
             short bpp = 24;
             byte[] buff;
             int compr;
-            int ysz = m_rWidth * m_rHeight * bpp / 8;
+            int imgsz = m_rWidth * m_rHeight * bpp / 8;
 
             // Set transmission media type
             buff = MediaSubType.Video.H264.ToByteArray();
@@ -1004,7 +1004,7 @@ namespace RenvoLor
                     Height = m_rHeight,
                     BitCount = bpp,
                     Compression = compr,
-                    ImageSize = ysz
+                    ImageSize = imgsz
                 }
             };
             AMMediaType ocapType = new AMMediaType
@@ -1033,7 +1033,7 @@ namespace RenvoLor
                     Planes = 1,
                     BitCount = bpp,
                     Compression = compr,
-                    ImageSize = ysz
+                    ImageSize = imgsz
                 }
             };
             AMMediaType intCapType = new AMMediaType
@@ -1043,7 +1043,7 @@ namespace RenvoLor
                 subType = MediaSubType.MJPG,
                 formatSize = Marshal.SizeOf<VideoInfoHeader>(hdr_mjpg),
                 fixedSizeSamples = true,
-                sampleSize = ysz
+                sampleSize = imgsz
             };
             intCapType.formatPtr = Marshal.AllocCoTaskMem(intCapType.formatSize);
             Marshal.StructureToPtr(hdr_mjpg, intCapType.formatPtr, false);
@@ -2074,12 +2074,12 @@ namespace RenvoLor
                     nrect.right = m_previewRunning ? m_vWidth : m_rWidth;
                     nrect.bottom = m_previewRunning ? m_vHeight : m_rHeight;
                     m_vMfCtrl.SetVideoPosition(rects, nrect);
-                    hr = m_vMfCtrl.GetCurrentImage(bih, out ptr, out int buffer, out long timestamp);
+                    hr = m_vMfCtrl.GetCurrentImage(bih, out ptr, out int buffersize, out long timestamp);
                     m_vMfCtrl.SetVideoPosition(rects, rect);
                     if (hr < 0)
                         return hr;
-                    Marshal.Copy(ptr, data, 0, buffer);
-                    size = buffer;
+                    Marshal.Copy(ptr, data, 0, buffersize);
+                    size = buffersize;
                     break;
             }
 
