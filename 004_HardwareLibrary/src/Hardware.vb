@@ -59,46 +59,46 @@ Public Class Hardware
         Return ret.AsReadOnly
     End Function
     Public Function ListSerialHubs() As ReadOnlyCollection(Of SerialHub)
-        Dim _SerialHubs As New List(Of SerialHub)
+        Dim hubs As New List(Of SerialHub)
 
         For Each item In SerialPorts
             ' Case-sensitive substring match on the hardware ID.
             If item.HardwareId.Contains("VID_0403+PID_6001") Then
-                Dim _SerialHub As New SerialHub
+                Dim hub As New SerialHub
                 ' A port that fails to open or list sensors is skipped instead of ending the scan.
                 Try
-                    _SerialHub.Open(item.ComPort)
-                    _SerialHub.ListSensors().Wait()
-                    _SerialHubs.Add(_SerialHub)
+                    hub.Open(item.ComPort)
+                    hub.ListSensors().Wait()
+                    hubs.Add(hub)
                 Catch ex As Exception
-                    _SerialHub.Dispose()
+                    hub.Dispose()
                 End Try
 
             End If
         Next
 
-        Return _SerialHubs.AsReadOnly
+        Return hubs.AsReadOnly
     End Function
     Public Function ListSerialPorts(ByVal HardwareId As String) As ReadOnlyCollection(Of SerialPort)
-        Dim _SerialPorts As New List(Of SerialPort)
+        Dim ports As New List(Of SerialPort)
         For Each SerialPort As SerialPort In SerialPorts
             ' An empty HardwareId matches every port; Nothing throws ArgumentNullException.
             If SerialPort.HardwareId.Contains(HardwareId) Then
-                _SerialPorts.Add(SerialPort)
+                ports.Add(SerialPort)
             End If
         Next
 
-        Return _SerialPorts.AsReadOnly
+        Return ports.AsReadOnly
     End Function
 
     Public Function ListUsbDevices(ByVal HardwareId As String) As ReadOnlyCollection(Of UsbDevice)
-        Dim _UsbDevices As New List(Of UsbDevice)
+        Dim devices As New List(Of UsbDevice)
         For Each UsbDevice As UsbDevice In UsbDevices
             If UsbDevice.HardwareId.Contains(HardwareId) Then
-                _UsbDevices.Add(UsbDevice)
+                devices.Add(UsbDevice)
             End If
         Next
-        Return _UsbDevices.AsReadOnly
+        Return devices.AsReadOnly
     End Function
 
 
