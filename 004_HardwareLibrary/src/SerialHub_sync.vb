@@ -19,7 +19,7 @@ Partial Public Class SerialHub
         ' Probes Keller addresses 1 to 99. Any exception counts as no device and removes the
         ' entry.
         For i As Integer = 1 To 100 - 1
-            Dim sal As New Slave With {
+            Dim slave As New Slave With {
                 .Type = SlaveType.KellerDepthmeter,
                 .Address = CUShort(i)
             }
@@ -29,19 +29,19 @@ Partial Public Class SerialHub
                     ' The bit is checked first, so adding it acts like Or.
                     _HubType += SerialHubType.KellerDepthmeter
                 End If
-                If Not _Slaves.Contains(sal) Then
-                    _Slaves.Add(sal)
+                If Not _Slaves.Contains(slave) Then
+                    _Slaves.Add(slave)
                 End If
             Catch ex As Exception
-                If _Slaves.Contains(sal) Then
-                    _Slaves.Remove(sal)
+                If _Slaves.Contains(slave) Then
+                    _Slaves.Remove(slave)
                 End If
             End Try
         Next
 
         ' Probes SatSystems addresses 1 to 254.
         For i As Integer = 1 To 255 - 1
-            Dim sal As New Slave With {
+            Dim slave As New Slave With {
                 .Type = SlaveType.SatSystemsGasSensor,
                 .Address = CUShort(i)
             }
@@ -51,17 +51,17 @@ Partial Public Class SerialHub
                     If (HubType And SerialHubType.SatSystemsGasSensor) = 0 Then
                         _HubType += SerialHubType.SatSystemsGasSensor
                     End If
-                    If Not _Slaves.Contains(sal) Then
-                        _Slaves.Add(sal)
+                    If Not _Slaves.Contains(slave) Then
+                        _Slaves.Add(slave)
                     End If
                 Else
-                    If _Slaves.Contains(sal) Then
-                        _Slaves.Remove(sal)
+                    If _Slaves.Contains(slave) Then
+                        _Slaves.Remove(slave)
                     End If
                 End If
             Catch ex As Exception
-                If _Slaves.Contains(sal) Then
-                    _Slaves.Remove(sal)
+                If _Slaves.Contains(slave) Then
+                    _Slaves.Remove(slave)
                 End If
             End Try
         Next
