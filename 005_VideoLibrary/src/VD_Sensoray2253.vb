@@ -237,13 +237,13 @@ Friend Class VD_Sensoray2253
         Return usersettings
     End Function
 
-    Friend Overridable Sub SetConfig(ByRef usersettings As Camera.UserSettings, ByRef br As Integer, ByRef ch As Byte, ByRef avde As Boolean, Optional ByVal checkChanges As Boolean = False) Implements IVideoDevice.SetConfig
+    Friend Overridable Sub SetConfig(ByRef usersettings As Camera.UserSettings, ByRef br As Integer, ByRef ch As Byte, ByRef audiovisualdata As Boolean, Optional ByVal checkChanges As Boolean = False) Implements IVideoDevice.SetConfig
         ClearImageOverlays()
         'Set Static Properties:
         usersettings.Preview = VideoPreview.SD
         ' These outputs are fixed for this device, whatever the caller passed.
         ch = CHANNELS
-        avde = True
+        audiovisualdata = True
         streampath = usersettings.Endpoint
         'Deinterlace:
         deinterlace = usersettings.Deinterlace

@@ -52,9 +52,9 @@ Friend Class VD_Sensoray2263
     ''' As the SD board's, then the preview size (Preview HD: the record size; else SD) and the
     ''' aspect ratio.
     ''' </summary>
-    Friend Overrides Sub SetConfig(ByRef usersettings As Camera.UserSettings, ByRef br As Integer, ByRef ch As Byte, ByRef avde As Boolean, Optional ByVal checkChanges As Boolean = False)
+    Friend Overrides Sub SetConfig(ByRef usersettings As Camera.UserSettings, ByRef br As Integer, ByRef ch As Byte, ByRef audiovisualdata As Boolean, Optional ByVal checkChanges As Boolean = False)
         Dim preview As VideoPreview = usersettings.Preview
-        MyBase.SetConfig(usersettings, br, ch, avde, checkChanges)
+        MyBase.SetConfig(usersettings, br, ch, audiovisualdata, checkChanges)
         If preview = VideoPreview.HD Then
             usersettings.Preview = VideoPreview.HD
             s2253.SetPreviewSize(videowidth, videoheight)

@@ -28,7 +28,7 @@ Friend Interface IVideoDevice
     ''' <summary>
     ''' checkChanges is optional and False when omitted.
     ''' </summary>
-    Sub SetConfig(ByRef usersettings As Camera.UserSettings, ByRef bitrate As Integer, ByRef channels As Byte, ByRef avde As Boolean, Optional ByVal checkChanges As Boolean = False)
+    Sub SetConfig(ByRef usersettings As Camera.UserSettings, ByRef bitrate As Integer, ByRef channels As Byte, ByRef audiovisualdata As Boolean, Optional ByVal checkChanges As Boolean = False)
     Sub GetInfo(ByRef inputtype As VideoInputTypes, ByRef res_prev As String, ByRef res_rec As String, ByRef validrecording As Boolean)
     Sub CloseDevice()
     Sub RebootDevice()
