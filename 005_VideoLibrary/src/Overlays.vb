@@ -707,12 +707,11 @@ Public Class Overlays
                     ' When it switches to OSD_Empty, the setter writes its layout defaults,
                     ' and the stored Fontsize, offsets, Outline and Opacity that follow then
                     ' overwrite them.
-                    Dim xt_type As Integer = [Enum].Parse(GetType(VideoOSDType), node.SelectSingleNode("Type").InnerText)
                     ' A missing Type element makes SelectSingleNode return Nothing, so
                     ' InnerText throws and the catch sets OSD_Empty. A text Enum.Parse cannot
                     ' match ends up the same way. Enum.Parse accepts either a member name or a
                     ' numeric string.
-                    Type = xt_type
+                    Type = [Enum].Parse(GetType(VideoOSDType), node.SelectSingleNode("Type").InnerText)
                 Catch ex As Exception
                     Type = VideoOSDType.OSD_Empty
                 End Try
