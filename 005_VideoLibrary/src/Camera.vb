@@ -521,11 +521,11 @@ Public Class Camera
         End If
 
         'Load Overlay subtree
-        Dim textnode As XmlNode = node.SelectSingleNode("Overlays")
-        If textnode IsNot Nothing Then
+        Dim overlaysnode As XmlNode = node.SelectSingleNode("Overlays")
+        If overlaysnode IsNot Nothing Then
             ' Overlays only exists after CreateDeviceAsync, so loading requires that method to
             ' have run first.
-            Me.Overlays.UpdateFromNode(textnode)
+            Me.Overlays.UpdateFromNode(overlaysnode)
         End If
     End Sub
 
