@@ -487,9 +487,7 @@ Public Class XmlUtilities
                 Integer.TryParse(parts(4), h)
                 Integer.TryParse(parts(5), n)
                 Integer.TryParse(parts(6), s)
-                Dim value = New DateTime(y, m, d, h, n, s)
-
-                Return value
+                Return New DateTime(y, m, d, h, n, s)
 
             Catch ex As Exception
                 Return defaultvalue
@@ -538,9 +536,7 @@ Public Class XmlUtilities
                         Integer.TryParse(parts(4), h)
                         Integer.TryParse(parts(5), n)
                         Integer.TryParse(parts(6), s)
-                        Dim value = New DateTime(y, m, d, h, n, s)
-
-                        Return value
+                        Return New DateTime(y, m, d, h, n, s)
 
                     Catch ex As Exception
                         ' A failed ADS parse falls through to the next name.
