@@ -249,13 +249,13 @@ Friend Class VD_Sensoray2253
         deinterlace = usersettings.Deinterlace
         If usersettings.Deinterlace Then s2253.SetInterlaceMode(Sensoray.InterlaceMode.Interpolate) Else s2253.SetInterlaceMode(Sensoray.InterlaceMode.Interlace)
         'Video Standard:
-        Dim st As Integer, value As Integer
-        s2253.GetVideoStandard(st)
+        Dim currentstandard As Integer, newstandard As Integer
+        s2253.GetVideoStandard(currentstandard)
         ' Any standard other than NTSC is treated as PAL, here and in GetDefaultSettings.
-        value = If(usersettings.Standard = VideoStandard.NTSC, Sensoray.VideoStandard.Ntsc, Sensoray.VideoStandard.Pal)
+        newstandard = If(usersettings.Standard = VideoStandard.NTSC, Sensoray.VideoStandard.Ntsc, Sensoray.VideoStandard.Pal)
         ' One GOP per second at the nominal frame rate: 30 for NTSC, 25 for PAL.
         s2253.SetGopSize(If(usersettings.Standard = VideoStandard.NTSC, 30, 25))
-        s2253.SetVideoStandard(value)
+        s2253.SetVideoStandard(newstandard)
         ' The size is read back after the standard change, so snapshot buffers and overlay
         ' positions use the new dimensions.
         s2253.GetRecordSize(videowidth, videoheight)
@@ -302,7 +302,7 @@ Friend Class VD_Sensoray2253
         End Select
         s2253.SetBitrate(br)
         'Set delay (after changing video standard)
-        If st = value Then Exit Sub
+        If currentstandard = newstandard Then Exit Sub
         ' This wait runs only when the standard actually changed, and it blocks the caller for 5
         ' seconds.
         Threading.Thread.Sleep(5000)
