@@ -382,7 +382,7 @@ Public Class Modbus : Implements IModbus
             Parameters.Add(New Parameter() With {
                 .Name = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text117(), String.Empty),
                 .Type = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text82(), String.Empty),
-                .Address = XmlUtilities.LoadElement_String(nodelist(i), StringTable.Text34(), StringTable.Text29()),
+                .Address = addr,
                 .Count = XmlUtilities.LoadElement_Byte(nodelist(i), StringTable.Text32(), 1),
                 .Endian = XmlUtilities.LoadElement_Enum(Of Endianness)(nodelist(i), StringTable.Text163()),
                 .Repres = XmlUtilities.LoadElement_Enum(Of Representation)(nodelist(i), StringTable.Text164()),
