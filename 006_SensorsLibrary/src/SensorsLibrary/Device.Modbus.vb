@@ -12,7 +12,7 @@ Public Class Modbus : Implements IModbus
     ''' This uses the same format and CDate conversion as the per-record check, so the first record
     ''' of the starting day does not reset the counter.
     ''' </summary>
-    Private _lastStatusChangeDate As Date = CDate(Now.ToString(StringTable.Text160()))
+    Private _lastRecordDate As Date = CDate(Now.ToString(StringTable.Text160()))
     Private _sameDayCount As Integer = 0
     Private consecErrs As Integer = 0
 
@@ -206,8 +206,8 @@ Public Class Modbus : Implements IModbus
                     'Get timestamp
                     Dim ts = Now.ToString(StringTable.Text160())
                     'If another day has passed, reset counter
-                    If _lastStatusChangeDate <> CDate(ts) Then
-                        _lastStatusChangeDate = CDate(ts)
+                    If _lastRecordDate <> CDate(ts) Then
+                        _lastRecordDate = CDate(ts)
                         _sameDayCount = 0
                     End If
                     rec = ts + StringTable.Text10() + Now.ToString(StringTable.Text182()) + StringTable.Text10() + row + Environment.NewLine
