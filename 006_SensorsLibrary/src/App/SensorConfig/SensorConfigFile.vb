@@ -159,8 +159,7 @@ Friend Class SensorConfigFile
                 Else
                     ' A blank ID gets a new GUID written back into the caller's sensor, so the
                     ' caller holds the ID that was stored.
-                    Dim gu As Guid = Guid.NewGuid()
-                    sensor.ID = gu.ToString()
+                    sensor.ID = Guid.NewGuid().ToString()
                 End If
                 ' New entries go directly under the root. The element name from CreateXmlNode must
                 ' be one the group path selects, or this entry is not found again.
@@ -204,7 +203,6 @@ Friend Class SensorConfigFile
                         Dim pid As XmlNode = node.SelectSingleNode(StringPool.StringTable.Text74())
                         If pid IsNot Nothing Then
                             Dim id As String = pid.InnerText
-                            id = pid.InnerText
                             If sensor.ID = id Then
                                 Dim parent As XmlNode = node.ParentNode
                                 Dim newnode As XmlElement = CreateXmlNode(mXmlDocument, sensor)
