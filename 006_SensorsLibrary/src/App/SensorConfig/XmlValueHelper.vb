@@ -321,22 +321,22 @@ Friend Class XmlValueHelper
         ' Text shorter than three characters skips the marker check.
         If Not String.IsNullOrWhiteSpace(xnode.InnerText) AndAlso xnode.InnerText.Length >= 3 AndAlso xnode.InnerText.Substring(0, 3) = StringPool.StringTable.Text94() Then
             Try
-                Dim datake() As String = xnode.InnerText.Split(","c)
+                Dim fields() As String = xnode.InnerText.Split(","c)
                 Dim YY As Integer
                 ' An unreadable hour, minute or second becomes 0 and still gives a date. An
                 ' unreadable year, month or day, or a missing field, makes the code throw, and the
                 ' default is returned.
-                Integer.TryParse(datake(1), YY)
+                Integer.TryParse(fields(1), YY)
                 Dim MM As Integer
-                Integer.TryParse(datake(2), MM)
+                Integer.TryParse(fields(2), MM)
                 Dim DD As Integer
-                Integer.TryParse(datake(3), DD)
+                Integer.TryParse(fields(3), DD)
                 Dim HH As Integer
-                Integer.TryParse(datake(4), HH)
+                Integer.TryParse(fields(4), HH)
                 Dim mm___ As Integer
-                Integer.TryParse(datake(5), mm___)
+                Integer.TryParse(fields(5), mm___)
                 Dim ss As Integer
-                Integer.TryParse(datake(6), ss)
+                Integer.TryParse(fields(6), ss)
                 outdatetime = New DateTime(YY, MM, DD, HH, mm___, ss)
                 Return outdatetime
             Catch ex As Exception
@@ -367,19 +367,19 @@ Friend Class XmlValueHelper
                     ' Marker text that fails, or other unparsable text, moves on to the next path.
                     If Not String.IsNullOrWhiteSpace(xnode.InnerText) AndAlso xnode.InnerText.Length >= 3 AndAlso xnode.InnerText.Substring(0, 3) = StringPool.StringTable.Text94() Then
                         Try
-                            Dim datake() As String = xnode.InnerText.Split(","c)
+                            Dim fields() As String = xnode.InnerText.Split(","c)
                             Dim YY As Integer
-                            Integer.TryParse(datake(1), YY)
+                            Integer.TryParse(fields(1), YY)
                             Dim MM As Integer
-                            Integer.TryParse(datake(2), MM)
+                            Integer.TryParse(fields(2), MM)
                             Dim DD As Integer
-                            Integer.TryParse(datake(3), DD)
+                            Integer.TryParse(fields(3), DD)
                             Dim HH As Integer
-                            Integer.TryParse(datake(4), HH)
+                            Integer.TryParse(fields(4), HH)
                             Dim mm___ As Integer
-                            Integer.TryParse(datake(5), mm___)
+                            Integer.TryParse(fields(5), mm___)
                             Dim ss As Integer
-                            Integer.TryParse(datake(6), ss)
+                            Integer.TryParse(fields(6), ss)
                             outdatetime = New DateTime(YY, MM, DD, HH, mm___, ss)
                             Return outdatetime
                         Catch ex As Exception
