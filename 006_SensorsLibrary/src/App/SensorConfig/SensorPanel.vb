@@ -320,7 +320,7 @@ Partial Friend Class SensorPanel
         'Data readout start
         _Reading = True 'Set as busy
         'Setup data
-        Dim val, val1, val2, val3 As Double
+        Dim val1, val2, val3, val4 As Double
         Dim unit1, unit2, unit3, unit4 As String
 
         'If I am in the wrong thread, invoke read data from UI thread
@@ -330,10 +330,10 @@ Partial Friend Class SensorPanel
             ' runs inline.
             _Dispatch.Invoke(Sub()
                                  'Read value from UI thread
-                                 val = Value1Spinner.Value
-                                 val1 = Value2Spinner.Value
-                                 val2 = Value3Spinner.Value
-                                 val3 = Value4Spinner.Value
+                                 val1 = Value1Spinner.Value
+                                 val2 = Value2Spinner.Value
+                                 val3 = Value3Spinner.Value
+                                 val4 = Value4Spinner.Value
                                  unit1 = Unit1Box.Text
                                  unit2 = Unit2Box.Text
                                  unit3 = Unit3Box.Text
@@ -341,20 +341,20 @@ Partial Friend Class SensorPanel
                              End Sub)
         Else
             'Read value from UI thread
-            val = Value1Spinner.Value
-            val1 = Value2Spinner.Value
-            val2 = Value3Spinner.Value
-            val3 = Value4Spinner.Value
+            val1 = Value1Spinner.Value
+            val2 = Value2Spinner.Value
+            val3 = Value3Spinner.Value
+            val4 = Value4Spinner.Value
             unit1 = Unit1Box.Text
             unit2 = Unit2Box.Text
             unit3 = Unit3Box.Text
             unit4 = Unit4Box.Text
         End If
         'Put data on the carrier thing
-        _Value = val
-        _Value2 = val1
-        _Value3 = val2
-        _Value4 = val3
+        _Value = val1
+        _Value2 = val2
+        _Value3 = val3
+        _Value4 = val4
         _Unit = unit1
         _Unit2 = unit2
         _Unit3 = unit3
@@ -400,28 +400,28 @@ Partial Friend Class SensorPanel
     ''' <summary>
     ''' Creates an XMLnode to save this object
     ''' </summary>
-    ''' <param name="D">Parent document</param>
+    ''' <param name="doc">Parent document</param>
     ''' <param name="nodename">Name of the node</param>
-    Friend Function CreateXmlNode(D As XmlDocument, nodename As String) As XmlElement Implements ISensor.CreateXmlNode
+    Friend Function CreateXmlNode(doc As XmlDocument, nodename As String) As XmlElement Implements ISensor.CreateXmlNode
         'Creates the main node
-        Dim N As XmlElement = D.CreateElement(nodename)
+        Dim node As XmlElement = doc.CreateElement(nodename)
         'Adds the other properties
-        XmlValueHelper.AppendValueElement(D, N, ID, StringTable.Text74())
-        XmlValueHelper.AppendValueElement(D, N, DeviceName, StringTable.Text113())
-        XmlValueHelper.AppendValueElement(D, N, Address, StringTable.Text34())
+        XmlValueHelper.AppendValueElement(doc, node, ID, StringTable.Text74())
+        XmlValueHelper.AppendValueElement(doc, node, DeviceName, StringTable.Text113())
+        XmlValueHelper.AppendValueElement(doc, node, Address, StringTable.Text34())
         ' Unlike ReadDataAsync, this reads the controls without going through the dispatcher, so
         ' it is meant to run on the UI thread. Spinner values are stored as Decimal.
-        XmlValueHelper.AppendValueElement(D, N, Value1Spinner.Value, StringTable.Text136())
-        XmlValueHelper.AppendValueElement(D, N, Value2Spinner.Value, StringTable.Text137())
-        XmlValueHelper.AppendValueElement(D, N, Value3Spinner.Value, StringTable.Text138())
-        XmlValueHelper.AppendValueElement(D, N, Value4Spinner.Value, StringTable.Text139())
+        XmlValueHelper.AppendValueElement(doc, node, Value1Spinner.Value, StringTable.Text136())
+        XmlValueHelper.AppendValueElement(doc, node, Value2Spinner.Value, StringTable.Text137())
+        XmlValueHelper.AppendValueElement(doc, node, Value3Spinner.Value, StringTable.Text138())
+        XmlValueHelper.AppendValueElement(doc, node, Value4Spinner.Value, StringTable.Text139())
 
-        XmlValueHelper.AppendValueElement(D, N, Unit1Box.Text, StringTable.Text140())
-        XmlValueHelper.AppendValueElement(D, N, Unit2Box.Text, StringTable.Text141())
-        XmlValueHelper.AppendValueElement(D, N, Unit3Box.Text, StringTable.Text142())
-        XmlValueHelper.AppendValueElement(D, N, Unit4Box.Text, StringTable.Text143())
+        XmlValueHelper.AppendValueElement(doc, node, Unit1Box.Text, StringTable.Text140())
+        XmlValueHelper.AppendValueElement(doc, node, Unit2Box.Text, StringTable.Text141())
+        XmlValueHelper.AppendValueElement(doc, node, Unit3Box.Text, StringTable.Text142())
+        XmlValueHelper.AppendValueElement(doc, node, Unit4Box.Text, StringTable.Text143())
 
-        Return N
+        Return node
     End Function
     ''' <summary>
     ''' Disables the mouse wheel on the numeric fields
