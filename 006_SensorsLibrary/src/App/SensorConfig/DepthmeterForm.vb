@@ -83,12 +83,12 @@ Partial Friend Class DepthmeterForm
                           Me.DevUpdate(1, address)
                           ' DevUpdate just set the pressure control to 1, so the reference starts
                           ' at 1.0.
-                          _surfaceReference = Convert.ToDouble(NUD_Pressure.Value)
+                          _surfaceReference = NUD_Pressure.Value
                       End Sub)
         Else
             Me.Show()
             DevUpdate(1, address)
-            _surfaceReference = Convert.ToDouble(NUD_Pressure.Value)
+            _surfaceReference = NUD_Pressure.Value
         End If
 
         ' The reference timestamp starts two hours before construction instead of now, so any
@@ -104,11 +104,11 @@ Partial Friend Class DepthmeterForm
         If dp IsNot Nothing Then
             dp.Invoke(Sub()
                           Me.Show()
-                          _surfaceReference = Convert.ToDouble(NUD_Pressure.Value)
+                          _surfaceReference = NUD_Pressure.Value
                       End Sub)
         Else
             Me.Show()
-            _surfaceReference = Convert.ToDouble(NUD_Pressure.Value)
+            _surfaceReference = NUD_Pressure.Value
         End If
 
         ' The reference timestamp starts two hours before construction instead of now, so any
@@ -128,12 +128,12 @@ Partial Friend Class DepthmeterForm
             ' The controls belong to the dispatcher's thread, so their values are read through it
             ' when one is given.
             dp.Invoke(Sub()
-                          newPressure = Convert.ToDouble(NUD_Pressure.Value)
-                          newTemperature = Convert.ToDouble(NUD_Temperature.Value)
+                          newPressure = NUD_Pressure.Value
+                          newTemperature = NUD_Temperature.Value
                       End Sub)
         Else
-            newPressure = Convert.ToDouble(NUD_Pressure.Value)
-            newTemperature = Convert.ToDouble(NUD_Temperature.Value)
+            newPressure = NUD_Pressure.Value
+            newTemperature = NUD_Temperature.Value
         End If
 
         buffer.Add(newPressure)

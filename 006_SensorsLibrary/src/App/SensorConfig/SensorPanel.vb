@@ -380,9 +380,9 @@ Partial Friend Class SensorPanel
             _LoadingError = True
             Exit Sub
         End If
-        ID = XmlValueHelper.GetString(source, StringTable.Text74(), DirectCast(Nothing, String))
+        ID = XmlValueHelper.GetString(source, StringTable.Text74(), Nothing)
         ' Either of two element names is accepted, but CreateXmlNode writes only the second one.
-        DeviceName = XmlValueHelper.GetStringFromAny(source, {StringTable.Text117(), StringTable.Text113()}, DirectCast(Nothing, String))
+        DeviceName = XmlValueHelper.GetStringFromAny(source, {StringTable.Text117(), StringTable.Text113()}, Nothing)
         ' A missing address reads as 0. The check below then flags the load as invalid, as it does
         ' for an empty ID or name, because in VB an empty string compares equal to Nothing.
         _Address = XmlValueHelper.GetInt(source, StringTable.Text34(), 0)
