@@ -75,13 +75,13 @@ Friend Class NmeaDevice : Implements IPositioningDevice
             Dim fail As Boolean = False
 
 
-            Dim tnmea As Object
+            Dim data As Object
             Try
-                tnmea = Await GetReadingTask()
+                data = Await GetReadingTask()
             Catch ex As Exception
-                tnmea = Nothing
+                data = Nothing
             End Try
-            If tnmea Is Nothing Then fail = True
+            If data Is Nothing Then fail = True
 
             If Not fail Then
 
@@ -92,7 +92,7 @@ Friend Class NmeaDevice : Implements IPositioningDevice
                 _ReadingTimeStamp = Now
                 ' Items are sorted by runtime type and unmatched types are ignored. A property
                 ' missing from this reading keeps its previous value.
-                For Each v In tnmea
+                For Each v In data
                     Select Case True
                         Case TypeOf v Is NmeaParser.NmeaFixedData
                             _FixedData = CType(v, NmeaParser.NmeaFixedData)
