@@ -17,6 +17,10 @@ Namespace P006
           Dim all = Enumerable.Range(0, 256).Select(Function(b) CByte(b)).ToArray
           stream.Write(all, 0, all.Length)
           Assert.Equal(all, Enumerable.Range(0, 256).Select(Function(i) CByte(hub.ReadByte())).ToArray)
+          ' The delimiter is found after a lone first character of it.
+          Dim reply = System.Text.Encoding.ASCII.GetBytes("OK" & vbCr & vbCrLf)
+          stream.Write(reply, 0, reply.Length)
+          Assert.Equal("OK" & vbCr & vbCrLf, hub.ReadTo(vbCrLf))
           hub.Write({7, 8, 9, 200}, 1, 3)
           Dim got(2) As Byte
           Assert.Equal(3, stream.Read(got, 0, 3))
@@ -27,24 +31,6 @@ Namespace P006
         Threading.Thread.Sleep(100)
         Assert.False(hub.IsOpen)
       Finally
-        listener.Stop()
-      End Try
-    End Sub
-
-    <Fact>
-    Public Sub ReadToFindsTheDelimiterAfterAPartOfIt()
-      Dim listener As New TcpListener(IPAddress.Loopback, 0)
-      listener.Start()
-      Dim hub As ICommunicationHub = New TCPHub("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
-      hub.Open()
-      Try
-        Using peer = listener.AcceptTcpClient(), stream = peer.GetStream()
-          Dim sent = System.Text.Encoding.ASCII.GetBytes("OK" & vbCr & vbCrLf & "next")
-          stream.Write(sent, 0, sent.Length)
-          Assert.Equal("OK" & vbCr & vbCrLf, hub.ReadTo(vbCrLf))
-        End Using
-      Finally
-        hub.Close()
         listener.Stop()
       End Try
     End Sub
