@@ -21,6 +21,7 @@ Namespace P006
 
       Dim zone As NmeaParser.NmeaTimeDate = NmeaParser.ParseSentences("$GPZDA,201530.25,15,12,2026,01,30*67")(0)
       Assert.Equal(250S, zone.Millis)
+      Assert.Equal(New Date(2026, 12, 15, 20, 15, 30), zone.UtcTime)
       Assert.Equal({1, 30}, {CInt(zone.LocalZoneHours), CInt(zone.LocalZoneMinutes)})
     End Sub
 
