@@ -114,7 +114,7 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
     Public Structure NmeaTimeDate
         Public UtcTime As Date
         Public Millis As Short
-        Public LocalZoneHours As Byte
+        Public LocalZoneHours As SByte
         Public LocalZoneMinutes As Byte
     End Structure
 
@@ -371,7 +371,7 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
         ' ZDA fields are 1 hhmmss, 2 day, 3 month, 4 year, 5 zone hours and 6 zone minutes.
         r.UtcTime = New DateTime(Integer.Parse(w(4).Substring(0, 4)), Integer.Parse(w(3).Substring(0, 2)), Integer.Parse(w(2).Substring(0, 2)), Integer.Parse(w(1).Substring(0, 2)), Integer.Parse(w(1).Substring(2, 2)), Integer.Parse(w(1).Substring(4, 2)))
         r.Millis = If(w(1).Length > 6, Integer.Parse(w(1).Substring(7).PadRight(3, "0"c).Substring(0, 3)), 0)
-        r.LocalZoneHours = Byte.Parse(w(5).Substring(0, 2))
+        r.LocalZoneHours = SByte.Parse(w(5))
         r.LocalZoneMinutes = Byte.Parse(w(6).Substring(0, 2))
         Return r
     End Function

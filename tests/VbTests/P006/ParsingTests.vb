@@ -23,6 +23,8 @@ Namespace P006
       Assert.Equal(250S, zone.Millis)
       Assert.Equal(New Date(2026, 12, 15, 20, 15, 30), zone.UtcTime)
       Assert.Equal({1, 30}, {CInt(zone.LocalZoneHours), CInt(zone.LocalZoneMinutes)})
+      zone = NmeaParser.ParseSentences("$GPZDA,201530.25,15,12,2026,-10,00*49")(0)
+      Assert.Equal(-10, CInt(zone.LocalZoneHours))
     End Sub
 
     <Fact>
