@@ -276,7 +276,7 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
         Next id
         Single.TryParse(w(w.Length - 3), r.Pdop)
         Single.TryParse(w(w.Length - 2), r.Hdop)
-        Single.TryParse(w(w.Length - 1), r.Vdop)
+        Single.TryParse(w(w.Length - 1).Split("*")(0), r.Vdop)
         Return r
     End Function
 
