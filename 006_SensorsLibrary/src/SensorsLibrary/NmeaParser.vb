@@ -223,10 +223,10 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
         ' Integer.Parse throws on an empty field, while the TryParse fields below stay 0.
         r.PositionFix = Integer.Parse(w(6))
         r.SatellitesCount = Integer.Parse(w(7))
-        Single.TryParse(w(8), r.Hdop)
-        Single.TryParse(w(9), r.SeaLevelAltitude)
+        Single.TryParse(w(8), NumberStyles.Float, CultureInfo.InvariantCulture, r.Hdop)
+        Single.TryParse(w(9), NumberStyles.Float, CultureInfo.InvariantCulture, r.SeaLevelAltitude)
         r.SeaLevelAltitudeUnit = w(10)
-        Single.TryParse(w(11), r.GeoIdSeparation)
+        Single.TryParse(w(11), NumberStyles.Float, CultureInfo.InvariantCulture, r.GeoIdSeparation)
         ' This is the final field, so the checksum suffix is split off.
         r.GeoIdSeparationUnit = Split(w(12), "*", , CompareMethod.Binary)?(0)
         Return r
@@ -274,9 +274,9 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
         For id = 0 To w.Length - 8
             Integer.TryParse(w(3 + id), r.Satellites(id))
         Next id
-        Single.TryParse(w(w.Length - 3), r.Pdop)
-        Single.TryParse(w(w.Length - 2), r.Hdop)
-        Single.TryParse(w(w.Length - 1).Split("*")(0), r.Vdop)
+        Single.TryParse(w(w.Length - 3), NumberStyles.Float, CultureInfo.InvariantCulture, r.Pdop)
+        Single.TryParse(w(w.Length - 2), NumberStyles.Float, CultureInfo.InvariantCulture, r.Hdop)
+        Single.TryParse(w(w.Length - 1).Split("*")(0), NumberStyles.Float, CultureInfo.InvariantCulture, r.Vdop)
         Return r
     End Function
 
@@ -341,12 +341,12 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
             d = d / 60
             r.Longitude = If(w(6) = "W", g - d, g + d)
         End If
-        Single.TryParse(w(7), r.KnotsSpeed)
-        Single.TryParse(w(8), r.Heading)
+        Single.TryParse(w(7), NumberStyles.Float, CultureInfo.InvariantCulture, r.KnotsSpeed)
+        Single.TryParse(w(8), NumberStyles.Float, CultureInfo.InvariantCulture, r.Heading)
         ' The date field is DDMMYY with the century fixed at 20, and the time of day is copied
         ' from UtcTime. For example, 120598 gives 12 May 2098.
         r.Date = New Date(CInt("20" & w(9).Substring(4, 2)), CInt(w(9).Substring(2, 2)), CInt(w(9).Substring(0, 2)), r.UtcTime.Hour, r.UtcTime.Minute, r.UtcTime.Second)
-        Single.TryParse(w(10), r.Declination)
+        Single.TryParse(w(10), NumberStyles.Float, CultureInfo.InvariantCulture, r.Declination)
         Return r
     End Function
 
@@ -354,13 +354,13 @@ Public Class NmeaParser ' Aka GPS receiver parser class.
         Dim w() As String = Split(c, ",", , CompareMethod.Binary)
         Dim r As New NmeaSpeedDirection
         If Not w(0).Substring(3, 3) = “VTG” OrElse Not IsValidFrame(c) Then Return Nothing
-        Single.TryParse(w(1), r.Heading)
+        Single.TryParse(w(1), NumberStyles.Float, CultureInfo.InvariantCulture, r.Heading)
         ' Fields 6 and 8 hold only unit letters and are not read.
         r.HasReference = (w(2) = "T")
-        Single.TryParse(w(3), r.Declination)
+        Single.TryParse(w(3), NumberStyles.Float, CultureInfo.InvariantCulture, r.Declination)
         r.Magnetic = (w(4) = "M")
-        Single.TryParse(w(5), r.KnotsSpeed)
-        Single.TryParse(w(7), r.KphSpeed)
+        Single.TryParse(w(5), NumberStyles.Float, CultureInfo.InvariantCulture, r.KnotsSpeed)
+        Single.TryParse(w(7), NumberStyles.Float, CultureInfo.InvariantCulture, r.KphSpeed)
         Return r
     End Function
 

@@ -25,8 +25,15 @@ Namespace P006
       Assert.Equal({1, 30}, {CInt(zone.LocalZoneHours), CInt(zone.LocalZoneMinutes)})
       zone = NmeaParser.ParseSentences("$GPZDA,201530.25,15,12,2026,-10,00*49")(0)
       Assert.Equal(-10, CInt(zone.LocalZoneHours))
-      Dim precision As NmeaParser.NmeaPrecision = NmeaParser.ParseSentences("$GPGSA,A,3,04,05,09,12,,,,,,,,,1.8,0.9,1.5*3D")(0)
-      Assert.Equal({1.8F, 0.9F, 1.5F}, {precision.Pdop, precision.Hdop, precision.Vdop})
+      ' The fields are read alike where the decimal separator is a comma.
+      Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+      Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+      Try
+        Dim precision As NmeaParser.NmeaPrecision = NmeaParser.ParseSentences("$GPGSA,A,3,04,05,09,12,,,,,,,,,1.8,0.9,1.5*3D")(0)
+        Assert.Equal({1.8F, 0.9F, 1.5F}, {precision.Pdop, precision.Hdop, precision.Vdop})
+      Finally
+        Threading.Thread.CurrentThread.CurrentCulture = culture
+      End Try
     End Sub
 
     <Fact>
