@@ -97,12 +97,18 @@ Friend Class TCPHub : Implements ICommunicationHub
     End Function
 
     Public Function ReadToEnd() As String Implements ICommunicationHub.ReadToEnd
+        Dim text As New StringBuilder
+        Dim buffer(1023) As Char
         Try
-            ' Blocks until the peer closes or a timeout occurs. Any error yields "".
-            Return reader.ReadToEnd
+            ' Reads until the peer closes or a timeout occurs. An error keeps the text read so far.
+            Dim count As Integer = reader.Read(buffer, 0, buffer.Length)
+            While count > 0
+                text.Append(buffer, 0, count)
+                count = reader.Read(buffer, 0, buffer.Length)
+            End While
         Catch ex As Exception
-            Return ""
         End Try
+        Return text.ToString
     End Function
 
 

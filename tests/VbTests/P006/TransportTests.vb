@@ -25,6 +25,9 @@ Namespace P006
           Dim got(2) As Byte
           Assert.Equal(3, stream.Read(got, 0, 3))
           Assert.Equal(New Byte() {8, 9, 200}, got)
+          ' Text read before a timeout is kept while the peer stays connected.
+          stream.Write(reply, 0, 2)
+          Assert.Equal("OK", hub.ReadToEnd())
           Assert.True(hub.IsOpen)
           Assert.False(hub.Available)
         End Using
