@@ -126,12 +126,19 @@ Namespace App.SensorConfig
         End Function
 
         Public Function ReadToEnd() As String Implements SensorsLibrary.ICommunicationHub.ReadToEnd
+            Dim text As New StringBuilder
+            Dim buffer(1023) As Char
             Try
-                Return _reader.ReadToEnd
+                Dim count As Integer = _reader.Read(buffer, 0, buffer.Length)
+                While count > 0
+                    text.Append(buffer, 0, count)
+                    count = _reader.Read(buffer, 0, buffer.Length)
+                End While
             Catch ex As Exception
-                ' A timeout or a closed connection gives an empty string instead of an exception.
-                Return ""
+                ' A timeout or a closed connection ends the text instead of an exception; what was
+                ' read before it is kept.
             End Try
+            Return text.ToString
         End Function
 
 #End Region
