@@ -225,7 +225,8 @@ namespace RenvoLor
             {
                 IPin cOut = DsFindPin.ByDirection(m_capture, PinDirection.Output, 0);
                 IPin dIn = DsFindPin.ByDirection(m_demux, PinDirection.Input, 0);
-                m_graph.Connect(cOut, dIn);
+                hr = m_graph.Connect(cOut, dIn);
+                if (hr < 0) return hr;
             }
             IBaseFilter demuxer;
             if (container == Container.MPEGTS)
@@ -234,10 +235,12 @@ namespace RenvoLor
                 demuxer = m_demux;
             IPin videoStream = DsFindPin.ByName(demuxer, "Video");
             IPin vdIn = DsFindPin.ByDirection(m_vDecoder, PinDirection.Input, 0);
-            m_graph.Connect(videoStream, vdIn);
+            hr = m_graph.Connect(videoStream, vdIn);
+            if (hr < 0) return hr;
             IPin vdOut = DsFindPin.ByDirection(m_vDecoder, PinDirection.Output, 0);
             IPin vRender = DsFindPin.ByExactName(m_vRenderer, m_preview == Renderer.Evr ? "EVR Input0" : "VMR Input0");
-            m_graph.Connect(vdOut, vRender);
+            hr = m_graph.Connect(vdOut, vRender);
+            if (hr < 0) return hr;
             IPin audioStream = DsFindPin.ByName(demuxer, "Audio");
             if (audioStream != null)
             {
