@@ -287,13 +287,15 @@ namespace RenvoLor {
 
             IPin hSampleOutput = DsFindPin.ByDirection(m_vSample, PinDirection.Output, 0);
             IPin hDecoderInput = DsFindPin.ByDirection(m_vDecoder, PinDirection.Input, 0);
-            m_vGraph.Connect(hSampleOutput, hDecoderInput);
+            if (m_vGraph.Connect(hSampleOutput, hDecoderInput) < 0)
+                return (int)ErrorType.Unspecified;
 
             IPin hDecoderOutput = DsFindPin.ByDirection(m_vDecoder, PinDirection.Output, 0);
             IPin hRendererInput;
 
             m_vRenderer.FindPin((m_preview == Renderer.Evr) ? "EVR Input0" : "VMR Input0", out hRendererInput);
-            m_vGraph.Connect(hDecoderOutput, hRendererInput);
+            if (m_vGraph.Connect(hDecoderOutput, hRendererInput) < 0)
+                return (int)ErrorType.Unspecified;
 
             if (hAudioPin != null) {
                 IEnumMediaTypes hEnum;
