@@ -840,9 +840,12 @@ Friend Class VD_Sensoray2253
         ' Frames over 8191 or 524287 bytes are rejected with -1. mediaData and mediaCnt then keep
         ' the previous frame.
         If size > 524287 Then Return -1
-        mediaSize = size
-        Buffer.BlockCopy(frame, 0, mediaData, 0, size)
-        mediaCnt += 1
+        ' The frame, its size and its count change together, so a reader never sees them mixed.
+        SyncLock mediaData
+            mediaSize = size
+            Buffer.BlockCopy(frame, 0, mediaData, 0, size)
+            mediaCnt += 1
+        End SyncLock
         If udpMediaSock Is Nothing Then Return 0
         Dim sent As Integer = 0
         Try
@@ -888,13 +891,15 @@ Friend Class VD_Sensoray2253
         ' The caller's count acts as a cursor. If it already equals mediaCnt, no new frame has
         ' arrived, and size is set to 1 as the "nothing new" marker. Otherwise frame must hold at
         ' least mediaSize bytes.
-        If count = mediaCnt Then
-            size = 1
-            Exit Sub
-        End If
-        Buffer.BlockCopy(mediaData, 0, frame, 0, mediaSize)
-        size = mediaSize
-        count = mediaCnt
+        SyncLock mediaData
+            If count = mediaCnt Then
+                size = 1
+                Exit Sub
+            End If
+            Buffer.BlockCopy(mediaData, 0, frame, 0, mediaSize)
+            size = mediaSize
+            count = mediaCnt
+        End SyncLock
     End Sub
 
 #End Region 'Video
