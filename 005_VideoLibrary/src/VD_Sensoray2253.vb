@@ -310,7 +310,8 @@ Friend Class VD_Sensoray2253
 
     Friend Overridable Sub GetInfo(ByRef inputtype As VideoInputTypes, ByRef res_prev As String, ByRef res_rec As String, ByRef validrecording As Boolean) Implements IVideoDevice.GetInfo
         Dim videolocked As Boolean
-        ' An encoder that ended on its own ends online streaming, here on the device thread.
+        ' An encoder that ended on its own or never started ends online streaming, here on the
+        ' device thread.
         If ffmpegended Then
             ffmpegended = False
             StopStreamOnline()
@@ -527,8 +528,12 @@ Friend Class VD_Sensoray2253
             Dim janitor As Object = Activator.CreateInstance(janitortype)
             janitortype.GetMethod("AddProcess", New Type() {GetType(IntPtr)}).Invoke(janitor, New Object() {Ffmpeg.Handle})
         Catch ex As Exception
-            ' A process that never started is dropped, so no one asks it whether it has exited.
-            If Not started Then Ffmpeg = Nothing
+            ' A process that never started is dropped, so no one asks it whether it has exited, and
+            ' counts as ended.
+            If Not started Then
+                Ffmpeg = Nothing
+                ffmpegended = True
+            End If
         End Try
     End Sub
 
